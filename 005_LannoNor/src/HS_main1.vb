@@ -508,7 +508,7 @@ Imports Belikov.GenuineChannels.GenuineTcp
             gUseIEBrowser = gSC_main.HSUseIEBrowser
         End If
 
-        If gServiceInstalled And ServiceStatus.ToLower = "running" Then
+        If gServiceInstalled AndAlso ServiceStatus.ToLower = "running" Then
             gSC_main.GetMenus()
         End If
 

@@ -1,0 +1,113 @@
+Imports System.Drawing
+Imports LannoNor
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The console window's start, live log, log menu and exit, each on the real core.
+''' </summary>
+Public Class ConsoleTests
+
+    Private Shared Function Rows(ByVal h As ConsoleHost) As List(Of ListViewItem)
+        Return h.Run(Function() h.Form.ListView.Items.Cast(Of ListViewItem).ToList)
+    End Function
+
+    Private Shared Function RowWith(ByVal h As ConsoleHost, ByVal msg As String) As ListViewItem
+        ConsoleHost.WaitFor(Function() Rows(h).Any(Function(r) r.SubItems(2).Text = msg))
+        Return Rows(h).First(Function(r) r.SubItems(2).Text = msg)
+    End Function
+
+    <Fact>
+    Public Sub StartOpensTheWindowOnTheCoreWithTheSettingsShown()
+        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "configfile=House.xml", "gXcloses=True", "gMinimizeToSystemTray=False", "DisableSplash=False")
+        Using h As New ConsoleHost
+            Assert.True(h.Run(Function() Application.OpenForms.OfType(Of FrmSplash).Any))
+            Assert.Equal("BravoBex - House.xml", h.Run(Function() h.Form.Text))
+            Assert.Equal("Idle", h.Run(Function() h.Form.StatusBarPanel1.Text))
+            Assert.True(h.Run(Function() h.Form.SubMenuXCloses.Checked))
+            Assert.False(h.Run(Function() h.Form.SubMenuMinimizeToSystemTray.Checked))
+            Assert.False(h.Run(Function() h.Form.SubMenuDisableSplashScreen.Checked))
+            Assert.False(h.Core.IsLoading)
+            RowWith(h, "Start up complete.")
+            ConsoleHost.WaitFor(Function() Not h.Run(Function() Application.OpenForms.OfType(Of FrmSplash).Any))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CoreLogLinesAreColouredAndTheOldestGoPastTheLogSize()
+        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "logsize=600", "LogOrder=True", "DisableSplash=True")
+        Using h As New ConsoleHost
+            h.Core.hs.WriteLog("Error", "disk full")
+            h.Core.hs.WriteLog("Plugin", "a warning here")
+            h.Core.hs.WriteLog("Updater", "package queued")
+            Assert.Equal(Color.Red, RowWith(h, "disk full").SubItems(2).ForeColor)
+            Assert.Equal(Color.Orange, RowWith(h, "a warning here").SubItems(2).ForeColor)
+            Assert.Equal(Color.Green, RowWith(h, "package queued").SubItems(0).ForeColor)
+            Assert.Equal(Color.Black, RowWith(h, "Start up complete.").SubItems(2).ForeColor)
+            Assert.Equal("package queued", Rows(h).Last.SubItems(2).Text)
+
+            For i As Integer = 1 To 12
+                h.Core.hs.WriteLog("Info", "line number " & i & " of the filler text")
+            Next
+            RowWith(h, "line number 12 of the filler text")
+            Assert.DoesNotContain(Rows(h), Function(r) r.SubItems(2).Text = "disk full")
+            Assert.InRange(h.Form.lCharCount, 1, 600 + 80)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LogOrderFalsePutsNewRowsAtTheTopAndMalformedLinesGoToTheLogFile()
+        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "LogOrder=False", "DisableSplash=True")
+        ' The console writes its own errors beside the program, as BaseDirectory & "BRAVOBEX.LOG".
+        Dim logFile As String = AppDomain.CurrentDomain.BaseDirectory & "BRAVOBEX.LOG"
+        If IO.File.Exists(logFile) Then IO.File.Delete(logFile)
+        Using h As New ConsoleHost
+            h.Core.hs.WriteLog("Info", "newest")
+            RowWith(h, "newest")
+            Assert.Equal("newest", Rows(h).First.SubItems(2).Text)
+
+            h.Form.gSC_main_LogEntry("no separators here")
+            ConsoleHost.WaitFor(Function() IO.File.Exists(logFile))
+            Assert.Contains("LogEntry Append error", IO.File.ReadAllText(logFile))
+            Assert.DoesNotContain(Rows(h), Function(r) r.SubItems(0).Text = "no separators here")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LogMenuCopiesSelectedRowsAndClears()
+        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "DisableSplash=True")
+        Using h As New ConsoleHost
+            h.Core.hs.WriteLog("Info", "copy me")
+            Dim row As ListViewItem = RowWith(h, "copy me")
+            Dim copied As String = h.Run(Function()
+                                             For Each r As ListViewItem In h.Form.ListView.Items
+                                                 r.Selected = (r.SubItems(2).Text = "copy me")
+                                             Next
+                                             h.Form.ctxMenu.MenuItems(1).PerformClick()
+                                             Return Clipboard.GetText()
+                                         End Function)
+            Assert.Equal(row.SubItems(0).Text & " - Info - copy me" & vbCrLf, copied)
+
+            h.Run(Sub() h.Form.ctxMenu.MenuItems(0).PerformClick())
+            Assert.Empty(Rows(h))
+            Assert.Equal(0, h.Form.lCharCount)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExitSavesTheWindowPlaceShutsTheCoreDownAndEnds()
+        ' In a process of its own the program's folder is the one that holds the exe.
+        Dim exe As String = New Uri(GetType(ConsoleTests).Assembly.CodeBase).LocalPath
+        Dim dir As String = IO.Path.GetDirectoryName(exe)
+        ConsoleHost.WriteSettings(dir, "DisableSplash=True")
+        Dim p As New Process
+        p.StartInfo.FileName = "mono"
+        p.StartInfo.Arguments = """" & exe & """"
+        p.StartInfo.UseShellExecute = False
+        p.Start()
+        Assert.True(p.WaitForExit(30000), "the program did not end")
+        Assert.Equal(0, p.ExitCode)
+        Assert.Equal("640", ConsoleHost.Setting(dir, "MainWidth"))
+        Assert.Equal("480", ConsoleHost.Setting(dir, "MainHeight"))
+    End Sub
+End Class
