@@ -53,6 +53,20 @@ Public Class CiniFile
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' The key=value lines of section, in file order.
+    ''' </summary>
+    Public Function GetSection(ByVal section As String) As List(Of KeyValuePair(Of String, String))
+        Dim lines() As String = ReadLines()
+        Dim found As New List(Of KeyValuePair(Of String, String))
+
+        For i As Integer = FindSection(lines, section) + 1 To lines.Length - 1
+            If i = 0 OrElse lines(i).Trim.StartsWith("[") Then Exit For
+            If InStr(lines(i), "=") > 1 Then found.Add(New KeyValuePair(Of String, String)(Left(lines(i), InStr(lines(i), "=") - 1).Trim, Mid$(lines(i), InStr(lines(i), "=") + 1).Trim))
+        Next
+        Return found
+    End Function
+
     Private Function ReadLines() As String()
         SyncLock FileLock
             If Not IO.File.Exists(INIFile) Then Return New String() {}

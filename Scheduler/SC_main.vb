@@ -40,6 +40,17 @@ Public Class SC_main
     Public hs As hsapplication
     Friend AppPath As String = ""
     Friend EXEVersion As String = ""
+    Friend Config As New ConfigData
+
+    ''' <summary>
+    ''' The loaded plug-ins by the name of their DLL without ".dll".
+    ''' </summary>
+    Public ReadOnly Plugins As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+    Private callback As PluginCallback
+    ''' <summary>
+    ''' The thread Init ran on: plug-ins are called there, where their WinForms timers tick.
+    ''' </summary>
+    Private UI As Windows.Forms.Control
 
     Public Sub SetPath(ByVal path As String)
         AppPath = path
@@ -54,9 +65,15 @@ Public Class SC_main
     ''' </summary>
     Public Sub Init()
         IsLoading = True
+        UI = New Windows.Forms.Control
+        UI.CreateControl()
         hs = New hsapplication(Me)
+        callback = New PluginCallback(Me)
         hs.WriteLog("Startup", "BravoBex version " & EXEVersion & " starting in " & AppPath)
-        hs.WriteLog("Startup", "Configuration file: " & hs.GetINISetting("Settings", "configfile", ""))
+        LoadConfig()
+        For Each p As KeyValuePair(Of String, String) In hs.IniFile("").GetSection("Plugins")
+            StartPlugin(p.Key, p.Value)
+        Next
 
         IsLoading = False
         hs.WriteLog("Startup", "Start up complete.")
@@ -67,6 +84,70 @@ Public Class SC_main
     ''' Upper-case DNS name of this machine's "localhost", the same name the console resolves, so a
     ''' console on this host sees itself as local.
     ''' </summary>
+    ''' <summary>
+    ''' Reads the devices from config\ and the file the "configfile" setting names; a missing file
+    ''' leaves the store empty.
+    ''' </summary>
+    Private Sub LoadConfig()
+        Dim file As String = hs.GetINISetting("Settings", "configfile", "")
+
+        Try
+            If file <> "" AndAlso IO.File.Exists(AppPath & "\config\" & file) Then Config = ConfigData.Load(AppPath & "\config\" & file)
+            hs.WriteLog("Startup", "Configuration file: " & file & ", " & Config.Devices.Count & " devices")
+        Catch ex As Exception
+            hs.WriteLog("Error", "Loading the configuration " & file & ": " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Creates the plug-in in dll and starts it. how is "X10,port", "IO,port" or "X10+IO,port": it
+    ''' is started as an X10 interface, an I/O plug-in or both, where its Capabilities offer that
+    ''' (1 X10, 4 I/O).
+    ''' </summary>
+    Private Sub StartPlugin(ByVal dll As String, ByVal how As String)
+        Dim pi As Object
+        Dim pname As String = dll
+        Dim caps As Integer
+        Dim port As Integer = CInt(Val(Mid$(how, InStr(how, ",") + 1)))
+        Dim r As String = ""
+
+        Try
+            Dim asm As Reflection.Assembly = Reflection.Assembly.LoadFrom(IO.Path.Combine(AppPath, dll))
+            pi = Activator.CreateInstance(asm.GetTypes.First(Function(t) t.Name = "HSPI"))
+            pname = pi.name
+            caps = pi.Capabilities
+            pi.RegisterCallback(callback)
+            If InStr(how.ToUpper, "X10") > 0 AndAlso (caps And 1) <> 0 Then r = pi.InitX10(port)
+            If r = "" AndAlso InStr(how.ToUpper, "IO") > 0 AndAlso (caps And 4) <> 0 Then r = pi.InitIO(port)
+        Catch ex As Exception
+            hs.WriteLog("Error", "Plug-in " & pname & " failed to start: " & ex.Message)
+            Exit Sub
+        End Try
+
+        Plugins(IO.Path.GetFileNameWithoutExtension(dll)) = pi
+        If r <> "" Then
+            hs.WriteLog("Error", "Plug-in " & pname & " failed to start: " & r)
+        Else
+            hs.WriteLog("Startup", "Plug-in " & pname & " started")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Runs f on the core's UI thread and returns its answer.
+    ''' </summary>
+    Public Function RunOnUI(ByVal f As Func(Of Object)) As Object
+        If UI Is Nothing OrElse Not UI.InvokeRequired Then Return f()
+        Return UI.Invoke(f)
+    End Function
+
+    ''' <summary>
+    ''' Calls member of the loaded plug-in on the core's UI thread, with the arguments given.
+    ''' </summary>
+    Public Function CallPlugin(ByVal plugin As String, ByVal member As String, ByVal ParamArray args() As Object) As Object
+        Dim pi As Object = Plugins(plugin)
+        Return RunOnUI(Function() CallByName(pi, member, CallType.Method, args))
+    End Function
+
     Public Function GetServerHost() As String
         Try
             Return Net.Dns.GetHostEntry("localhost").HostName.ToUpper()
@@ -116,6 +197,17 @@ Public Class SC_main
     Public Sub ShutDown()
         hs.WriteLog("Shutdown", "BravoBex is shutting down")
         StopWebServer()
+        For Each pi As Object In Plugins.Values
+            For Each member As String In New String() {"ShutdownIO", "ShutdownX10"}
+                Try
+                    If pi.GetType.GetMethod(member, Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance) IsNot Nothing Then
+                        RunOnUI(Function() CallByName(pi, member, CallType.Method))
+                    End If
+                Catch ex As Exception
+                    hs.WriteLog("Error", "Shutting down plug-in " & pi.name & ": " & ex.Message)
+                End Try
+            Next
+        Next
         IsShutdown = True
         gShutDownComplete = True
     End Sub

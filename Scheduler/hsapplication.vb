@@ -34,7 +34,37 @@ Public Class hsapplication
         Return value
     End Function
 
-    Private Function IniFile(ByVal FileName As String) As CiniFile
+    ''' <summary>
+    ''' The device at address ("A1"), or Nothing.
+    ''' </summary>
+    Private Function Device(ByVal address As String) As DeviceClass
+        Return core.Config.Devices.FirstOrDefault(Function(d) String.Compare(d.hc & d.dc, address.Trim, True) = 0)
+    End Function
+
+    Public Sub SetDeviceStatus(ByVal address As String, ByVal status As Integer)
+        Dim dv As DeviceClass = Device(address)
+
+        If dv Is Nothing Then Exit Sub
+        dv.status = status
+        dv.last_change = Now
+    End Sub
+
+    Public Function DeviceValue(ByVal address As String) As Integer
+        Dim dv As DeviceClass = Device(address)
+
+        If dv Is Nothing Then Return 0
+        Return dv.value
+    End Function
+
+    Public Sub SetDeviceValue(ByVal address As String, ByVal value As Integer)
+        Dim dv As DeviceClass = Device(address)
+
+        If dv Is Nothing Then Exit Sub
+        dv.value = value
+        dv.last_change = Now
+    End Sub
+
+    Friend Function IniFile(ByVal FileName As String) As CiniFile
         Dim ini As New CiniFile
 
         If FileName = "" Then FileName = "settings.ini"

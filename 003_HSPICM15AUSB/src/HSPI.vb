@@ -178,7 +178,7 @@ Public Class HSPI
     ''' part2 is the device address; Remove(1) keeps its first character as the house code, so "B7"
     ''' raises events for "B".
     ''' </summary>
-    Private Sub dvchanged(ByVal info, ByVal part2, ByVal part3, ByVal part4, ByVal part5, ByVal part6, ByVal part7)
+    Private Sub dvchanged(ByVal info, ByVal part2, ByVal part3, ByVal part4, ByVal part5, ByVal part6, ByVal part7) Handles ActiveHomeObj.RecvAction
         Try
 
             Select Case part3.ToString.Trim.ToLower

@@ -1,0 +1,35 @@
+''' <summary>
+''' The object the core hands to each plug-in's RegisterCallback; plug-ins call back through it.
+''' </summary>
+Public Class PluginCallback
+    Inherits MarshalByRefObject
+
+    Private core As SC_main
+
+    Friend Sub New(ByVal sc As SC_main)
+        core = sc
+    End Sub
+
+    Public Function GetHSIface() As hsapplication
+        Return core.hs
+    End Function
+
+    ''' <summary>
+    ''' An X10 command seen on the power line. devices lists the addresses ("A1+A3"); command is the
+    ''' X10 function (2 on, 3 off, 4 dim, 5 bright, 0 all units off, 1 all lights on).
+    ''' </summary>
+    Public Sub X10Event(ByVal devices As String, ByVal housecode As String, ByVal command As Integer, ByVal extra As Object, ByVal data2 As Object)
+        Dim status As Integer = -1
+
+        Select Case command
+            Case 2, 3
+                status = command
+            Case 4, 5
+                status = 4
+        End Select
+        For Each address As String In Split(devices, "+")
+            If status >= 0 AndAlso address.Trim <> "" Then core.hs.SetDeviceStatus(address.Trim, status)
+        Next
+        core.hs.WriteLog("X10", "Received " & devices & " (house " & housecode & ") command " & command & " " & CStr(extra) & " " & CStr(data2))
+    End Sub
+End Class

@@ -1,0 +1,81 @@
+Imports System.Threading
+Imports System.Windows.Forms
+Imports Scheduler
+
+''' <summary>
+''' Starts the core the way the program does, on a UI thread that pumps messages, in this test's
+''' folder with a settings.ini and configuration file the test writes. Collects the core's log and
+''' what is written to the console (the device stand-ins write there).
+''' </summary>
+Public Class CoreHost
+    Implements IDisposable
+
+    Public Core As New SC_main
+    Public ReadOnly Log As New List(Of String)
+    Private ReadOnly Out As New IO.StringWriter
+    Private ReadOnly OldOut As IO.TextWriter = Console.Out
+    Private ui As Thread
+
+    Public Shared ReadOnly Dir As String = AppDomain.CurrentDomain.BaseDirectory
+
+    ''' <summary>
+    ''' plugins are [Plugins] lines such as "HSPI_CM15AUSB.dll=X10,1"; devices are addresses.
+    ''' </summary>
+    Public Sub New(ByVal plugins() As String, ByVal ParamArray devices() As String)
+        Dim config As New ConfigData
+        For i As Integer = 0 To devices.Length - 1
+            config.Devices.Add(New DeviceClass With {.ref = i + 1, .hc = devices(i).Substring(0, 1), .dc = devices(i).Substring(1)})
+        Next
+        IO.Directory.CreateDirectory(Dir & "/config")
+        config.Save(Dir & "/config/Test.xml")
+        IO.File.WriteAllLines(Dir & "/config/settings.ini", New String() {"[Settings]", "configfile=Test.xml", "[Plugins]"}.Concat(plugins).ToArray)
+
+        Console.SetOut(Out)
+        Dim ready As New ManualResetEvent(False)
+        ui = New Thread(Sub()
+                            AddHandler Core.LogEntry, Sub(e)
+                                                          SyncLock Log
+                                                              Log.Add(e)
+                                                          End SyncLock
+                                                      End Sub
+                            Core.SetPath(Dir)
+                            Core.Init()
+                            ready.Set()
+                            Application.Run()
+                        End Sub)
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.IsBackground = True
+        ui.Start()
+        ready.WaitOne()
+    End Sub
+
+    Public ReadOnly Property Written() As String
+        Get
+            Return Out.ToString
+        End Get
+    End Property
+
+    Public Function Logged(ByVal text As String) As Boolean
+        SyncLock Log
+            Return Log.Any(Function(l) l.Contains(text))
+        End SyncLock
+    End Function
+
+    Public Function [Call](ByVal plugin As String, ByVal member As String, ByVal ParamArray args() As Object) As Object
+        Return Core.CallPlugin(plugin, member, args)
+    End Function
+
+    Public Function Device(ByVal address As String) As DeviceClass
+        Return Core.hs.GetType.GetMethod("Device", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Core.hs, New Object() {address})
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Core.RunOnUI(Function()
+                         Core.ShutDown()
+                         Application.ExitThread()
+                         Return Nothing
+                     End Function)
+        ui.Join(500)
+        Console.SetOut(OldOut)
+    End Sub
+End Class
