@@ -16,10 +16,20 @@
 End Class
 
 ''' <summary>
+''' An event of the core's event store.
+''' </summary>
+<Serializable()> Public Class EventClass
+    Public ref As Integer
+    Public name As String = ""
+    Public group As String = ""
+End Class
+
+''' <summary>
 ''' What the configuration file holds: the devices and events, saved as XML.
 ''' </summary>
 Public Class ConfigData
     Public Devices As New List(Of DeviceClass)
+    Public Events As New List(Of EventClass)
 
     Public Shared Function Load(ByVal FileName As String) As ConfigData
         Using f As IO.Stream = IO.File.OpenRead(FileName)

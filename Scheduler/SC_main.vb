@@ -47,6 +47,7 @@ Public Class SC_main
     ''' </summary>
     Public ReadOnly Plugins As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
     Private callback As PluginCallback
+    Private web As WebServer
     ''' <summary>
     ''' The thread Init ran on: plug-ins are called there, where their WinForms timers tick.
     ''' </summary>
@@ -71,6 +72,12 @@ Public Class SC_main
         callback = New PluginCallback(Me)
         hs.WriteLog("Startup", "BravoBex version " & EXEVersion & " starting in " & AppPath)
         LoadConfig()
+        web = New WebServer(Me)
+        Try
+            web.Start()
+        Catch ex As Exception
+            hs.WriteLog("Error", "The web server could not start: " & ex.Message)
+        End Try
         For Each p As KeyValuePair(Of String, String) In hs.IniFile("").GetSection("Plugins")
             StartPlugin(p.Key, p.Value)
         Next
@@ -192,6 +199,7 @@ Public Class SC_main
     End Property
 
     Public Sub StopWebServer()
+        If web IsNot Nothing Then web.Stop()
     End Sub
 
     Public Sub ShutDown()

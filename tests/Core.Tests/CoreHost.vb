@@ -16,19 +16,28 @@ Public Class CoreHost
     Private ReadOnly OldOut As IO.TextWriter = Console.Out
     Private ui As Thread
 
-    Public Shared ReadOnly Dir As String = AppDomain.CurrentDomain.BaseDirectory
+    Public Shared ReadOnly Dir As String = IO.Path.GetDirectoryName(GetType(CoreHost).Assembly.Location)
+    Public Const Port As Integer = 8790
 
     ''' <summary>
-    ''' plugins are [Plugins] lines such as "HSPI_CM15AUSB.dll=X10,1"; devices are addresses.
+    ''' plugins are [Plugins] lines such as "HSPI_CM15AUSB.dll=X10,1"; devices are addresses. The
+    ''' program's html folder is copied from the build's app\html; the web user has rights.
     ''' </summary>
     Public Sub New(ByVal plugins() As String, ByVal ParamArray devices() As String)
+        Me.New(plugins, New String() {"gWebUserRights=2"}, devices)
+    End Sub
+
+    Public Sub New(ByVal plugins() As String, ByVal settings() As String, ByVal devices() As String)
         Dim config As New ConfigData
+        config.Events.Add(New EventClass With {.ref = 1, .name = "Porch light"})
+        config.Events.Add(New EventClass With {.ref = 2, .name = "Sprinklers"})
         For i As Integer = 0 To devices.Length - 1
             config.Devices.Add(New DeviceClass With {.ref = i + 1, .hc = devices(i).Substring(0, 1), .dc = devices(i).Substring(1)})
         Next
         IO.Directory.CreateDirectory(Dir & "/config")
         config.Save(Dir & "/config/Test.xml")
-        IO.File.WriteAllLines(Dir & "/config/settings.ini", New String() {"[Settings]", "configfile=Test.xml", "[Plugins]"}.Concat(plugins).ToArray)
+        IO.File.WriteAllLines(Dir & "/config/settings.ini", New String() {"[Settings]", "configfile=Test.xml", "gWebSvrPort=" & Port}.Concat(settings).Concat({"[Plugins]"}).Concat(plugins).ToArray)
+        CopyFolder(IO.Path.Combine(Dir, "../../../../app/html"), IO.Path.Combine(Dir, "html"))
 
         Console.SetOut(Out)
         Dim ready As New ManualResetEvent(False)
@@ -47,6 +56,17 @@ Public Class CoreHost
         ui.IsBackground = True
         ui.Start()
         ready.WaitOne()
+    End Sub
+
+    Private Shared Sub CopyFolder(ByVal source As String, ByVal dest As String)
+        IO.Directory.CreateDirectory(dest)
+        For Each f As String In IO.Directory.GetFiles(source)
+            Dim target As String = IO.Path.Combine(dest, IO.Path.GetFileName(f))
+            If IO.File.GetLastWriteTime(f) > IO.File.GetLastWriteTime(target) Then IO.File.Copy(f, target, True)
+        Next
+        For Each d As String In IO.Directory.GetDirectories(source)
+            CopyFolder(d, IO.Path.Combine(dest, IO.Path.GetFileName(d)))
+        Next
     End Sub
 
     Public ReadOnly Property Written() As String
