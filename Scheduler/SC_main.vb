@@ -99,7 +99,7 @@ Public Class SC_main
         Dim file As String = hs.GetINISetting("Settings", "configfile", "")
 
         Try
-            If file <> "" AndAlso IO.File.Exists(AppPath & "\config\" & file) Then Config = ConfigData.Load(AppPath & "\config\" & file)
+            If file <> "" AndAlso IO.File.Exists(IO.Path.Combine(AppPath & "\config", file)) Then Config = ConfigData.Load(IO.Path.Combine(AppPath & "\config", file))
             hs.WriteLog("Startup", "Configuration file: " & file & ", " & Config.Devices.Count & " devices")
         Catch ex As Exception
             hs.WriteLog("Error", "Loading the configuration " & file & ": " & ex.Message)
@@ -220,25 +220,84 @@ Public Class SC_main
         gShutDownComplete = True
     End Sub
 
+    ''' <summary>
+    ''' Raises HSAddMenuEx again for each plug-in menu; no plug-in of this program adds one.
+    ''' </summary>
     Public Sub GetMenus()
     End Sub
 
+    ''' <summary>
+    ''' A click on a plug-in's menu item in the console.
+    ''' </summary>
     Public Sub SC_SelectMenu(ByVal pi_name As String, ByVal mName As String)
+        hs.WriteLog("Plug-in Menu", pi_name & ": " & mName)
     End Sub
 
+    ''' <summary>
+    ''' Writes the configuration (devices and events) to FileName as XML, and makes it the
+    ''' configuration file. A .mdb name is saved as .xml beside it.
+    ''' </summary>
     Public Function SaveAsConfigDB(ByVal FileName As String) As String
-        Return ""
+        If IO.Path.GetExtension(FileName).ToLower = ".mdb" Then FileName = IO.Path.ChangeExtension(FileName, ".xml")
+        Try
+            Config.Save(FileName)
+        Catch ex As Exception
+            Return "Error saving the configuration to " & FileName & ": " & ex.Message
+        End Try
+        SetConfigFile(FileName)
+        Return "Configuration saved to " & FileName
     End Function
 
+    ''' <summary>
+    ''' Loads an XML configuration file and makes it the configuration file.
+    ''' </summary>
     Public Function OpenConfig(ByVal FileName As String) As String
-        Return ""
+        Try
+            Config = ConfigData.Load(FileName)
+        Catch ex As Exception
+            Return FileName & " is not a BravoBex XML configuration: " & ex.Message
+        End Try
+        SetConfigFile(FileName)
+        hs.WriteLog("Startup", "Configuration file: " & FileName & ", " & Config.Devices.Count & " devices")
+        Return "Configuration Loaded Successfully."
     End Function
 
+    Private Sub SetConfigFile(ByVal FileName As String)
+        If String.Compare(IO.Path.GetDirectoryName(FileName), IO.Path.Combine(AppPath, "config"), True) = 0 Then FileName = IO.Path.GetFileName(FileName)
+        hs.SaveINISetting("Settings", "configfile", FileName)
+        RaiseEvent ConfigFileChanged()
+    End Sub
+
+    ''' <summary>
+    ''' Adds the devices and events of an XML configuration file to the current configuration, with
+    ''' new references.
+    ''' </summary>
     Public Function ImportDB(ByVal FileName As String) As Boolean
-        Return False
+        Dim other As ConfigData
+
+        Try
+            other = ConfigData.Load(FileName)
+        Catch ex As Exception
+            hs.WriteLog("Error", "Import of " & FileName & " failed: " & ex.Message)
+            Return False
+        End Try
+        For Each dv As DeviceClass In other.Devices
+            dv.ref = Config.Devices.Select(Function(d) d.ref).DefaultIfEmpty(0).Max + 1
+            Config.Devices.Add(dv)
+        Next
+        For Each ev As EventClass In other.Events
+            ev.ref = Config.Events.Select(Function(e) e.ref).DefaultIfEmpty(0).Max + 1
+            Config.Events.Add(ev)
+        Next
+        hs.WriteLog("Startup", "Imported " & other.Devices.Count & " devices and " & other.Events.Count & " events from " & FileName)
+        Return True
     End Function
 
+    ''' <summary>
+    ''' A console reached this core through remoting (service mode).
+    ''' </summary>
     Public Sub Connect()
+        hs.WriteLog("Startup", "A console connected")
     End Sub
 
     Friend Sub Log(ByVal entry As String)

@@ -38,6 +38,10 @@ Public Class hsapplication
         Return value
     End Function
 
+    Public Sub SaveINISetting(ByVal section As String, ByVal key As String, ByVal value As String, Optional ByVal FileName As String = "")
+        IniFile(FileName).WriteFile(section, key, value)
+    End Sub
+
     ''' <summary>
     ''' The device at address ("A1"), or Nothing.
     ''' </summary>

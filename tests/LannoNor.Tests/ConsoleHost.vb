@@ -36,7 +36,7 @@ Public Class ConsoleHost
         ui.SetApartmentState(ApartmentState.STA)
         ui.IsBackground = True
         ui.Start()
-        WaitFor(Function() Form IsNot Nothing AndAlso Form.IsHandleCreated AndAlso Run(Function() Form.MenuFile.Enabled))
+        WaitFor(Function() Form IsNot Nothing AndAlso Form.IsHandleCreated AndAlso Run(Function() Core IsNot Nothing AndAlso Not Core.IsLoading AndAlso Form.MenuFile.Enabled))
     End Sub
 
     ''' <summary>
@@ -74,6 +74,7 @@ Public Class ConsoleHost
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             Run(Sub()
+                    Core.ShutDown()
                     Form.NotifyIcon1.Visible = False
                     Form.Dispose()
                     Application.ExitThread()
