@@ -1,4 +1,4 @@
-Imports System.Threading
+Imports Thread = System.Threading.Thread
 
 
 ''' <summary>
@@ -316,7 +316,9 @@ Public Class HSPI
             End If
 
             ' One byte is polled on every pass, after a queued command or a 100 ms sleep. This
-            ' lets interface requests be seen while commands are waiting.
+            ' lets interface requests be seen while commands are waiting. The lock keeps the poll
+            ' from taking the reply to a send that SendIt makes on another thread.
+            SyncLock Me
             count = ReadOne(buf)
 
             If count > 0 Then
@@ -328,6 +330,7 @@ Public Class HSPI
                     uploadcheck(si)
                 End If
             End If
+            End SyncLock
 
 
         Loop
@@ -409,8 +412,8 @@ Public Class HSPI
         Dim tries As Short
         Dim status As Boolean
 
-        Mode486 = hs.GetINISetting("", "Settings", "mode486", 0)
-        gCommDebug = Val(hs.GetINISetting("", "Settings", "gCommDebug", 0))
+        Mode486 = hs.GetINISetting("Settings", "mode486", 0)
+        gCommDebug = Val(hs.GetINISetting("Settings", "gCommDebug", 0))
         status_Renamed = 0
         gInitializing = 1
 
@@ -1226,6 +1229,7 @@ SendDone:
         Dim hi As Boolean
 
         'clear incomming buffer, so as to not poll to busy
+        Threading.Monitor.Enter(Me)
         ClearInput()
         gbusy = 1
 
@@ -1371,6 +1375,7 @@ PreviousBig:
 
 TransmitFail:
         gbusy = 0
+        Threading.Monitor.Exit(Me)
 
     End Function
 

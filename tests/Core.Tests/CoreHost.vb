@@ -69,6 +69,17 @@ Public Class CoreHost
         Next
     End Sub
 
+    ''' <summary>
+    ''' Polls until the condition holds; fails after twenty seconds.
+    ''' </summary>
+    Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
+        Dim limit As Date = Now.AddSeconds(20)
+        Do Until condition()
+            If Now > limit Then Throw New TimeoutException("condition not met")
+            Thread.Sleep(50)
+        Loop
+    End Sub
+
     Public ReadOnly Property Written() As String
         Get
             Return Out.ToString

@@ -67,8 +67,7 @@ Public Class ConsoleTests
             Assert.Equal("newest", Rows(h).First.SubItems(2).Text)
 
             h.Form.gSC_main_LogEntry("no separators here")
-            ConsoleHost.WaitFor(Function() IO.File.Exists(logFile))
-            Assert.Contains("LogEntry Append error", IO.File.ReadAllText(logFile))
+            ConsoleHost.WaitFor(Function() IO.File.Exists(logFile) AndAlso IO.File.ReadAllText(logFile).Contains("LogEntry Append error"))
             Assert.DoesNotContain(Rows(h), Function(r) r.SubItems(0).Text = "no separators here")
         End Using
     End Sub
