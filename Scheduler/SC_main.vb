@@ -25,6 +25,11 @@ Public Class SC_main
     Public gHSHandle As IntPtr
     Public gLicenseID As String = ""
     Public gPassword As String = ""
+    ''' <summary>
+    ''' The edition the licence gives; this program holds no licence, so it stays Standard.
+    ''' </summary>
+    Public gEdition As String = "Standard"
+    Public gPRO100 As Boolean
     Public gShutDownComplete As Boolean
     Public IsShutdown As Boolean
     ''' <summary>

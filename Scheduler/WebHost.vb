@@ -73,6 +73,24 @@ Friend Class AspWorkerRequest
         req = r
     End Sub
 
+    ' Mono's SimpleWorkerRequest takes what follows the first "/" of the page as path info; the
+    ' page is a path under the application's root.
+    Public Overrides Function GetUriPath() As String
+        Return "/" & req.Page
+    End Function
+
+    Public Overrides Function GetFilePath() As String
+        Return "/" & req.Page
+    End Function
+
+    Public Overrides Function GetPathInfo() As String
+        Return ""
+    End Function
+
+    Public Overrides Function GetFilePathTranslated() As String
+        Return IO.Path.Combine(HttpRuntime.AppDomainAppPath, req.Page.Replace("/"c, IO.Path.DirectorySeparatorChar))
+    End Function
+
     Public Overrides Function GetHttpVerbName() As String
         Return req.Verb
     End Function

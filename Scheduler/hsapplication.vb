@@ -130,6 +130,104 @@ Public Class hsapplication
         Return vbCrLf & "</body></html>"
     End Function
 
+    ''' <summary>
+    ''' The edition of the licence the core holds ("Standard" without one).
+    ''' </summary>
+    Public Function Edition() As String
+        Return core.gEdition
+    End Function
+
+    Public Function PRO100() As Boolean
+        Return core.gPRO100
+    End Function
+
+    ''' <summary>
+    ''' Seconds GetURL waits for an answer.
+    ''' </summary>
+    Public Function GetRemoteTimeout() As Short
+        Return RemoteTimeout
+    End Function
+
+    Public Sub SetRemoteTimeout(ByVal seconds As Short)
+        RemoteTimeout = seconds
+    End Sub
+
+    Private RemoteTimeout As Short = 10
+
+    ''' <summary>
+    ''' The body of url &amp; page, fetched from the URL's own host and port; "error: ..." when
+    ''' it cannot be had.
+    ''' </summary>
+    Public Function GetURL(ByVal url As String, ByVal page As String, ByVal strip_headers As Boolean, ByVal port As Integer, ByVal binary As Boolean) As String
+        Try
+            Dim r As Net.HttpWebRequest = CType(Net.WebRequest.Create(url & page), Net.HttpWebRequest)
+            r.Timeout = RemoteTimeout * 1000
+            Using answer As Net.WebResponse = r.GetResponse, reader As New IO.StreamReader(answer.GetResponseStream)
+                Return reader.ReadToEnd
+            End Using
+        Catch ex As Exception
+            Return "error: " & ex.Message
+        End Try
+    End Function
+
+    Private ReadOnly Property Updates2() As String
+        Get
+            Return IO.Path.Combine(core.AppPath, "updates2")
+        End Get
+    End Property
+
+    Public Sub UpdaterPrepForUpdates()
+        IO.Directory.CreateDirectory(IO.Path.Combine(Updates2, "zips"))
+    End Sub
+
+    Private Downloader As Threading.Thread
+    Private StopDownloads As Boolean
+
+    ''' <summary>
+    ''' Downloads, on a thread of its own, the package of each line of updates2\DownloadPending.txt
+    ''' into updates2\zips, and moves the line to updates2\pending.txt.
+    ''' </summary>
+    Public Sub UpdaterStartDownloads()
+        SyncLock Me
+            If Downloader IsNot Nothing AndAlso Downloader.IsAlive Then Exit Sub
+            StopDownloads = False
+            Downloader = New Threading.Thread(AddressOf DownloadPending)
+            Downloader.IsBackground = True
+            Downloader.Start()
+        End SyncLock
+    End Sub
+
+    Public Sub UpdaterStopDownloading()
+        StopDownloads = True
+    End Sub
+
+    Private Sub DownloadPending()
+        Dim queue As String = IO.Path.Combine(Updates2, "DownloadPending.txt")
+        Dim server As String = GetINISetting("Settings", "gUpdaterURL", "http://127.0.0.1:8750/")
+
+        If Not server.EndsWith("/") Then server &= "/"
+        UpdaterPrepForUpdates()
+        Do While Not StopDownloads AndAlso IO.File.Exists(queue)
+            Dim line As String = IO.File.ReadAllLines(queue).FirstOrDefault(Function(l) l.Trim <> "")
+            If line Is Nothing Then Exit Do
+            Dim parts() As String = Split(line, ",")
+            Dim file As String = IO.Path.GetFileName(parts(1).Trim)
+            Try
+                Using w As New Net.WebClient
+                    w.DownloadFile(If(parts(2).Trim.StartsWith("http"), parts(2).Trim, server & file), IO.Path.Combine(Updates2, "zips", file))
+                End Using
+                IO.File.AppendAllText(IO.Path.Combine(Updates2, "pending.txt"), line & vbCrLf)
+                WriteLog("Updater", "Downloaded " & parts(0))
+            Catch ex As Exception
+                WriteLog("Updater", "Error downloading " & parts(0) & ": " & ex.Message)
+                Exit Do
+            End Try
+            Dim rest As List(Of String) = IO.File.ReadAllLines(queue).ToList
+            rest.Remove(line)
+            IO.File.WriteAllLines(queue, rest.ToArray)
+        Loop
+    End Sub
+
     Friend Function IniFile(ByVal FileName As String) As CiniFile
         Dim ini As New CiniFile
 
