@@ -20,6 +20,7 @@ Public Class UpdaterTests
         Public Sub New(Optional ByVal serve As Boolean = True, Optional ByVal rights As String = "2")
             If IO.Directory.Exists(IO.Path.Combine(CoreHost.Dir, "updates2")) Then IO.Directory.Delete(IO.Path.Combine(CoreHost.Dir, "updates2"), True)
             IO.File.Delete(IO.Path.Combine(CoreHost.Dir, "updater.txt"))
+            IO.Directory.CreateDirectory(IO.Path.Combine(CoreHost.Dir, "config"))
             IO.File.WriteAllLines(IO.Path.Combine(CoreHost.Dir, "config/updater.ini"), {"[Installed]", "Night Script=1.0.0.0"})
             If serve Then
                 server = New Process
