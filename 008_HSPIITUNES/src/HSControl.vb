@@ -1,3 +1,4 @@
+#If False Then ' track_desc and LastMusic are built from MediaCommon
 <Serializable> _
 Public Class track_desc
     Public name As String
@@ -15,6 +16,7 @@ Public Class LastMusic
     Public iMode As Integer
     Public WasPlaying As Boolean
 End Class
+#End If
 Public Class playlist_item
 
     ''' <summary>
