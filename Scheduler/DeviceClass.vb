@@ -13,15 +13,64 @@
     Public status As Integer = 17
     Public value As Integer
     Public last_change As Date
+    ''' <summary>
+    ''' The plug-in (interface) that owns the device, and what it keeps about it.
+    ''' </summary>
+    Public [interface] As String = ""
+    Public dev_type_string As String = ""
+    Public misc As Integer
+    Public iotype As Integer
+    ''' <summary>
+    ''' The text shown for the device, its control buttons, and its value list ("label" Chr(2)
+    ''' value, joined by Chr(1)).
+    ''' </summary>
+    Public dev_string As String = ""
+    Public buttons As New List(Of String)
+    Public values As String = ""
+End Class
+
+''' <summary>
+''' Walks the device store: GetNext until Finished.
+''' </summary>
+Public Class DeviceEnumerator
+    Private ReadOnly list As List(Of DeviceClass)
+    Private i As Integer
+
+    Friend Sub New(ByVal devices As List(Of DeviceClass))
+        list = devices.ToList
+    End Sub
+
+    Public ReadOnly Property Finished() As Boolean
+        Get
+            Return i >= list.Count
+        End Get
+    End Property
+
+    Public Function GetNext() As DeviceClass
+        i += 1
+        Return list(i - 1)
+    End Function
 End Class
 
 ''' <summary>
 ''' An event of the core's event store.
 ''' </summary>
 <Serializable()> Public Class EventClass
-    Public ref As Integer
+    Public evref As Integer
     Public name As String = ""
     Public group As String = ""
+    ''' <summary>
+    ''' What fires the event: a plug-in trigger string, or the voice command vcmd.
+    ''' </summary>
+    Public trigger As String = ""
+    Public vcmd As String = ""
+    Public misc As Integer
+    Public misc2 As Integer
+    Public ev_abs_time As Integer
+    ''' <summary>
+    ''' Actions as "type,device,command".
+    ''' </summary>
+    Public actions As New List(Of String)
 End Class
 
 ''' <summary>

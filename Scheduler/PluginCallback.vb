@@ -15,6 +15,40 @@ Public Class PluginCallback
     End Function
 
     ''' <summary>
+    ''' The character code of a house code that no device uses yet, from "Q" on, or -1.
+    ''' </summary>
+    Public Function GetNextFreeIOCode() As Integer
+        For code As Integer = Asc("Q") To Asc("z")
+            Dim hc As String = Chr(code)
+            If Char.IsLetter(hc) AndAlso Not core.Config.Devices.Any(Function(d) d.hc = hc) Then Return code
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>
+    ''' Runs the events whose trigger is trig; False when no event has it.
+    ''' </summary>
+    Public Function CheckTrigger(ByVal trig As String) As Boolean
+        Dim fired As Boolean
+
+        For Each ev As EventClass In core.Config.Events.Where(Function(e) e.trigger <> "" AndAlso e.trigger = trig).ToList
+            core.hs.WriteLog("Event", "Event Trigger " & ev.name & " (" & trig & ")")
+            fired = True
+        Next
+        Return fired
+    End Function
+
+    ''' <summary>
+    ''' A plug-in's generic change event: its name and data are logged.
+    ''' </summary>
+    Public Sub RaiseGenericEventCB(ByVal name As String, ByVal data As Object, ByVal source As Object)
+        Dim text As String = ""
+
+        If data IsNot Nothing Then text = String.Join(", ", CType(data, Object()).Select(Function(d) CStr(d)))
+        core.hs.WriteLog("Generic Event", name & ": " & text)
+    End Sub
+
+    ''' <summary>
     ''' An X10 command seen on the power line. devices lists the addresses ("A1+A3"); command is the
     ''' X10 function (2 on, 3 off, 4 dim, 5 bright, 0 all units off, 1 all lights on).
     ''' </summary>

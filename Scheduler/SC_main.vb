@@ -267,6 +267,22 @@ Public Class SC_main
         Return "Configuration Loaded Successfully."
     End Function
 
+    ''' <summary>
+    ''' Writes the devices and events to the configuration file.
+    ''' </summary>
+    Friend Sub SaveConfig()
+        Dim file As String = hs.GetINISetting("Settings", "configfile", "")
+
+        If file = "" Then Exit Sub
+        Try
+            SyncLock Config
+                Config.Save(IO.Path.Combine(AppPath & "\config", file))
+            End SyncLock
+        Catch ex As Exception
+            hs.WriteLog("Error", "Saving the configuration " & file & ": " & ex.Message)
+        End Try
+    End Sub
+
     Private Sub SetConfigFile(ByVal FileName As String)
         If String.Compare(IO.Path.GetDirectoryName(FileName), IO.Path.Combine(AppPath, "config"), True) = 0 Then FileName = IO.Path.GetFileName(FileName)
         hs.SaveINISetting("Settings", "configfile", FileName)
@@ -291,7 +307,7 @@ Public Class SC_main
             Config.Devices.Add(dv)
         Next
         For Each ev As EventClass In other.Events
-            ev.ref = Config.Events.Select(Function(e) e.ref).DefaultIfEmpty(0).Max + 1
+            ev.evref = Config.Events.Select(Function(e) e.evref).DefaultIfEmpty(0).Max + 1
             Config.Events.Add(ev)
         Next
         hs.WriteLog("Startup", "Imported " & other.Devices.Count & " devices and " & other.Events.Count & " events from " & FileName)

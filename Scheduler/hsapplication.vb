@@ -73,10 +73,161 @@ Public Class hsapplication
     End Sub
 
     ''' <summary>
+    ''' A new device of the store, named name; the caller fills in its address and the rest.
+    ''' </summary>
+    Public Function NewDeviceEx(ByVal name As String) As DeviceClass
+        Dim dv As New DeviceClass With {.name = name}
+
+        SyncLock core.Config
+            dv.ref = core.Config.Devices.Select(Function(d) d.ref).DefaultIfEmpty(0).Max + 1
+            core.Config.Devices.Add(dv)
+        End SyncLock
+        Return dv
+    End Function
+
+    Public Function DeviceCount() As Integer
+        Return core.Config.Devices.Count
+    End Function
+
+    Public Function GetDeviceEnumerator() As DeviceEnumerator
+        Return New DeviceEnumerator(core.Config.Devices)
+    End Function
+
+    ''' <summary>
+    ''' The reference of the device at address, or -1.
+    ''' </summary>
+    Public Function GetDeviceRef(ByVal address As String) As Integer
+        Dim dv As DeviceClass = Device(address)
+
+        If dv Is Nothing Then Return -1
+        Return dv.ref
+    End Function
+
+    Public Function GetDeviceByRef(ByVal ref As Integer) As DeviceClass
+        Return core.Config.Devices.FirstOrDefault(Function(d) d.ref = ref)
+    End Function
+
+    ''' <summary>
+    ''' The device named "location name" (or just name), or Nothing.
+    ''' </summary>
+    Public Function GetDeviceEx(ByVal name As String) As DeviceClass
+        Return core.Config.Devices.FirstOrDefault(Function(d) String.Compare(d.location & " " & d.name, name, True) = 0 OrElse String.Compare(d.name, name, True) = 0)
+    End Function
+
+    ''' <summary>
+    ''' Removes every device that the plug-in iface owns.
+    ''' </summary>
+    Public Sub DeleteIODevices(ByVal iface As String)
+        SyncLock core.Config
+            core.Config.Devices.RemoveAll(Function(d) d.[interface] = iface)
+        End SyncLock
+    End Sub
+
+    Public Sub SetDeviceString(ByVal address As String, ByVal text As String, Optional ByVal update_last_change As Boolean = False)
+        Dim dv As DeviceClass = Device(address)
+
+        If dv Is Nothing Then Exit Sub
+        dv.dev_string = text
+        If update_last_change Then dv.last_change = Now
+    End Sub
+
+    Public Sub SetDeviceLastChange(ByVal address As String, ByVal changed As Date)
+        Dim dv As DeviceClass = Device(address)
+
+        If dv IsNot Nothing Then dv.last_change = changed
+    End Sub
+
+    ''' <summary>
+    ''' Adds a control button labelled label to the device; pressing it calls the owning plug-in's
+    ''' ButtonPress.
+    ''' </summary>
+    Public Sub DeviceButtonAdd(ByVal address As String, ByVal iface As String, ByVal label As String)
+        Dim dv As DeviceClass = Device(address)
+
+        If dv IsNot Nothing AndAlso Not dv.buttons.Contains(label) Then dv.buttons.Add(label)
+    End Sub
+
+    Public Sub DeviceValuesAdd(ByVal address As String, ByVal list As String, ByVal replace As Boolean)
+        Dim dv As DeviceClass = Device(address)
+
+        If dv Is Nothing Then Exit Sub
+        dv.values = If(replace OrElse dv.values = "", list, dv.values & Chr(1) & list)
+    End Sub
+
+    ''' <summary>
+    ''' The event named name, or Nothing.
+    ''' </summary>
+    Public Function GetEventEx(ByVal name As String) As EventClass
+        Return core.Config.Events.FirstOrDefault(Function(e) String.Compare(e.name, name, True) = 0)
+    End Function
+
+    Public Function NewEventEx(ByVal name As String) As EventClass
+        Dim ev As New EventClass With {.name = name}
+
+        SyncLock core.Config
+            ev.evref = core.Config.Events.Select(Function(e) e.evref).DefaultIfEmpty(0).Max + 1
+            core.Config.Events.Add(ev)
+        End SyncLock
+        Return ev
+    End Function
+
+    Public Sub DeleteEvent(ByVal name As String)
+        SyncLock core.Config
+            core.Config.Events.RemoveAll(Function(e) String.Compare(e.name, name, True) = 0)
+        End SyncLock
+    End Sub
+
+    Public Sub ClearActions(ByVal evref As Integer)
+        Dim ev As EventClass = GetEventByRef(evref)
+
+        If ev IsNot Nothing Then ev.actions.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' Adds an action to the event: type 1 sets device dev with command cmd. "" or the error.
+    ''' </summary>
+    Public Function AddAction(ByVal evref As Integer, ByVal type As Integer, ByVal dev As String, ByVal cmd As Integer) As String
+        Dim ev As EventClass = GetEventByRef(evref)
+
+        If ev Is Nothing Then Return "No event with reference " & evref
+        ev.actions.Add(type & "," & dev & "," & cmd)
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' Writes the devices and events to the configuration file.
+    ''' </summary>
+    Public Sub SaveEventsDevices()
+        core.SaveConfig()
+    End Sub
+
+    ''' <summary>
+    ''' obj.HSEvent is called for the core's events of type evtype (8: the core speaks or listens).
+    ''' </summary>
+    Public Sub RegisterEventCB(ByVal evtype As Integer, ByVal obj As Object)
+        SyncLock EventCallbacks
+            EventCallbacks.Add(New KeyValuePair(Of Integer, Object)(evtype, obj))
+        End SyncLock
+    End Sub
+
+    Friend EventCallbacks As New List(Of KeyValuePair(Of Integer, Object))
+
+    ''' <summary>
+    ''' A help page of a plug-in, listed with the program's help.
+    ''' </summary>
+    Public Sub RegisterHelpLink(ByVal url As String, ByVal text As String, ByVal plugin As String, Optional ByVal kind As Integer = 0)
+        SyncLock HelpLinks
+            HelpLinks.Add(plugin & "|" & text & "|" & url)
+        End SyncLock
+    End Sub
+
+    Friend HelpLinks As New List(Of String)
+
+    ''' <summary>
     ''' The event with this reference, or Nothing.
     ''' </summary>
     Public Function GetEventByRef(ByVal ref As Integer) As EventClass
-        Return core.Config.Events.FirstOrDefault(Function(e) e.ref = ref)
+        Return core.Config.Events.FirstOrDefault(Function(e) e.evref = ref)
     End Function
 
     ''' <summary>

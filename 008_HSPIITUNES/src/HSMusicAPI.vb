@@ -11,6 +11,7 @@ Imports System.Windows.Forms
 <Serializable()> _
 Public Class HSMusicAPI
     Inherits MarshalByRefObject
+    Implements MusicAPI
 
 #Region "COM Variable Declaration"
     ''' <summary>
@@ -96,14 +97,14 @@ Public Class HSMusicAPI
     Public bNoPLDupes As Boolean = True
     Public LastFP As Integer = 0
 
-    Public ReadOnly Property APIInstance() As Integer
+    Public ReadOnly Property APIInstance() As Integer Implements MusicAPI.APIInstance
         Get
             Return mvarAPIInstance
         End Get
     End Property
 
 
-    Public ReadOnly Property APIName() As String
+    Public ReadOnly Property APIName() As String Implements MusicAPI.APIName
         Get
             Return mvarAPIName
         End Get
@@ -320,7 +321,7 @@ Public Class HSMusicAPI
     ''' through the queue, which runs inline when this is called on the worker. Exceptions from
     ''' handlers are swallowed.
     ''' </summary>
-    Private Sub PlayChangeNotifyCallback(ByVal ChangeType As player_status_change)
+    Private Sub PlayChangeNotifyCallback(ByVal ChangeType As player_status_change) Implements MusicAPI.PlayChangeNotifyCallback
         Try
             RaiseEvent PlayChangeNotify(ChangeType, Me)
             If ChangeType = player_status_change.SongChanged Then
@@ -1208,7 +1209,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CurrentArtworkFile(Optional ByVal sPath As String = "") As String
+    Public ReadOnly Property CurrentArtworkFile(Optional ByVal sPath As String = "") As String Implements MusicAPI.CurrentArtworkFile
         Get
             Try
                 If sPath <> "" Then
@@ -1374,7 +1375,7 @@ Public Class HSMusicAPI
     Private LastArtist As String
     Private LastName As String
 
-    Public Property PlayerPosition() As Integer
+    Public Property PlayerPosition() As Integer Implements MusicAPI.PlayerPosition
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -1413,7 +1414,7 @@ Public Class HSMusicAPI
         End Set
     End Property
 
-    Public Function PlayerState() As player_state_values
+    Public Function PlayerState() As player_state_values Implements MusicAPI.PlayerState
         Try
             Dim mp_item As New MPAPPQItem
             mp_item.command = mp_command_types.player_state
@@ -1424,7 +1425,7 @@ Public Class HSMusicAPI
         End Try
     End Function
 
-    Public ReadOnly Property CurrentStreamTitle() As String
+    Public ReadOnly Property CurrentStreamTitle() As String Implements MusicAPI.CurrentStreamTitle
         Get
             Return gCurrentStreamTitle
         End Get
@@ -1434,7 +1435,7 @@ Public Class HSMusicAPI
     ''' This returns the live COM track, or Nothing when there is none. Members used by the caller
     ''' are reached on the caller's thread, outside the queue.
     ''' </summary>
-    Public ReadOnly Property CurrentTrackInfo() As Object
+    Public ReadOnly Property CurrentTrackInfo() As Object Implements MusicAPI.CurrentTrackInfo
         Get
             Try
                 Return itunes.CurrentTrack
@@ -1455,25 +1456,25 @@ Public Class HSMusicAPI
     End Property
 
 
-    Public ReadOnly Property CurrentTrack() As String
+    Public ReadOnly Property CurrentTrack() As String Implements MusicAPI.CurrentTrack
         Get
             Return gCurrentTrack
         End Get
     End Property
 
-    Public ReadOnly Property CurrentAlbum() As String
+    Public ReadOnly Property CurrentAlbum() As String Implements MusicAPI.CurrentAlbum
         Get
             Return gCurrentAlbum
         End Get
     End Property
 
-    Public ReadOnly Property CurrentArtist() As String
+    Public ReadOnly Property CurrentArtist() As String Implements MusicAPI.CurrentArtist
         Get
             Return gCurrentArtist
         End Get
     End Property
 
-    Public Property PlayerMute() As Boolean
+    Public Property PlayerMute() As Boolean Implements MusicAPI.PlayerMute
         Get
             Return gPlayerMute
         End Get
@@ -1490,7 +1491,7 @@ Public Class HSMusicAPI
         End Set
     End Property
 
-    Public Sub Mute()
+    Public Sub Mute() Implements MusicAPI.Mute
         Try
             Try
                 Dim mp_item As New MPAPPQItem
@@ -1506,20 +1507,20 @@ Public Class HSMusicAPI
 
     End Sub
 
-    Public Sub UnMute()
+    Public Sub UnMute() Implements MusicAPI.UnMute
         Try
             PlayerControl(player_control_values.player_unmute)
         Catch ex As Exception
         End Try
     End Sub
 
-    Public Sub ShuffleToggle()
+    Public Sub ShuffleToggle() Implements MusicAPI.ShuffleToggle
         ' Only the local flag flips. iTunes gets it when the next playlist is started, and
         ' itunes.ini is not updated.
         gShuffle = Not gShuffle
     End Sub
 
-    Public Property Shuffle() As Integer
+    Public Property Shuffle() As Integer Implements MusicAPI.Shuffle
         Get
             If gShuffle Then Return 1
             Return 2
@@ -1542,7 +1543,7 @@ Public Class HSMusicAPI
             End If
         End Set
     End Property
-    Public ReadOnly Property ShuffleStatus() As String
+    Public ReadOnly Property ShuffleStatus() As String Implements MusicAPI.ShuffleStatus
         Get
             If gShuffle = True Then
                 Return "shuffled"
@@ -1551,7 +1552,7 @@ Public Class HSMusicAPI
             End If
         End Get
     End Property
-    Public Property Repeat() As repeat_modes
+    Public Property Repeat() As repeat_modes Implements MusicAPI.Repeat
         Get
             Return gRepeatMode
         End Get
@@ -1564,7 +1565,7 @@ Public Class HSMusicAPI
             QueueAndWaitForMPQueue(mp_item)
         End Set
     End Property
-    Public ReadOnly Property RepeatStatus() As String
+    Public ReadOnly Property RepeatStatus() As String Implements MusicAPI.RepeatStatus
         Get
 
             Select Case gRepeatMode
@@ -1584,40 +1585,40 @@ Public Class HSMusicAPI
 
 #Region "playback controls"
 
-    Public Sub Play()
+    Public Sub Play() Implements MusicAPI.Play
         PlayerControl(player_control_values.player_play)
     End Sub
 
-    Public Sub Pause()
+    Public Sub Pause() Implements MusicAPI.Pause
         Try
             PlayerControl(player_control_values.player_pause)
         Catch ex As Exception
         End Try
     End Sub
-    Public Sub PlayIfPaused()
+    Public Sub PlayIfPaused() Implements MusicAPI.PlayIfPaused
         PlayerControl(player_control_values.player_unpause)
     End Sub
 
-    Public Sub ResumeFromPause()
+    Public Sub ResumeFromPause() Implements MusicAPI.ResumeFromPause
         PlayerControl(player_control_values.player_unpause)
     End Sub
 
-    Public Sub PauseIfPlaying()
+    Public Sub PauseIfPlaying() Implements MusicAPI.PauseIfPlaying
         ' PlayerState is queried twice, and each query is a separate round trip.
         If PlayerState() <> player_state_values.paused And PlayerState() <> player_state_values.stopped Then
             PlayerControl(player_control_values.player_pause)
         End If
     End Sub
 
-    Public Sub StopPlay()
+    Public Sub StopPlay() Implements MusicAPI.StopPlay
         PlayerControl(player_control_values.player_stop)
     End Sub
 
-    Public Sub TrackNext()
+    Public Sub TrackNext() Implements MusicAPI.TrackNext
         PlayerControl(player_control_values.player_next)
     End Sub
 
-    Public Sub TrackPrev()
+    Public Sub TrackPrev() Implements MusicAPI.TrackPrev
         PlayerControl(player_control_values.player_prev)
     End Sub
 
@@ -1637,7 +1638,7 @@ Public Class HSMusicAPI
         PlayerControl(player_control_values.player_disable_fullscreen_visuals)
     End Sub
 
-    Public Property Volume() As Integer
+    Public Property Volume() As Integer Implements MusicAPI.Volume
         Get
 
             Dim mp_item As New MPAPPQItem
@@ -1674,7 +1675,7 @@ Public Class HSMusicAPI
         End Set
     End Property
 
-    Public Sub VolumeUp()
+    Public Sub VolumeUp() Implements MusicAPI.VolumeUp
         Try
             Dim mp_item As New MPAPPQItem
             mp_item.command = mp_command_types.get_volume
@@ -1689,7 +1690,7 @@ Public Class HSMusicAPI
         Catch ex As Exception
         End Try
     End Sub
-    Public Sub VolumeDown()
+    Public Sub VolumeDown() Implements MusicAPI.VolumeDown
 
         Try
 
@@ -1707,7 +1708,7 @@ Public Class HSMusicAPI
         End Try
     End Sub
 
-    Public Sub PlayMusic(ByVal Artist As String, Optional ByVal Album As String = "", Optional ByVal PlayList As String = "", Optional ByVal Genre As String = "", Optional ByVal Track As String = "", Optional ByVal URL As String = "", Optional ByVal StartWithArtist As String = "", Optional ByVal StartWithTrack As String = "")
+    Public Sub PlayMusic(ByVal Artist As String, Optional ByVal Album As String = "", Optional ByVal PlayList As String = "", Optional ByVal Genre As String = "", Optional ByVal Track As String = "", Optional ByVal URL As String = "", Optional ByVal StartWithArtist As String = "", Optional ByVal StartWithTrack As String = "") Implements MusicAPI.PlayMusic
         Try
             If Artist Is Nothing Then Artist = ""
             If Album Is Nothing Then Album = ""
@@ -1776,14 +1777,14 @@ Public Class HSMusicAPI
     End Sub
 
 
-    Public Function GetCurrentPlaylist() As track_desc()
+    Public Function GetCurrentPlaylist() As track_desc() Implements MusicAPI.GetCurrentPlaylist
         Dim mp_item As New MPAPPQItem
         mp_item.command = mp_command_types.get_currentplaylist
         QueueAndWaitForMPQueue(mp_item)
         GetCurrentPlaylist = mp_item.tracksdesc
     End Function
 
-    Public Function LibGetTracks(ByVal artist As String, ByVal album As String, ByVal genre As String) As String()
+    Public Function LibGetTracks(ByVal artist As String, ByVal album As String, ByVal genre As String) As System.Array Implements MusicAPI.LibGetTracks
         Dim mp_item As New MPAPPQItem
         mp_item.artist = artist
         mp_item.album = album
@@ -1793,7 +1794,7 @@ Public Class HSMusicAPI
         LibGetTracks = mp_item.tracks
     End Function
 
-    Public Function LibGetAlbums(ByVal artist As String, ByVal genre As String) As String()
+    Public Function LibGetAlbums(ByVal artist As String, ByVal genre As String) As System.Array Implements MusicAPI.LibGetAlbums
         Dim mp_item As New MPAPPQItem
         mp_item.artist = artist
         mp_item.genre = genre
@@ -1802,7 +1803,7 @@ Public Class HSMusicAPI
         LibGetAlbums = mp_item.tracks
     End Function
 
-    Public Function LibGetArtists(ByVal album As String, ByVal genre As String) As String()
+    Public Function LibGetArtists(ByVal album As String, ByVal genre As String) As System.Array Implements MusicAPI.LibGetArtists
         Dim mp_item As New MPAPPQItem
         mp_item.album = album
         mp_item.genre = genre
@@ -1812,7 +1813,7 @@ Public Class HSMusicAPI
     End Function
 
 
-    Public Function LibGetPlaylistTracks(ByVal playlist_name As String) As String()
+    Public Function LibGetPlaylistTracks(ByVal playlist_name As String) As System.Array Implements MusicAPI.LibGetPlaylistTracks
         Dim mp_item As New MPAPPQItem
         mp_item.command = mp_command_types.lib_get_playlist_tracks
         mp_item.playlist_name = playlist_name
@@ -1820,7 +1821,7 @@ Public Class HSMusicAPI
         LibGetPlaylistTracks = mp_item.tracks
     End Function
 
-    Public Function LibGetPlaylists() As String()
+    Public Function LibGetPlaylists() As System.Array Implements MusicAPI.LibGetPlaylists
         Dim d As System.Collections.DictionaryEntry
         Dim ar_playlists(0) As String
         ar_playlists(0) = ""
@@ -1843,7 +1844,7 @@ Public Class HSMusicAPI
         Return ar_playlists
     End Function
 
-    Public Function LibGetGenres() As String()
+    Public Function LibGetGenres() As System.Array Implements MusicAPI.LibGetGenres
         Dim d As System.Collections.DictionaryEntry
         Dim ar_genres(0) As String
         ' An empty list returns one element, "No Genres". The order follows the SortedList keys.
@@ -1860,14 +1861,14 @@ Public Class HSMusicAPI
         Return ar_genres
     End Function
 
-    Public Sub SkipToTrack(ByVal track_num As Integer)
+    Public Sub SkipToTrack(ByVal track_num As Integer) Implements MusicAPI.SkipToTrack
         Dim mp_item As New MPAPPQItem
         mp_item.track_number = track_num
         mp_item.command = mp_command_types.skip_to_track_num
         QueueAndWaitForMPQueue(mp_item)
     End Sub
 
-    Public Sub SkipToTrack(ByVal track_name As String)
+    Public Sub SkipToTrack(ByVal track_name As String) Implements MusicAPI.SkipToTrack
         Dim mp_item As New MPAPPQItem
         mp_item.track_name = track_name
         mp_item.command = mp_command_types.skip_to_track_name
@@ -1896,14 +1897,14 @@ Public Class HSMusicAPI
 
     End Sub
 
-    Public Sub StartPlay()
+    Public Sub StartPlay() Implements MusicAPI.StartPlay
         Dim mp_item As New MPAPPQItem
         mp_item.set_val_int = 0
         mp_item.command = mp_command_types.start_playlist_at_index
         QueueAndWaitForMPQueue(mp_item)
     End Sub
 
-    Public ReadOnly Property LibLoading() As Boolean
+    Public ReadOnly Property LibLoading() As Boolean Implements MusicAPI.LibLoading
         Get
             Return gLoading
         End Get
@@ -1915,7 +1916,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public Function PlayListCreateNew(ByVal playlist_name As String) As String
+    Public Function PlayListCreateNew(ByVal playlist_name As String) As String Implements MusicAPI.PlayListCreateNew
         Dim mp_item As New MPAPPQItem
         mp_item.playlist_name = playlist_name
         mp_item.command = mp_command_types.playlists_add_playlist
@@ -1933,7 +1934,7 @@ Public Class HSMusicAPI
         result = ""
     End Sub
 
-    Public Function PlayListDeletePlaylist(ByVal playlist_name As String) As String
+    Public Function PlayListDeletePlaylist(ByVal playlist_name As String) As String Implements MusicAPI.PlayListDeletePlaylist
         Dim mp_item As New MPAPPQItem
         mp_item.command = mp_command_types.playlists_delete_playlist
         mp_item.playlist_name = playlist_name
@@ -1941,7 +1942,7 @@ Public Class HSMusicAPI
         Return (mp_item.result)
     End Function
 
-    Public Function PlayListDeleteTrack(ByVal playlist_name As String, ByVal track_name As String, Optional ByVal Album As String = "") As String
+    Public Function PlayListDeleteTrack(ByVal playlist_name As String, ByVal track_name As String, Optional ByVal Album As String = "") As String Implements MusicAPI.PlayListDeleteTrack
         Dim mp_item As New MPAPPQItem
         mp_item.command = mp_command_types.playlists_delete_track
         mp_item.playlist_name = playlist_name
@@ -1951,7 +1952,7 @@ Public Class HSMusicAPI
         Return (mp_item.result)
     End Function
 
-    Public Function PlayListAddTrack(ByVal playlist_name As String, ByVal track_name As String, Optional ByVal Album As String = "") As String
+    Public Function PlayListAddTrack(ByVal playlist_name As String, ByVal track_name As String, Optional ByVal Album As String = "") As String Implements MusicAPI.PlayListAddTrack
         Dim mp_item As New MPAPPQItem
         mp_item.command = mp_command_types.playlists_add_track
         mp_item.playlist_name = playlist_name
@@ -1961,7 +1962,7 @@ Public Class HSMusicAPI
         Return (mp_item.result)
     End Function
 
-    Public ReadOnly Property CTYear() As Integer
+    Public ReadOnly Property CTYear() As Integer Implements MusicAPI.CTYear
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -1977,7 +1978,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTSize() As Integer
+    Public ReadOnly Property CTSize() As Integer Implements MusicAPI.CTSize
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -1991,7 +1992,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTSampleRate() As Integer
+    Public ReadOnly Property CTSampleRate() As Integer Implements MusicAPI.CTSampleRate
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2005,7 +2006,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public Sub RatingIncrease()
+    Public Sub RatingIncrease() Implements MusicAPI.RatingIncrease
         Dim i As Integer = 0
         Try
             Dim ir As Integer = CTRating
@@ -2032,7 +2033,7 @@ Public Class HSMusicAPI
         End Try
     End Sub
 
-    Public Sub RatingDecrease()
+    Public Sub RatingDecrease() Implements MusicAPI.RatingDecrease
         Dim i As Integer = 0
         Try
             Dim ir As Integer = CTRating
@@ -2058,7 +2059,7 @@ Public Class HSMusicAPI
         End Try
     End Sub
 
-    Public Property CTRating() As Integer
+    Public Property CTRating() As Integer Implements MusicAPI.CTRating
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2082,7 +2083,7 @@ Public Class HSMusicAPI
         End Set
     End Property
 
-    Public ReadOnly Property CTPlayedCount() As Integer
+    Public ReadOnly Property CTPlayedCount() As Integer Implements MusicAPI.CTPlayedCount
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2097,7 +2098,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTEQ() As String
+    Public ReadOnly Property CTEQ() As String Implements MusicAPI.CTEQ
         Get
             Try
                 CTEQ = ""
@@ -2107,7 +2108,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTBitRate() As Integer
+    Public ReadOnly Property CTBitRate() As Integer Implements MusicAPI.CTBitRate
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2121,7 +2122,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTTime() As String
+    Public ReadOnly Property CTTime() As String Implements MusicAPI.CTTime
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2134,7 +2135,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTBPM() As Integer
+    Public ReadOnly Property CTBPM() As Integer Implements MusicAPI.CTBPM
         Get
             Try
                 CTBPM = -1
@@ -2144,7 +2145,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTPlayedDate() As DateTime
+    Public ReadOnly Property CTPlayedDate() As DateTime Implements MusicAPI.CTPlayedDate
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2162,7 +2163,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTComment() As String
+    Public ReadOnly Property CTComment() As String Implements MusicAPI.CTComment
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2176,7 +2177,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTDuration() As Integer
+    Public ReadOnly Property CTDuration() As Integer Implements MusicAPI.CTDuration
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2190,7 +2191,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTKind() As String
+    Public ReadOnly Property CTKind() As String Implements MusicAPI.CTKind
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2204,7 +2205,7 @@ Public Class HSMusicAPI
         End Get
     End Property
 
-    Public ReadOnly Property CTLyrics() As String
+    Public ReadOnly Property CTLyrics() As String Implements MusicAPI.CTLyrics
         Get
             Try
                 Dim mp_item As New MPAPPQItem
@@ -2258,7 +2259,7 @@ Public Class HSMusicAPI
 
 #Region "code that runs in the com app background thread"
 
-    Private Sub LoadLib()
+    Private Sub LoadLib() Implements MusicAPI.LoadLib
         Try
             ' Fresh lists replace the old ones, so names removed from iTunes drop out. Code still
             ' holding the old reference keeps the old contents.

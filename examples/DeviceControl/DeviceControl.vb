@@ -6,7 +6,7 @@ Imports Scheduler
 ''' Starts the core in the program's folder with the plug-ins that config\settings.ini lists, prints
 ''' the core's log, and reads lines:
 '''   PLUGIN MEMBER ARG...   calls MEMBER of the plug-in loaded from PLUGIN.dll and prints its answer
-'''                          (the word "nothing" passes Nothing)
+'''                          (an argument in double quotes may hold spaces; nothing passes Nothing)
 '''   plc A1 on              the CM15A driver receives "A1 on" from the power line
 '''   quit                   shuts the core down
 ''' </summary>
@@ -27,7 +27,7 @@ Module DeviceControl
 
         Dim line As String = Console.ReadLine()
         Do While line IsNot Nothing AndAlso line.Trim.ToLower <> "quit"
-            Dim w() As String = line.Trim.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim w() As String = Text.RegularExpressions.Regex.Matches(line, """([^""]*)""|\S+").Cast(Of Text.RegularExpressions.Match).Select(Function(m) If(m.Groups(1).Success, m.Groups(1).Value, m.Value)).ToArray
             Try
                 If w.Length > 1 AndAlso w(0).ToLower = "plc" Then
                     core.RunOnUI(Function()
@@ -46,8 +46,9 @@ Module DeviceControl
 
         core.RunOnUI(Function()
                          core.ShutDown()
-                         Application.ExitThread()
                          Return Nothing
                      End Function)
+        ' As the console does: the process ends here, with any thread a plug-in left running.
+        End
     End Sub
 End Module

@@ -29,8 +29,8 @@ Public Class CoreHost
 
     Public Sub New(ByVal plugins() As String, ByVal settings() As String, ByVal devices() As String)
         Dim config As New ConfigData
-        config.Events.Add(New EventClass With {.ref = 1, .name = "Porch light"})
-        config.Events.Add(New EventClass With {.ref = 2, .name = "Sprinklers"})
+        config.Events.Add(New EventClass With {.evref = 1, .name = "Porch light"})
+        config.Events.Add(New EventClass With {.evref = 2, .name = "Sprinklers"})
         For i As Integer = 0 To devices.Length - 1
             config.Devices.Add(New DeviceClass With {.ref = i + 1, .hc = devices(i).Substring(0, 1), .dc = devices(i).Substring(1)})
         Next
