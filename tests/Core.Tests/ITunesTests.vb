@@ -163,4 +163,21 @@ Public Class ITunesTests
             CoreHost.WaitFor(Function() h.Core.hs.GetEventEx("iTunes Artist VR").vcmd.StartsWith("Put on Artist"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EventActionsSetThePlayerAndAreChecked()
+        Using h As CoreHost = Start()
+            Dim music As MusicAPI = Api(h)
+            Dim action As String = String.Join(Chr(2), {"iTunes", "iTunes Action", "No Action", "30", "Shuffled", "Repeat All", "", "No Action", "Mia Stone", "No Action", "No Action", "No Action", ""})
+            Assert.Equal("", h.Call("HSPI_ITUNES", "ValidateActionUI", action))
+            Assert.Equal("Invalid Volume Setting: 150", h.Call("HSPI_ITUNES", "ValidateActionUI", action.Replace(Chr(2) & "30" & Chr(2), Chr(2) & "150" & Chr(2))))
+            h.Call("HSPI_ITUNES", "TriggerAction", action)
+            CoreHost.WaitFor(Function() music.Volume = 30 AndAlso music.Shuffle = 1 AndAlso music.Repeat = repeat_modes.repeat_all)
+            CoreHost.WaitFor(Function() music.CurrentArtist = "Mia Stone")
+
+            music.PlayMusic("Nobody Known")
+            Threading.Thread.Sleep(1000)
+            Assert.Equal("Mia Stone", music.CurrentArtist)
+        End Using
+    End Sub
 End Class

@@ -78,14 +78,14 @@ Public Class ConsoleTests
         Using h As New ConsoleHost
             h.Core.hs.WriteLog("Info", "copy me")
             Dim row As ListViewItem = RowWith(h, "copy me")
-            Dim copied As String = h.Run(Function()
-                                             For Each r As ListViewItem In h.Form.ListView.Items
-                                                 r.Selected = (r.SubItems(2).Text = "copy me")
-                                             Next
-                                             h.Form.ctxMenu.MenuItems(1).PerformClick()
-                                             Return Clipboard.GetText()
-                                         End Function)
-            Assert.Equal(row.SubItems(0).Text & " - Info - copy me" & vbCrLf, copied)
+            h.Run(Sub()
+                      For Each r As ListViewItem In h.Form.ListView.Items
+                          r.Selected = (r.SubItems(2).Text = "copy me")
+                      Next
+                      h.Form.ctxMenu.MenuItems(1).PerformClick()
+                  End Sub)
+            ' The X clipboard takes the text asynchronously.
+            ConsoleHost.WaitFor(Function() h.Run(Function() Clipboard.GetText()) = row.SubItems(0).Text & " - Info - copy me" & vbCrLf)
 
             h.Run(Sub() h.Form.ctxMenu.MenuItems(0).PerformClick())
             Assert.Empty(Rows(h))
