@@ -134,6 +134,8 @@ Public Class ITunesTests
             CoreHost.WaitFor(Function() music.CurrentTrack = "Night Drive")
             music.SkipToTrack("Gravel Road")
             CoreHost.WaitFor(Function() music.CurrentTrack = "Gravel Road")
+            Assert.Equal(2019, music.CTYear)
+            Assert.Equal("Full Throttle", music.CurrentAlbum)
 
             Assert.Equal("", music.PlayListCreateNew("Mine"))
             Assert.True(String.IsNullOrEmpty(music.PlayListAddTrack("Mine", "Paper Planes")))
