@@ -93,10 +93,6 @@ Public Class SC_main
     End Sub
 
     ''' <summary>
-    ''' Upper-case DNS name of this machine's "localhost", the same name the console resolves, so a
-    ''' console on this host sees itself as local.
-    ''' </summary>
-    ''' <summary>
     ''' Reads the devices from config\ and the file the "configfile" setting names; a missing file
     ''' leaves the store empty.
     ''' </summary>
@@ -160,6 +156,10 @@ Public Class SC_main
         Return RunOnUI(Function() CallByName(pi, member, CallType.Method, args))
     End Function
 
+    ''' <summary>
+    ''' Upper-case DNS name of this machine's "localhost", the same name the console resolves, so a
+    ''' console on this host sees itself as local.
+    ''' </summary>
     Public Function GetServerHost() As String
         Try
             Return Net.Dns.GetHostEntry("localhost").HostName.ToUpper()
