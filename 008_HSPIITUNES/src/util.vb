@@ -4,77 +4,16 @@ Module util
 
 #Region "Constants"
     Public Const IFACE_NAME As String = "iTunes"
-
-    ' Device capability flags
-    Public Const CA_X10 As Integer = 1
-    Public Const CA_IR As Integer = 2
-    Public Const CA_IO As Integer = 4
-    Public Const CA_SEC As Integer = 8
-    Public Const CA_MUSIC As Integer = 32
-    Public Const NO_X10 As Integer = 17
-
-    Public Const STATUS_ON As Integer = 13
-
-    ' Error status values
-    Public Const ERR_NONE As Integer = 0
-    Public Const ERR_SEND As Integer = 1
-    Public Const ERR_INIT As Integer = 2
-
-    ' IR client types
-    Public Const IRC_SERIAL As Integer = 1
-    Public Const IRC_LPT As Integer = 2
-    Public Const IRC_OTHER As Integer = 3
-
-    ' IO types
-    Public Const IOTYPE_INPUT As Integer = 0
-    Public Const IOTYPE_OUTPUT As Integer = 1
-    Public Const IOTYPE_ANALOG_INPUT As Integer = 2
-    Public Const IOTYPE_VARIABLE As Integer = 3
     Public Const IOTYPE_CONTROL As Integer = 4
-
-
-    Public Const UI_DROP_LIST As Integer = 1
-    Public Const UI_TEXT_BOX As Integer = 2
-    Public Const UI_CHECK_BOX As Integer = 3
-    Public Const UI_BUTTON As Integer = 4
-    Public Const UI_LABEL As Integer = 5
-
-    Public Const CATTR_NO_EDIT As Integer = 1
-    Public Const CATTR_ALLOW_TEXT_ENTRY As Integer = 2
-
-    ''' <summary>
-    ''' Event types are distinct powers of two, so they can be combined into one mask.
-    ''' </summary>
-    Public Const EV_TYPE_X10 As Integer = 1
-    Public Const EV_TYPE_LOG As Integer = 2
-    Public Const EV_TYPE_STATUS_CHANGE As Integer = 4
-    Public Const EV_TYPE_AUDIO As Integer = 8
-    Public Const EV_TYPE_X10_TRANSMIT As Integer = 16
-    Public Const EV_TYPE_CONFIG_CHANGE As Integer = 32
-    Public Const EV_TYPE_STRING_CHANGE As Integer = 64
-
-
-    ''' <summary>
-    ''' Identifiers are kept as strings, not numbers.
-    ''' </summary>
-    Public Const ID_STATUS As String = "1"
-    Public Const ID_MUTE As String = "2"
-    Public Const ID_ALBUM As String = "3"
-    Public Const ID_REPEAT As String = "4"
-    Public Const ID_SHUFFLE As String = "5"
-    Public Const ID_EXTENDED As String = "6"
 
 #End Region
 
 #Region "Interface Globals"
 
-
     Public hs As Object
     Public gInterfaceStatus As Integer
     Public gIOEnabled As Boolean
     Public gBaseCode As String
-
-    Public Const MAX_DEVICES As Integer = 5
 
     ''' <summary>
     ''' Holds one name/value pair, used both for decoded form fields and for drop-down options.
@@ -131,108 +70,6 @@ Module util
 
 #End Region
 
-#Region "HTML Generation Functions"
-    Public Const HTML_StartHead As String = "<head>" + vbCrLf
-    Public Const HTML_EndHead As String = "</head>" + vbCrLf
-    Public Const HTML_StartPage As String = "<html>" + vbCrLf
-    Public Const HTML_EndPage As String = "</html>" + vbCrLf
-    Public Const HTML_StartBody As String = "<body>" + vbCrLf
-    Public Const HTML_EndBody As String = "</body>" + vbCrLf
-    Public Const HTML_StartForm As String = "<form method=""post"">" + vbCrLf
-    Public Const HTML_EndForm As String = "</form>" + vbCrLf
-    Public Const HTML_NewLine As String = "<br>" + vbCrLf
-    Public Const HTML_StartPara As String = "<p>"
-    Public Const HTML_EndPara As String = "</p>" + vbCrLf
-    Public Const HTML_Line As String = "<hr noshade>"
-    Public Const HTML_EndTable As String = "</table>" + vbCrLf
-    Public Const HTML_StartRow As String = "<tr>"
-    Public Const HTML_EndRow As String = "</tr>" + vbCrLf
-    Public Const HTML_EndCell As String = "</td>"
-
-    Public Const ALIGN_RIGHT As Integer = 1
-    Public Const ALIGN_LEFT As Integer = 2
-    Public Const ALIGN_CENTER As Integer = 3
-    Public Const HTML_StartBold As String = "<b>"
-    Public Const HTML_EndBold As String = "</b>"
-    Public Const HTML_StartItalic As String = "<i>"
-    Public Const HTML_EndItalic As String = "</i>"
-    Public Const HTML_StartHead2 As String = "<h2>"
-    Public Const HTML_EndHead2 As String = "</h2>"
-    Public Const HTML_StartHead3 As String = "<h3>"
-    Public Const HTML_EndHead3 As String = "</h3>"
-    Public Const HTML_StartTitle As String = "<title>"
-    Public Const HTML_EndTitle As String = "</title>" + vbCrLf
-    Public Const HTML_EndFont As String = "</font>"
-    Public Const COLOR_WHITE As String = "#FFFFFF"
-    Public Const COLOR_RED As String = "#FF0000"
-    Public Const COLOR_BLACK As String = "#000000"
-    Public Const COLOR_LT_BLUE As String = "#D9F2FF"
-    Public Const COLOR_LT_GRAY As String = "#E1E1E1"
-
-    Function AddLink(ByVal ref As String, ByVal label As String, Optional ByVal image As String = "", Optional ByVal w As Integer = 0, Optional ByVal h As Integer = 0) As String
-        Dim s As String
-        s = ""
-        On Error Resume Next
-        If image = "" Then
-            s = "<a href=""" & ref & """>" & label & "</a>" & vbCrLf
-        Else
-            s = "<a href=""" & ref & """>" & label & "<img src=""" & image & """ width=""" & Str(w) & """ height=""" & Str(h) & """ border=""0""></a>" & vbCrLf
-        End If
-        Return s
-    End Function
-
-    Function HTML_StartCell(ByVal SClass As String, ByVal colspan As Integer, Optional ByVal align As Integer = 0, Optional ByVal nowrap As Boolean = False) As String
-        Dim s As String
-        Dim sAlign, sWrap As String
-        s = ""
-        sAlign = ""
-        sWrap = ""
-        On Error Resume Next
-        If nowrap Then
-            sWrap = " nowrap"
-        Else
-            sWrap = ""
-        End If
-        ' Only 0 to 3 are handled. Any other align value adds no align attribute.
-        If align = 0 Then
-            sAlign = ""
-        ElseIf align = ALIGN_RIGHT Then
-            sAlign = " align=""right"""
-        ElseIf align = ALIGN_LEFT Then
-            sAlign = " align=""left"""
-        ElseIf align = ALIGN_CENTER Then
-            sAlign = " align=""center"""
-        End If
-        If SClass = "" Then
-            ' Str puts a leading space before non-negative numbers, which is why it is trimmed.
-            ' Str(3) is " 3".
-            s = "<td" & sWrap & sAlign & " colspan=""" & Trim(Str(colspan)) & """>"
-        Else
-            s = "<td" & sWrap & sAlign & " colspan=""" & Trim(Str(colspan)) & """ class=""" & SClass & """>"
-        End If
-        Return s
-    End Function
-
-    Function HTML_StartTable(ByVal border As Integer, Optional ByVal spacing As Integer = 0, Optional ByVal width As String = "") As String
-        Dim s, ws As String
-        s = ""
-        On Error Resume Next
-        ' The width attribute is left out when width is empty.
-        If width = "" Then
-            ws = ""
-        Else
-            ws = "width=""" & width & """"
-        End If
-        ' A spacing of 0 writes cellspacing="0", the same as the default.
-        If spacing = 0 Then
-            s = "<table border=""" & Trim(Str(border)) & """ cellpadding=""0"" cellspacing=""0"" " & ws & ">" & vbCrLf
-        Else
-            s = "<table border=""" & Trim(Str(border)) & """ cellpadding=""0"" cellspacing=""" & Trim(Str(spacing)) & """ " & ws & "> " & vbCrLf
-        End If
-        Return s
-    End Function
-#End Region
-
 #Region "Helpers"
 
     Function AddHidden(ByVal name As String, ByVal Value As String) As String
@@ -248,14 +85,6 @@ Module util
         s = ""
         On Error Resume Next
         s = s & "<input " & style & " class=""formbutton"" type=""submit"" name=""" & name & """ value=""" & Value & """>" & vbCrLf
-        Return s
-    End Function
-
-    Function FormTextArea(ByRef label As String, ByRef name As String, ByRef value As String, ByRef rows As Integer, ByRef cols As Integer) As String
-        Dim s As String = ""
-
-        s = label & "<textarea rows=""" & rows.ToString & """ cols=""" & cols.ToString & """ name=""" & name & """>" & value & "</textarea>" & vbCrLf
-
         Return s
     End Function
 
@@ -431,7 +260,6 @@ Module util
         End If
     End Function
 
-
     ''' <summary>
     ''' Only ASCII letters, digits and the space character pass. Accented letters and punctuation
     ''' fail. ch must not be empty.
@@ -476,7 +304,6 @@ Module util
 
     Public screenwidth As String
 
-    Public AudioEventWasMuted As Boolean
     Public AudioEventPausedUs As Boolean
     Public PauseCount As Integer
 
