@@ -80,8 +80,12 @@ Public Class ConfigData
     Public Devices As New List(Of DeviceClass)
     Public Events As New List(Of EventClass)
 
+    ''' <summary>
+    ''' Device values and strings hold the plug-ins' Chr(1)/Chr(2) separators, which XML 1.0
+    ''' allows only as written character references: the reader takes them as they were saved.
+    ''' </summary>
     Public Shared Function Load(ByVal FileName As String) As ConfigData
-        Using f As IO.Stream = IO.File.OpenRead(FileName)
+        Using f As Xml.XmlReader = Xml.XmlReader.Create(FileName, New Xml.XmlReaderSettings With {.CheckCharacters = False})
             Return CType(New Xml.Serialization.XmlSerializer(GetType(ConfigData)).Deserialize(f), ConfigData)
         End Using
     End Function

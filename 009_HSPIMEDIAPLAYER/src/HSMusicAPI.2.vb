@@ -213,8 +213,7 @@ Partial Public Class HSMusicAPI
             Case mp_command_types.skip_to_track_name
                 SkipToTrackName(mp_item.track_name)
             Case mp_command_types.skip_to_track_num
-                ' The number is passed as text, so track 3 is looked up as "3".
-                SkipToTrackName(CStr(mp_item.track_number))
+                SkipToTrackNumber(mp_item.track_number)
         End Select
         ' Set after every branch, including commands no case matches, so the caller can stop
         ' waiting.

@@ -3,8 +3,6 @@ Imports HomeSeerAPI
 Partial Public Class HSMusicAPI
     Inherits MarshalByRefObject
 
-    Private Property mpapp As AxWMPLib.AxWindowsMediaPlayer
-    Public Property CurrentAlbumArtPath As String
 
     ''' <summary>
     ''' Lists track names from the library that match any non-empty mix of artist, album and genre.

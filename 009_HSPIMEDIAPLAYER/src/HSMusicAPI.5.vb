@@ -3,7 +3,6 @@ Imports System.Xml.XPath
 Partial Public Class HSMusicAPI
     Inherits MarshalByRefObject
 
-    Private Property mpapp() As AxWMPLib.AxWindowsMediaPlayer
 
     ''' <summary>
     ''' Builds a new current playlist from the selection and starts it, then notifies listeners. URL

@@ -469,7 +469,9 @@ Partial Public Class HSMusicAPI
                                         ' A failed save is ignored, and the path is still returned
                                         ' and cached.
                                         Try
-                                            If Not (i1 Is Nothing) Then i1.Save(sPath & sfile1)
+                                            ' The picture's own bytes, written by the framework's file IO (GDI+ under Mono
+                                            ' takes the path's backslashes literally).
+                                            If Not (i1 Is Nothing) Then File.WriteAllBytes(sPath & sfile1, buff)
                                         Catch ex As Exception
 
                                         End Try
@@ -510,6 +512,15 @@ noalbumart:
                 hs.WriteLog("Media Player", "Error building album artwork file: " & ex.Message)
                 Return ("")
             End Try
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The current track's artwork file, made in the folder sPath (see CurrentArtworkFile).
+    ''' </summary>
+    Default Public ReadOnly Property Item(ByVal sPath As String) As String
+        Get
+            Return CurrentArtworkFile(sPath)
         End Get
     End Property
 
@@ -612,6 +623,19 @@ noalbumart:
         End Get
     End Property
 
+
+    ''' <summary>
+    ''' The name of the player's current playlist ("" for one made from a selection).
+    ''' </summary>
+    Public ReadOnly Property Playlist() As String
+        Get
+            Try
+                Return mpapp.currentPlaylist.name
+            Catch ex As Exception
+                Return ""
+            End Try
+        End Get
+    End Property
 
     Public ReadOnly Property CurrentAlbum() As String
         Get

@@ -506,7 +506,7 @@ Partial Public Class HSMusicAPI
         Return qi.result
     End Function
 
-    Public Sub NewPlayList(ByVal playlist_name As String, ByVal result As String)
+    Public Sub NewPlayList(ByVal playlist_name As String, ByRef result As String)
 
         Try
             mpapp.playlistCollection.newPlaylist(playlist_name)
@@ -684,7 +684,7 @@ Partial Public Class HSMusicAPI
             Try
                 Dim qi As New MPAPPQItem
                 qi.command = mp_command_types.set_track_iteminfo
-                qi.ItemInfoToGet = "UserRating"
+                qi.ItemInfoToSet = "UserRating"
                 qi.set_val_int = Value
                 QueueAndWaitForMPQueue(qi)
             Catch ex As Exception
