@@ -65,6 +65,7 @@ Public Class ConsoleMenuTests
         ConsoleHost.WriteSettings(ConsoleHost.AppDir, "DisableSplash=True")
         Using h As New ConsoleHost
             Dim file As String = ConsoleHost.AppDir & "/config/Saved.mdb"
+            h.Core.hs.NewDeviceEx("Volume").values = "No Volume" & Chr(2) & "200" & Chr(1) & "Max Volume" & Chr(2) & "300"
             Assert.Equal("Configuration saved to " & IO.Path.ChangeExtension(file, ".xml"), h.Core.SaveAsConfigDB(file))
             Assert.Equal("BravoBex - Saved.xml", h.Run(Function() h.Form.Text))
 
