@@ -20,6 +20,9 @@
     Public dev_type_string As String = ""
     Public misc As Integer
     Public iotype As Integer
+    Public iomisc As String = ""
+    Public can_dim As Boolean
+    Public status_support As Boolean
     ''' <summary>
     ''' The text shown for the device, its control buttons, and its value list ("label" Chr(2)
     ''' value, joined by Chr(1)).

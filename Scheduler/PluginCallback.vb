@@ -39,6 +39,13 @@ Public Class PluginCallback
     End Function
 
     ''' <summary>
+    ''' Asked before CheckTrigger: the names of the events whose trigger is trig.
+    ''' </summary>
+    Public Function PreCheckTrigger(ByVal trig As String) As String()
+        Return core.Config.Events.Where(Function(e) e.trigger <> "" AndAlso e.trigger = trig).Select(Function(e) e.name).ToArray
+    End Function
+
+    ''' <summary>
     ''' A plug-in's generic change event: its name and data are logged.
     ''' </summary>
     Public Sub RaiseGenericEventCB(ByVal name As String, ByVal data As Object, ByVal source As Object)

@@ -58,7 +58,8 @@ Friend Class WebServer
                 Dim ctx As HttpListenerContext = l.GetContext()
                 Threading.ThreadPool.QueueUserWorkItem(Sub() Serve(ctx))
             Catch ex As Exception
-                If Not l.IsListening Then Exit Do
+                ' Mono's HttpListener still says it is listening once closed.
+                If Not l.IsListening OrElse TypeOf ex Is ObjectDisposedException Then Exit Do
             End Try
         Loop
     End Sub

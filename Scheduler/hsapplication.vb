@@ -85,6 +85,41 @@ Public Class hsapplication
         Return dv
     End Function
 
+    ''' <summary>
+    ''' A new device named name, as NewDeviceEx; its reference.
+    ''' </summary>
+    Public Function NewDeviceRef(ByVal name As String) As Integer
+        Return NewDeviceEx(name).ref
+    End Function
+
+    Public Sub DeleteDevice(ByVal ref As Integer)
+        SyncLock core.Config
+            core.Config.Devices.RemoveAll(Function(d) d.ref = ref)
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' The reference of the device at address, or -1 when there is none.
+    ''' </summary>
+    Public Function DeviceExistsRef(ByVal address As String) As Integer
+        Return GetDeviceRef(address)
+    End Function
+
+    Public Function DeviceStatus(ByVal address As String) As Integer
+        Dim dv As DeviceClass = Device(address)
+
+        If dv Is Nothing Then Return 17
+        Return dv.status
+    End Function
+
+    ''' <summary>
+    ''' Sets the device's value; with trigger, the change is logged as a device value change.
+    ''' </summary>
+    Public Sub SetDeviceValueEX(ByVal address As String, ByVal value As Integer, ByVal trigger As Boolean)
+        SetDeviceValue(address, value)
+        If trigger Then WriteLog("Device", "Value of " & address & " set to " & value)
+    End Sub
+
     Public Function DeviceCount() As Integer
         Return core.Config.Devices.Count
     End Function
@@ -284,6 +319,61 @@ Public Class hsapplication
     ''' <summary>
     ''' The edition of the licence the core holds ("Standard" without one).
     ''' </summary>
+    Public ReadOnly Property ApplicationName() As String
+        Get
+            Return "BravoBex"
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The program's version, major.minor.build.revision.
+    ''' </summary>
+    Public ReadOnly Property Version() As String
+        Get
+            Return GetType(hsapplication).Assembly.GetName.Version.ToString
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The version of the plug-in interface the core offers.
+    ''' </summary>
+    Public Function InterfaceVersion() As Integer
+        Return 2
+    End Function
+
+    ''' <summary>
+    ''' The culture the program runs in.
+    ''' </summary>
+    Public ReadOnly Property LCID() As Integer
+        Get
+            Return Globalization.CultureInfo.CurrentCulture.LCID
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' True until the core has started its plug-ins.
+    ''' </summary>
+    Public ReadOnly Property AppStarting() As Boolean
+        Get
+            Return core.IsLoading
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Runs method of a script with argument. The program holds no script engine: the call is
+    ''' written to the log.
+    ''' </summary>
+    Public Function RunEx(ByVal script As String, ByVal method As String, ByVal argument As Object) As Object
+        WriteLog("Script", "Run " & script & " " & method & " (" & CStr(argument) & ")")
+        Return Nothing
+    End Function
+
+    Public Sub UnRegisterHelpLinks(ByVal plugin As String)
+        SyncLock HelpLinks
+            HelpLinks.RemoveAll(Function(l) l.StartsWith(plugin & "|"))
+        End SyncLock
+    End Sub
+
     Public Function Edition() As String
         Return core.gEdition
     End Function

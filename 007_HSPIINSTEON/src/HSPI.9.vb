@@ -6,9 +6,6 @@ Imports System.Threading
 
 Partial Public Class HSPI
 
-    Public Const PAGE_ADD_DEVICE = &H15
-    Public Const PAGE_REMOVE_LINK = &H17
-    Public Const PAGE_PROGRESS = &HFA
 
     ''' <summary>
     ''' Returns "" on success or a message saying why init failed.

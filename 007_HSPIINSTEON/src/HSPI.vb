@@ -12,7 +12,8 @@ Imports util
     Dim DM As Object = Nothing
 
     'PLM Interface Variables
-    Private WithEvents serialPort As New IO.Ports.SerialPort
+    ' A SerialPort that also opens a pseudo-terminal and raises DataReceived under Mono.
+    Private WithEvents serialPort As New PtySerialPort
     ''' <summary>
     ''' Upper bound 2048 gives 2049 bytes. PLM_InBufferLen counts the bytes currently held.
     ''' </summary>
@@ -73,6 +74,16 @@ Imports util
     Const INSTEON_MESSAGE As Integer = 2
     Const GROUP_MESSAGE As Integer = 3
     Const EXT_INSTEON_MESSAGE As Integer = 4
+
+    ''' <summary>
+    ''' The message kinds of the transmit queue, by the values above.
+    ''' </summary>
+    Enum MessageType
+        X10Msg = X10_MESSAGE
+        InsteonMsg = INSTEON_MESSAGE
+        InsteonGroupMsg = GROUP_MESSAGE
+        ExtDeviceMessage = EXT_INSTEON_MESSAGE
+    End Enum
 
     Const NOT_ALLOCATED As Integer = 0
     Const DEVICE_ALLOCATION As Integer = 1
@@ -142,6 +153,14 @@ Imports util
     Private gResourceMgr As Util.ResourceManager = New Util.ResourceManager
 
     Const RESOURCE_INTERFACE As Integer = 1
+
+    ''' <summary>
+    ''' Resources of gResourceMgr: editing link records takes the interface's lock, as every other
+    ''' user of the PLM does.
+    ''' </summary>
+    Enum ResourceNumbers
+        RESOURCE_RECORD_MANAGEMENT = RESOURCE_INTERFACE
+    End Enum
 
     Private lPairs As Long
     Private tPair() As Pair
@@ -352,7 +371,7 @@ Imports util
             hs = frm.GetHSIface
             ' Every other method logs through gLogManager, so this must run before any of them.
             ' The outer Catch swallows any failure here.
-            gLogManager = New Util.LogManager("Config", "DetailedLog", hs.GetAppPath & "\Config\" & "Insteon.ini")
+            gLogManager = New Util.LogManager("Config", "DetailedLog", hs.GetAppPath & "\config\" & "Insteon.ini")
             gDeviceUpdateManager = New DeviceUpdateManager
             Defines.VERSIONTEXT = Defines.VERSIONTEXT & Util.GetPluginVersionInfo(Defines.PLUGINFILENAME) & " In PLM Mode"
             ' The host's locale is applied only to the thread that calls RegisterCallback.

@@ -3,13 +3,6 @@ Imports util
 
 Partial Public Class HSPI
 
-    ''' <summary>
-    ''' These are sent as the Cmd of group messages for selectors 3-7 in TransmitGroupCommand.
-    ''' </summary>
-    Public Const PAGE_ADD_DEVICE As Integer = &H15
-    Public Const PAGE_DETECT_NWAY As Integer = &H16
-    Public Const PAGE_REMOVE_LINK As Integer = &H17
-    Public Const PAGE_REPLACE_DEVICE As Integer = &H18
 
     'Scheduled polling handler
     Public Sub ScheduledPollDevices()

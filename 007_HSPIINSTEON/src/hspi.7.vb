@@ -215,7 +215,7 @@ Partial Public Class HSPI
                                 ' has no target.
                                 sAddr = MakePLMX10HouseCode(HouseCode) + MakePLMX10UnitCode(UCList(idx)) + " 00"
                                 Transmit_Insteon_X10(sAddr)
-                                sAddr = Hex(dim_level) + cpage + " 80"
+                                sAddr = Hex(dim_levelStr Mod 16) + cpage + " 80"
                                 Transmit_Insteon_X10(sAddr)
 
                             End If

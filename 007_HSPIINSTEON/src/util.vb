@@ -148,6 +148,36 @@ Module util
     Public Const DEBUG_REPORT_LOGGING As Integer = 4
 
     ''' <summary>
+    ''' The other names the files give the log levels above, as they pass them to
+    ''' LogManager.OutputHSLog.
+    ''' </summary>
+    Public Enum LogType
+        LOG_TYPE_WARNING = MANDITORY_LOGGING
+        WARNING_MESSAGE = MANDITORY_LOGGING
+        LOG_TYPE_INFO = NORMAL_LOGGING
+        DIAGNOSTIC = DEBUG_DETAILED_LOGGING
+    End Enum
+
+    Public Enum LogErrorType
+        Fatal = MANDITORY_LOGGING
+        [Error] = MANDITORY_LOGGING
+        Info = NORMAL_LOGGING
+        Verbose = DEBUG_DETAILED_LOGGING
+    End Enum
+
+    Public Enum enumLogLvls
+        Log_Lvl_Warn = MANDITORY_LOGGING
+        Log_Lvl_Info = NORMAL_LOGGING
+        Log_Lvl_Debug = DEBUG_LOGGING
+        Log_Lvl_AllData = DEBUG_DETAILED_LOGGING
+    End Enum
+
+    Public Enum LogItemLevel
+        INFO2 = NORMAL_LOGGING
+        DEBUG = DEBUG_LOGGING
+    End Enum
+
+    ''' <summary>
     ''' HouseCodeManager uses this constant. With MAX_HOUSE_CODE_ALLOCATION of 10, a class gets at
     ''' most 10 × 99 = 990 device numbers.
     ''' </summary>
@@ -1624,6 +1654,11 @@ Module util
     '
     '*****************************************************************************************************
     Public Class LogManager
+        Public Enum HSLogType
+            E_LOG_INFO = NORMAL_LOGGING
+            E_LOG_DEBUG = DEBUG_LOGGING
+        End Enum
+
         Const ErrorLogRBMaxSize As Integer = 5000
         Const ErrorInitLogMaxSize As Integer = 500
         Private ErrorLogRB(ErrorLogRBMaxSize) As String
@@ -1666,7 +1701,7 @@ Module util
 
                 ' The report file is deleted each time a LogManager is built, so every instance
                 ' starts with an empty report.
-                logFName = hs.GetAppPath & "\Config\" & "Insteon" & " Error Report.Log"
+                logFName = hs.GetAppPath & "\config\" & "Insteon" & " Error Report.Log"
 
                 Dim log As New System.IO.FileInfo(logFName)
                 If log.Exists Then

@@ -55,7 +55,7 @@ Public Class Rs232
         t.Start()
     End Sub
 
-    Private Shared Function DeviceName(ByVal portNumber As Integer) As String
+    Friend Shared Function DeviceName(ByVal portNumber As Integer) As String
         Dim ini As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config", "settings.ini")
         Dim inPorts As Boolean
 

@@ -1,0 +1,162 @@
+Imports Scheduler
+
+''' <summary>
+''' The INSTEON plug-in loaded by the core, against the PLM stand-in on a pseudo-terminal pair,
+''' with a dimmer (11.22.33, Lamp in Den) in its Insteon.ini.
+''' </summary>
+Public Class InsteonTests
+    Private Const Plugin As String = "HSPI_Insteon"
+
+    ''' <summary>
+    ''' socat's pseudo-terminal pair (COM5 for the plug-in, EMU5 for the modem), the PLM stand-in on
+    ''' EMU5 with the devices given, and a core with the plug-in on port 5.
+    ''' </summary>
+    Private Class Modem
+        Implements IDisposable
+
+        Public ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath, "plm-" & Guid.NewGuid.ToString("N"))
+        Public ReadOnly Lines As New List(Of String)
+        Public Host As CoreHost
+        Private socat, plm As Process
+
+        Public Sub New(ByVal ParamArray devices() As String)
+            IO.Directory.CreateDirectory(Dir)
+            IO.Directory.CreateDirectory(IO.Path.Combine(CoreHost.Dir, "config"))
+            IO.File.WriteAllLines(IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini"), {"[Config]", "NumDevices=2", "WaitTimeout=1", "NumRetries=1", "[Device 1]", "DeviceID=11.22.33", "DeviceName=Lamp", "DeviceLocation=Den", "DeviceType=0101", "EEValues=DefaultOnLevel=254", "[Device 2]", "DeviceID=44.55.66", "DeviceName=Fan", "DeviceLocation=Hall", "DeviceType=0101"})
+            socat = Process.Start("socat", "pty,raw,echo=0,link=" & Dir & "/COM5 pty,raw,echo=0,link=" & Dir & "/EMU5")
+            CoreHost.WaitFor(Function() IO.File.Exists(Dir & "/EMU5") AndAlso IO.File.Exists(Dir & "/COM5"))
+            plm = New Process
+            plm.StartInfo = New ProcessStartInfo("mono", """" & IO.Path.Combine(CoreHost.Dir, "../../../../app/PLM.exe") & """ " & Dir & "/EMU5 AA.BB.CC " & String.Join(" ", devices)) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+            AddHandler plm.OutputDataReceived, Sub(s, e)
+                                                   SyncLock Lines
+                                                       If e.Data IsNot Nothing Then Lines.Add(e.Data)
+                                                   End SyncLock
+                                               End Sub
+            plm.Start()
+            plm.BeginOutputReadLine()
+            CoreHost.WaitFor(Function() Printed("PLM ready"))
+            Host = New CoreHost(New String() {Plugin & ".dll=X10+IO,5", "[Ports]", "COM5=" & Dir & "/COM5"})
+        End Sub
+
+        Public Function Printed(ByVal text As String) As Boolean
+            SyncLock Lines
+                Return Lines.Any(Function(l) l.StartsWith(text))
+            End SyncLock
+        End Function
+
+        Public Sub Type(ByVal line As String)
+            plm.StandardInput.WriteLine(line)
+            plm.StandardInput.Flush()
+        End Sub
+
+        Public Function Lamp() As DeviceClass
+            Return Host.Core.hs.GetDeviceEx("Den Lamp")
+        End Function
+
+        Public Function Fan() As DeviceClass
+            Return Host.Core.hs.GetDeviceEx("Hall Fan")
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Host.Dispose()
+            plm.Kill()
+            socat.Kill()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub StartReadsTheModemAndCreatesTheDevices()
+        Using m As New Modem("11.22.33")
+            Assert.True(m.Host.Logged("Plug-in Insteon started"), String.Join(vbLf, m.Host.Log))
+            Assert.Equal(0, m.Host.Call(Plugin, "InterfaceStatus"))
+            Assert.NotNull(m.Lamp)
+            Assert.Equal("Insteon", m.Lamp.interface)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APortWithNoModemFailsTheStart()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath, "plm-" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim socat As Process = Process.Start("socat", "pty,raw,echo=0,link=" & dir & "/COM5 pty,raw,echo=0,link=" & dir & "/EMU5")
+        CoreHost.WaitFor(Function() IO.File.Exists(dir & "/COM5"))
+        Using h As New CoreHost(New String() {Plugin & ".dll=IO,5", "[Ports]", "COM5=" & dir & "/COM5"})
+            Assert.True(h.Logged("Plug-in Insteon failed to start: Could not contact PLM on COM5"))
+            Assert.Equal(2, h.Call(Plugin, "InterfaceStatus"))
+        End Using
+        socat.Kill()
+    End Sub
+
+    <Fact>
+    Public Sub OnOffAndDimReachTheDeviceAndSetItInTheCore()
+        Using m As New Modem("11.22.33", "44.55.66!")
+            Dim lamp As DeviceClass = m.Lamp, fan As DeviceClass = m.Fan
+            m.Host.Call(Plugin, "SetIOEx", Nothing, lamp.hc, lamp.dc, 2, 0, 0, 0, "", "")
+            CoreHost.WaitFor(Function() m.Printed("SEND 11.22.33 11 FE"))
+            CoreHost.WaitFor(Function() lamp.status = 2)
+            m.Host.Call(Plugin, "SetIOEx", Nothing, lamp.hc, lamp.dc & "+" & fan.dc, 4, 50, 0, 0, "", "")
+            CoreHost.WaitFor(Function() m.Printed("SEND 11.22.33 11 7F"))
+            CoreHost.WaitFor(Function() lamp.status = 4 AndAlso lamp.value = 50)
+            CoreHost.WaitFor(Function() m.Printed("SEND 44.55.66 11 7F"))
+            m.Host.Call(Plugin, "SetIOEx", Nothing, lamp.hc, lamp.dc, 3, 0, 0, 0, "", "")
+            CoreHost.WaitFor(Function() lamp.status = 3)
+            CoreHost.WaitFor(Function() fan.status = 17)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub X10GoesOutThroughTheModemAndComesInToTheCore()
+        Using m As New Modem("11.22.33")
+            m.Host.Call(Plugin, "ExecWait", Nothing, "A", "1", 2, 0, 0, 0)
+            CoreHost.WaitFor(Function() m.Printed("X10 66 00") AndAlso m.Printed("X10 62 80"))
+            m.Host.Call(Plugin, "ExecWait", Nothing, "A", "1", 10, 20, 0, 0)
+            CoreHost.WaitFor(Function() m.Printed("X10 4A 80"))
+            m.Type("x10 B5 off")
+            CoreHost.WaitFor(Function() m.Host.Logged("Received B5"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PollingReadsTheLevelOrFails()
+        Using m As New Modem("11.22.33=128", "44.55.66!")
+            Dim lamp As DeviceClass = m.Lamp, fan As DeviceClass = m.Fan
+            Assert.Equal("Dim 50%", m.Host.Call(Plugin, "PollDevice", lamp.ref, lamp.hc, lamp.dc))
+            Assert.Equal(50, lamp.value)
+            Assert.Equal("Polling Failed", m.Host.Call(Plugin, "PollDevice", fan.ref, fan.hc, fan.dc))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AButtonPressSetsTheDeviceAndFiresItsTrigger()
+        Using m As New Modem("11.22.33")
+            m.Host.Core.hs.NewEventEx("Lamp pressed").trigger = "Insteon" & Chr(2) & "Insteon Special Triggers" & Chr(2) & " [11.22.33:1]" & Chr(2) & "Transmits an On Command"
+            m.Type("press 11.22.33 on")
+            CoreHost.WaitFor(Function() m.Lamp.status = 2)
+            CoreHost.WaitFor(Function() m.Host.Logged("Event Trigger Lamp pressed"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARenameInTheCoreIsKeptInInsteonIni()
+        Using m As New Modem("11.22.33")
+            Dim lamp As DeviceClass = m.Lamp
+            lamp.name = "Reading Lamp"
+            lamp.location = "Study"
+            m.Host.Call(Plugin, "HSEvent", New Object() {New Object() {32, 0, 0, lamp.ref}})
+            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
+            CoreHost.WaitFor(Function() ini.GetFile("Device 1", "DeviceName") = "Reading Lamp" AndAlso ini.GetFile("Device 1", "DeviceLocation") = "Study")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnExternalDeviceIsReachedAndAnswersItsScript()
+        Using m As New Modem("11.22.33", "77.88.99")
+            Assert.True(m.Host.Call(Plugin, "ExtDev_RegisterExternalDeviceSupport", "Sprinkler", "77.88.99", "sprinkler.vb", "Reply"))
+            Assert.False(m.Host.Call(Plugin, "ExtDev_RegisterExternalDeviceSupport", "Sprinkler", "77.88.98", "sprinkler.vb", "Reply"))
+            Assert.Equal("AA.BB.CC", m.Host.Call(Plugin, "ExtDev_GetPLCAddress", ""))
+            m.Host.Call(Plugin, "ExtDev_TransmitToExternalDevice", "Sprinkler", CByte(&HF), CByte(&H11), CByte(&HFF))
+            CoreHost.WaitFor(Function() m.Printed("SEND 77.88.99 11 FF"))
+            CoreHost.WaitFor(Function() m.Host.Logged("Run sprinkler.vb Reply ("))
+        End Using
+    End Sub
+End Class
