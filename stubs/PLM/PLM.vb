@@ -8,7 +8,7 @@
 ' acknowledged; 0x62 is acknowledged and the addressed device answers with a 0x50 frame (on, off,
 ' dim and bright set its level, 0x19 returns it, 0x10 is followed by its ID broadcast, 0x28, 0x2B
 ' and 0x29 read and write its link database). An ID that ends in "!" never answers. It prints what
-' it is sent ("SEND 11.22.33 11 FF", "X10 66 00", "LINK 40 11.22.33 1", "RESET") and sends what a
+' it is sent ("SEND 11.22.33 11 FF", "X10 66 00", "LINK 40 11.22.33 1", "LINKING ON", "RESET") and sends what a
 ' device or the power line does unasked when a line is typed:
 '     press 11.22.33 on|off [GROUP]    a button press: 0x50 group broadcast, then cleanup
 '     x10 A1 on|off                    X10 address and command frames (0x52)
@@ -114,6 +114,9 @@ Module PLM
                 Case &H63
                     Send(6)
                     Console.WriteLine("X10 " & Hex2(data))
+                Case &H64, &H65
+                    Send(6)
+                    Console.WriteLine(If(cmd = &H64, "LINKING ON", "LINKING OFF"))
                 Case &H6F
                     Send(6)
                     Console.WriteLine("LINK " & data(0).ToString("X2") & " " & Dotted(data.Skip(3).Take(3).ToArray) & " " & data(2))

@@ -159,4 +159,62 @@ Public Class InsteonTests
             CoreHost.WaitFor(Function() m.Host.Logged("Run sprinkler.vb Reply ("))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Posts a button of the configuration page pageindex with the other fields; a long task's
+    ''' progress page is read again until it offers Continue.
+    ''' </summary>
+    Private Shared Function Click(ByVal c As PageClient, ByVal page As Integer, ByVal button As String, ByVal ParamArray fields() As String) As String
+        c.Post(String.Join("&", {"ref_page=insteon_config", "pageindex=" & page}.Concat(fields).Concat({"button=" & Uri.EscapeDataString(button)})))
+        If c.Page.Contains("The plug-in is currently working") Then CoreHost.WaitFor(Function() Not c.Get("/insteon_config").Contains("The plug-in is currently working"))
+        Return c.Page
+    End Function
+
+    <Fact>
+    Public Sub TheMainPageSavesTheSettingsAndWritesTheSupportLog()
+        Using m As New Modem("11.22.33")
+            Dim c As New PageClient
+            Assert.Contains("You have 2 internal Insteon device(s) registered", c.Get("/insteon_config"))
+            Assert.Contains("Your settings have been saved", Click(c, 0, "Save Changes On This Page", "hopsallowed=3", "numretries=2", "timeout=2", "loglevel=2"))
+            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
+            Assert.Equal({"3", "2", "2", "2"}, {ini.GetFile("Config", "MaxHops"), ini.GetFile("Config", "NumRetries"), ini.GetFile("Config", "WaitTimeout"), ini.GetFile("Config", "DetailedLog")})
+            Assert.Contains("A report was generated", Click(c, 0, "Generate Support Log File"))
+            Assert.True(IO.File.Exists(IO.Path.Combine(CoreHost.Dir, "config/Insteon Error Report.Log")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddingADevicePingsItProgramsItsLinksAndCreatesIt()
+        Using m As New Modem("11.22.33", "44.55.66", "77.88.99/02.09")
+            Dim c As New PageClient
+            c.Get("/insteon_config")
+            Click(c, 0, "Manage Devices")
+            Assert.Contains("name=""id1""", Click(c, 1, "Add a New Insteon Device"))
+            Click(c, 21, "Confirm Add Device", "id1=77", "id2=88", "id3=99", "name=Heater", "location=Garage", "interval=0")
+            CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("Garage Heater") IsNot Nothing)
+            Assert.True(m.Printed("SEND 77.88.99 10 00"))
+            Assert.True(m.Printed("SEND 77.88.99 29 "))
+            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
+            Assert.Equal("0209", ini.GetFile("Device 3", "DeviceType"))
+            Assert.Contains("devicecheck3", Click(c, 250, "Continue"))
+            Click(c, 1, "Add a New Insteon Device")
+            Assert.Contains("Main Insteon Configuration Page", Click(c, 21, "Confirm Add Device", "id1=7Z", "id2=88", "id3=99", "name=Bad", "location=Garage", "interval=0"))
+            Assert.Null(m.Host.Core.hs.GetDeviceEx("Garage Bad"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TapAddingTakesEachLinkedDevice()
+        Using m As New Modem("11.22.33", "44.55.66")
+            Dim c As New PageClient
+            c.Get("/insteon_config")
+            Click(c, 0, "Manage Devices")
+            Assert.Contains("Tap-link mode", Click(c, 1, "Tap-Add New Insteon Devices"))
+            m.Type("linked 0A.0B.0C 1 01.20")
+            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
+            CoreHost.WaitFor(Function() ini.GetFile("Device 3", "DeviceID") = "0A.0B.0C")
+            Click(c, 251, "Done Tap-Adding Devices")
+            CoreHost.WaitFor(Function() m.Printed("LINKING OFF"))
+        End Using
+    End Sub
 End Class
