@@ -49,6 +49,8 @@ Module PLM
             Dim parts() As String = a.TrimEnd("!"c).Split("="c)
             If parts.Length > 1 Then d.Level = CByte(parts(1))
             d.ID = Bytes(parts(0).Split("/"c)(0))
+            ' One link record, at the top of its database: a responder of the modem's group 1.
+            Array.Copy(New Byte() {&HA2, 1}.Concat(Modem).Concat({&HFE, &H1F, 1}).ToArray, 0, d.Links, &HFF8, 8)
             If parts(0).Contains("/") Then d.Category = Bytes(parts(0).Split("/"c)(1))
             Devices.Add(d)
         Next

@@ -162,11 +162,16 @@ Public Class InsteonTests
 
     ''' <summary>
     ''' Posts a button of the configuration page pageindex with the other fields; a long task's
-    ''' progress page is read again until it offers Continue.
+    ''' progress page is read again until it offers Continue (a minute at most: the modem's reset
+    ''' takes twenty seconds).
     ''' </summary>
     Private Shared Function Click(ByVal c As PageClient, ByVal page As Integer, ByVal button As String, ByVal ParamArray fields() As String) As String
         c.Post(String.Join("&", {"ref_page=insteon_config", "pageindex=" & page}.Concat(fields).Concat({"button=" & Uri.EscapeDataString(button)})))
-        If c.Page.Contains("The plug-in is currently working") Then CoreHost.WaitFor(Function() Not c.Get("/insteon_config").Contains("The plug-in is currently working"))
+        Dim limit As Date = Now.AddSeconds(60)
+        Do While c.Page.Contains("The plug-in is currently working") AndAlso Now < limit
+            Threading.Thread.Sleep(200)
+            c.Get("/insteon_config")
+        Loop
         Return c.Page
     End Function
 
@@ -215,6 +220,73 @@ Public Class InsteonTests
             CoreHost.WaitFor(Function() ini.GetFile("Device 3", "DeviceID") = "0A.0B.0C")
             Click(c, 251, "Done Tap-Adding Devices")
             CoreHost.WaitFor(Function() m.Printed("LINKING OFF"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheInterfaceJobsReprogramTheModemAndReadTheDevicesLinks()
+        Using m As New Modem("11.22.33", "44.55.66")
+            Dim c As New PageClient
+            c.Get("/insteon_config")
+            Assert.Contains("Continue", Click(c, 0, "Update Insteon Interface Address Database"))
+            Assert.True(m.Printed("LINK 41 11.22.33"))
+            Assert.Contains("name=""id1""", Click(c, 250, "Continue") & Click(c, 0, "Program Replacement/Swapped Interface"))
+            Assert.Contains("Your system was reprogrammed.", Click(c, 25, "DO IT NOW", "id1=0D", "id2=0E", "id3=0F"))
+            Assert.True(m.Printed("SEND 44.55.66 2B FF"))
+            Click(c, 250, "Continue")
+            Click(c, 0, "Hardware Reset and Reprogram Interface")
+            Assert.True(m.Printed("RESET"))
+            Assert.True(m.Printed("LINK 41 44.55.66"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DevicesAreListedEditedReReadMappedAndDeleted()
+        Using m As New Modem("11.22.33", "44.55.66")
+            Dim c As New PageClient
+            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
+            c.Get("/insteon_config")
+            Assert.Contains("devicecheck2", Click(c, 0, "Manage Devices"))
+            Assert.Contains("Currently Linked Devices", Click(c, 1, "Map Device Interconnections"))
+            Click(c, 22, "Main Configuration Page")
+            Click(c, 0, "Manage Devices")
+            Assert.Contains("You must select one device", Click(c, 1, "Edit Selected Device"))
+            Click(c, 255, "Continue")
+            Assert.Contains("name=""name""", Click(c, 1, "Edit Selected Device", "devicecheck1=checked"))
+            Click(c, 20, "Save Changes", "name=Desk+Lamp", "location=Study", "interval=5")
+            CoreHost.WaitFor(Function() ini.GetFile("Device 1", "DeviceName") = "Desk Lamp" AndAlso ini.GetFile("Device 1", "PollingInterval") = "5")
+            Assert.NotNull(m.Host.Core.hs.GetDeviceEx("Study Desk Lamp"))
+            Click(c, 20, "Re-Read Device Links and Settings")
+            Assert.True(m.Printed("SEND 11.22.33 2B F8"))
+            Click(c, 250, "Continue")
+            Assert.Contains("Continue", Click(c, 1, "Update programming on all new and updated devices"))
+            Click(c, 250, "Continue")
+            Click(c, 1, "Delete Selected Device(s)", "devicecheck2=checked")
+            Click(c, 26, "Yes")
+            CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("Hall Fan") Is Nothing)
+            Assert.Equal("1", ini.GetFile("Config", "NumDevices"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AGroupIsAddedEditedAndDeleted()
+        Using m As New Modem("11.22.33", "44.55.66")
+            Dim c As New PageClient
+            c.Get("/insteon_config")
+            Click(c, 0, "Manage Groups")
+            Assert.Contains("grpparticipate1", Click(c, 2, "Add a new Insteon Group"))
+            Click(c, 4, "Add And Program Group", "name=Evening", "location=House", "grpparticipate1=checked", "onlevel1=20", "ramprate1=31")
+            CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("House Evening") IsNot Nothing)
+            Assert.True(m.Printed("LINK 40 11.22.33"))
+            Assert.Contains("groupcheck1", Click(c, 250, "Continue"))
+            Assert.Contains("grpparticipate1", Click(c, 2, "Edit Selected Group", "groupcheck1=checked"))
+            Click(c, 3, "Save Changes And Reprogram Group", "name=Late", "location=House", "grpparticipate1=checked", "grpparticipate2=checked", "onlevel1=20", "onlevel2=10", "ramprate1=31", "ramprate2=31")
+            CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("House Late") IsNot Nothing)
+            Assert.True(m.Printed("LINK 40 44.55.66"))
+            Click(c, 250, "Continue")
+            Click(c, 2, "Delete Selected Group", "groupcheck1=checked")
+            Click(c, 27, "Yes")
+            CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("House Late") Is Nothing)
         End Using
     End Sub
 End Class
