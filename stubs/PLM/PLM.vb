@@ -1,10 +1,10 @@
 ' Stand-in for the INSTEON PowerLinc Modem (PLM), a device these machines lack. It sits on one end
 ' of a pseudo-terminal pair and answers the plug-in as the modem does, echoing each byte it is sent:
 '
-'     mono PLM.exe DEVICE MODEMID [ID[/CAT.SUB][=LEVEL] ...]
+'     mono PLM.exe DEVICE MODEMID[/FIRMWARE] [ID[/CAT.SUB][=LEVEL] ...]
 '
 ' e.g. "mono PLM.exe /tmp/insteon/EMU5 AA.BB.CC 11.22.33 44.55.66/01.20=255". 0x60 answers the
-' modem's ID, category 03.15 and firmware 9B; 0x6B, 0x64, 0x65, 0x67, 0x6F and 0x63 are
+' modem's ID, category 03.15 and firmware (default 9B); 0x6B, 0x64, 0x65, 0x67, 0x6F and 0x63 are
 ' acknowledged; 0x62 is acknowledged and the addressed device answers with a 0x50 frame (on, off,
 ' dim and bright set its level, 0x19 returns it, 0x10 is followed by its ID broadcast, 0x28, 0x2B
 ' and 0x29 read and write its link database). An ID that ends in "!" never answers. It prints what
@@ -26,6 +26,7 @@ Module PLM
     End Class
 
     Private Modem() As Byte
+    Private Firmware As Byte = &H9B
     Private ReadOnly Devices As New List(Of Device)
     Private Port As FileStream
     Private Writer As FileStream
@@ -43,7 +44,8 @@ Module PLM
     End Function
 
     Sub Main(ByVal args() As String)
-        Modem = Bytes(args(1))
+        Modem = Bytes(args(1).Split("/"c)(0))
+        If args(1).Contains("/") Then Firmware = Convert.ToByte(args(1).Split("/"c)(1), 16)
         For Each a As String In args.Skip(2)
             Dim d As New Device With {.Silent = a.EndsWith("!")}
             Dim parts() As String = a.TrimEnd("!"c).Split("="c)
@@ -106,7 +108,7 @@ Module PLM
             Loop
             Select Case cmd
                 Case &H60
-                    Send(Modem.Concat({&H3, &H15, &H9B, &H6}).ToArray)
+                    Send(Modem.Concat({&H3, &H15, Firmware, &H6}).ToArray)
                 Case &H67
                     Console.WriteLine("RESET")
                 Case &H62

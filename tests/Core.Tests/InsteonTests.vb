@@ -75,7 +75,7 @@ Public Class InsteonTests
     End Sub
 
     <Fact>
-    Public Sub APortWithNoModemFailsTheStart()
+    Public Sub AModemThatIsMissingOrTooOldFailsTheStart()
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath, "plm-" & Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(dir)
         Dim socat As Process = Process.Start("socat", "pty,raw,echo=0,link=" & dir & "/COM5 pty,raw,echo=0,link=" & dir & "/EMU5")
@@ -84,6 +84,11 @@ Public Class InsteonTests
             Assert.True(h.Logged("Plug-in Insteon failed to start: Could not contact PLM on COM5"))
             Assert.Equal(2, h.Call(Plugin, "InterfaceStatus"))
         End Using
+        Dim plm As Process = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(CoreHost.Dir, "../../../../app/PLM.exe") & """ " & dir & "/EMU5 AA.BB.CC/30") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
+        Using h As New CoreHost(New String() {Plugin & ".dll=IO,5", "[Ports]", "COM5=" & dir & "/COM5"})
+            Assert.True(h.Logged("contains older firmware"))
+        End Using
+        plm.Kill()
         socat.Kill()
     End Sub
 
@@ -287,6 +292,26 @@ Public Class InsteonTests
             Click(c, 2, "Delete Selected Group", "groupcheck1=checked")
             Click(c, 27, "Yes")
             CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("House Late") Is Nothing)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheEditPageProgramsTheDeviceDeletesALinkAndReplacesTheDevice()
+        Using m As New Modem("11.22.33", "44.55.66", "0D.0E.0F/01.01")
+            Dim c As New PageClient
+            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
+            c.Get("/insteon_config")
+            Click(c, 0, "Manage Devices")
+            Click(c, 1, "Edit Selected Device", "devicecheck1=checked")
+            Click(c, 20, "Setup / Program Device for Use With BravoBex")
+            CoreHost.WaitFor(Function() ini.GetFile("Device 1", "NumLinks") <> "")
+            Assert.Contains("removelink1", Click(c, 250, "Continue") & Click(c, 20, "Delete a Link Entry"))
+            Assert.Contains("Links were deleted.", Click(c, 23, "Delete Selected Links", "removelink1=checked"))
+            Assert.True(m.Printed("SEND 11.22.33 29 22"))
+            Click(c, 250, "Continue")
+            Assert.Contains("DO IT NOW", Click(c, 20, "Replace / Swap Out This Device"))
+            Click(c, 24, "DO IT NOW", "id1=0D", "id2=0E", "id3=0F")
+            CoreHost.WaitFor(Function() ini.GetFile("Device 1", "DeviceID") = "0D.0E.0F")
         End Using
     End Sub
 End Class
