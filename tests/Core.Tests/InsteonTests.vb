@@ -252,6 +252,9 @@ Public Class InsteonTests
             Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
             c.Get("/insteon_config")
             Assert.Contains("devicecheck2", Click(c, 0, "Manage Devices"))
+            Assert.DoesNotContain("devicecheck2", Click(c, 1, "Set Filter", "locationfilter=1"))
+            Assert.Equal("1", ini.GetFile("Config", "DeviceLocationFilterIndex"))
+            Click(c, 1, "Set Filter", "locationfilter=0")
             Assert.Contains("Currently Linked Devices", Click(c, 1, "Map Device Interconnections"))
             Click(c, 22, "Main Configuration Page")
             Click(c, 0, "Manage Devices")
@@ -269,6 +272,7 @@ Public Class InsteonTests
             Click(c, 1, "Delete Selected Device(s)", "devicecheck2=checked")
             Click(c, 26, "Yes")
             CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("Hall Fan") Is Nothing)
+            Assert.True(m.Printed("LINK 80 44.55.66"))
             Assert.Equal("1", ini.GetFile("Config", "NumDevices"))
         End Using
     End Sub
