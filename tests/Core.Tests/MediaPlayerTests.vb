@@ -190,6 +190,8 @@ Public Class MediaPlayerTests
             CoreHost.WaitFor(Function() music.CurrentTrack = "Morning Tide")
             Assert.Equal(1999, music.CTYear)
             Assert.Equal("04:01", music.CTTime)
+            music.PlayMusicEx(12, "", "", "", "", "", False, False, "http://127.0.0.1/radio.mp3")
+            CoreHost.WaitFor(Function() music.CurrentTrack = "radio")
             music.ClearCurrentPlaylist()
             Assert.Equal({""}, CType(music.GetCurrentPlaylistTracks(), String()))
 
