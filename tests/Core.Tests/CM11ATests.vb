@@ -5,60 +5,21 @@
 Public Class CM11ATests
 
     ''' <summary>
-    ''' socat's pseudo-terminal pair (COM3 for the plug-in, EMU3 for the interface) and, unless
-    ''' silent, the CM11A stand-in on EMU3; Lines collects what it prints.
+    ''' The pseudo-terminal pair on port 3 and, unless silent, the CM11A stand-in on it.
     ''' </summary>
     Private Class Interface11
-        Implements IDisposable
-
-        Public ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath, "cm11a-" & Guid.NewGuid.ToString("N"))
-        Public ReadOnly Lines As New List(Of String)
-        Private socat, emulator As Process
+        Inherits PtyDevice
 
         Public Sub New(Optional ByVal silent As Boolean = False)
-            IO.Directory.CreateDirectory(Dir)
-            socat = Process.Start("socat", "pty,raw,echo=0,link=" & Dir & "/COM3 pty,raw,echo=0,link=" & Dir & "/EMU3")
-            CoreHost.WaitFor(Function() IO.File.Exists(Dir & "/EMU3") AndAlso IO.File.Exists(Dir & "/COM3"))
-            If silent Then Exit Sub
-            emulator = New Process
-            emulator.StartInfo = New ProcessStartInfo("mono", """" & IO.Path.Combine(CoreHost.Dir, "../../../../app/CM11A.exe") & """ " & Dir & "/EMU3") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-            AddHandler emulator.OutputDataReceived, Sub(s, e)
-                                                        SyncLock Lines
-                                                            If e.Data IsNot Nothing Then Lines.Add(e.Data)
-                                                        End SyncLock
-                                                    End Sub
-            emulator.Start()
-            emulator.BeginOutputReadLine()
-            CoreHost.WaitFor(Function() Printed("CM11A ready"))
+            MyBase.New(3)
+            If Not silent Then Start("CM11A.exe", "", "CM11A ready")
         End Sub
 
         Public ReadOnly Property Plugin() As String()
             Get
-                Return New String() {"HSPI_CM11A.dll=X10,3", "[Ports]", "COM3=" & Dir & "/COM3"}
+                Return New String() {"HSPI_CM11A.dll=X10,3"}.Concat(Ports).ToArray
             End Get
         End Property
-
-        Public Function Printed(ByVal text As String) As Boolean
-            SyncLock Lines
-                Return Lines.Contains(text) OrElse Lines.Any(Function(l) l.StartsWith(text))
-            End SyncLock
-        End Function
-
-        Public Function Count(ByVal start As String) As Integer
-            SyncLock Lines
-                Return Lines.Where(Function(l) l.StartsWith(start)).Count
-            End SyncLock
-        End Function
-
-        Public Sub Type(ByVal line As String)
-            emulator.StandardInput.WriteLine(line)
-            emulator.StandardInput.Flush()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If emulator IsNot Nothing Then emulator.Kill()
-            socat.Kill()
-        End Sub
     End Class
 
     <Fact>

@@ -96,6 +96,26 @@ Public Class CoreHost
         Return Core.CallPlugin(plugin, member, args)
     End Function
 
+    ''' <summary>
+    ''' The core's devices that the plug-in iface owns.
+    ''' </summary>
+    Public Function Devices(ByVal iface As String) As List(Of DeviceClass)
+        Dim found As New List(Of DeviceClass)
+        Dim e As DeviceEnumerator = Core.hs.GetDeviceEnumerator
+        Do While Not e.Finished
+            Dim dv As DeviceClass = e.GetNext
+            If dv.interface = iface Then found.Add(dv)
+        Loop
+        Return found
+    End Function
+
+    ''' <summary>
+    ''' A value of the ini file config\file that a plug-in writes.
+    ''' </summary>
+    Public Shared Function Setting(ByVal file As String, ByVal section As String, ByVal key As String) As String
+        Return New CiniFile With {.INIFile = IO.Path.Combine(Dir, "config", file)}.GetFile(section, key)
+    End Function
+
     Public Function Device(ByVal address As String) As DeviceClass
         Return Core.hs.GetType.GetMethod("Device", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Core.hs, New Object() {address})
     End Function

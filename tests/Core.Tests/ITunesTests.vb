@@ -27,27 +27,16 @@ Public Class ITunesTests
         Return CType(h.Call("HSPI_ITUNES", "GetMusicAPI", 1), MusicAPI)
     End Function
 
-    Private Shared Function Ours(ByVal h As CoreHost) As List(Of DeviceClass)
-        Dim found As New List(Of DeviceClass)
-        Dim e As DeviceEnumerator = h.Core.hs.GetDeviceEnumerator
-        Do While Not e.Finished
-            Dim dv As DeviceClass = e.GetNext
-            If dv.interface = "iTunes" Then found.Add(dv)
-        Loop
-        Return found
-    End Function
-
     Private Shared Function Setting(ByVal key As String) As String
-        Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/iTunes.ini")}
-        Return ini.GetFile("Settings", key)
+        Return CoreHost.Setting("iTunes.ini", "Settings", key)
     End Function
 
     <Fact>
     Public Sub StartCreatesTheStatusDevicesVoiceEventsAndPages()
         Using h As CoreHost = Start()
             Assert.True(h.Logged("Plug-in iTunes started"))
-            Assert.Equal({"1", "2", "3", "4", "5"}, Ours(h).Select(Function(d) d.dc).OrderBy(Function(d) d).ToArray)
-            Assert.Contains("Play", Ours(h).First(Function(d) d.dc = "1").buttons)
+            Assert.Equal({"1", "2", "3", "4", "5"}, h.Devices("iTunes").Select(Function(d) d.dc).OrderBy(Function(d) d).ToArray)
+            Assert.Contains("Play", h.Devices("iTunes").First(Function(d) d.dc = "1").buttons)
             Assert.NotNull(h.Core.hs.GetEventEx("iTunes Controls VR"))
             Assert.NotNull(h.Core.hs.GetEventEx("iTunes Artist VR"))
             Assert.Contains("itunes/MusicPage.aspx", New PageClient().Get("/itunes_control"))
@@ -149,7 +138,7 @@ Public Class ITunesTests
         Using h As CoreHost = Start()
             Dim music As MusicAPI = Api(h)
             music.PlayMusic("Mia Stone")
-            CoreHost.WaitFor(Function() Ours(h).First(Function(d) d.dc = "1").dev_string.Contains("Playing <b>Paper Planes</b>"))
+            CoreHost.WaitFor(Function() h.Devices("iTunes").First(Function(d) d.dc = "1").dev_string.Contains("Playing <b>Paper Planes</b>"))
             CObj(music).PlayMusicEx(player_selections.URL, "", "", "", "", "", False, False, "http://127.0.0.1/radio.mp3")
             CoreHost.WaitFor(Function() h.Logged("The number of tracks in the main library has changed from 6 to 7"))
         End Using

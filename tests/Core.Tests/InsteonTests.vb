@@ -7,46 +7,25 @@ Imports Scheduler
 Public Class InsteonTests
     Private Const Plugin As String = "HSPI_Insteon"
 
+    Private Shared Function Setting(ByVal section As String, ByVal key As String) As String
+        Return CoreHost.Setting("Insteon.ini", section, key)
+    End Function
+
     ''' <summary>
-    ''' socat's pseudo-terminal pair (COM5 for the plug-in, EMU5 for the modem), the PLM stand-in on
-    ''' EMU5 with the devices given, and a core with the plug-in on port 5.
+    ''' The pseudo-terminal pair on port 5, the PLM stand-in on it with the devices given, and a core
+    ''' with the plug-in on port 5.
     ''' </summary>
     Private Class Modem
-        Implements IDisposable
+        Inherits PtyDevice
 
-        Public ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath, "plm-" & Guid.NewGuid.ToString("N"))
-        Public ReadOnly Lines As New List(Of String)
         Public Host As CoreHost
-        Private socat, plm As Process
 
         Public Sub New(ByVal ParamArray devices() As String)
-            IO.Directory.CreateDirectory(Dir)
+            MyBase.New(5)
             IO.Directory.CreateDirectory(IO.Path.Combine(CoreHost.Dir, "config"))
             IO.File.WriteAllLines(IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini"), {"[Config]", "NumDevices=2", "WaitTimeout=1", "NumRetries=1", "[Device 1]", "DeviceID=11.22.33", "DeviceName=Lamp", "DeviceLocation=Den", "DeviceType=0101", "EEValues=DefaultOnLevel=254", "[Device 2]", "DeviceID=44.55.66", "DeviceName=Fan", "DeviceLocation=Hall", "DeviceType=0101"})
-            socat = Process.Start("socat", "pty,raw,echo=0,link=" & Dir & "/COM5 pty,raw,echo=0,link=" & Dir & "/EMU5")
-            CoreHost.WaitFor(Function() IO.File.Exists(Dir & "/EMU5") AndAlso IO.File.Exists(Dir & "/COM5"))
-            plm = New Process
-            plm.StartInfo = New ProcessStartInfo("mono", """" & IO.Path.Combine(CoreHost.Dir, "../../../../app/PLM.exe") & """ " & Dir & "/EMU5 AA.BB.CC " & String.Join(" ", devices)) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-            AddHandler plm.OutputDataReceived, Sub(s, e)
-                                                   SyncLock Lines
-                                                       If e.Data IsNot Nothing Then Lines.Add(e.Data)
-                                                   End SyncLock
-                                               End Sub
-            plm.Start()
-            plm.BeginOutputReadLine()
-            CoreHost.WaitFor(Function() Printed("PLM ready"))
-            Host = New CoreHost(New String() {Plugin & ".dll=X10+IO,5", "[Ports]", "COM5=" & Dir & "/COM5"})
-        End Sub
-
-        Public Function Printed(ByVal text As String) As Boolean
-            SyncLock Lines
-                Return Lines.Any(Function(l) l.StartsWith(text))
-            End SyncLock
-        End Function
-
-        Public Sub Type(ByVal line As String)
-            plm.StandardInput.WriteLine(line)
-            plm.StandardInput.Flush()
+            Start("PLM.exe", "AA.BB.CC " & String.Join(" ", devices), "PLM ready")
+            Host = New CoreHost(New String() {Plugin & ".dll=X10+IO,5"}.Concat(Ports).ToArray)
         End Sub
 
         Public Function Lamp() As DeviceClass
@@ -57,10 +36,9 @@ Public Class InsteonTests
             Return Host.Core.hs.GetDeviceEx("Hall Fan")
         End Function
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Public Overrides Sub Dispose()
             Host.Dispose()
-            plm.Kill()
-            socat.Kill()
+            MyBase.Dispose()
         End Sub
     End Class
 
@@ -76,20 +54,16 @@ Public Class InsteonTests
 
     <Fact>
     Public Sub AModemThatIsMissingOrTooOldFailsTheStart()
-        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath, "plm-" & Guid.NewGuid.ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim socat As Process = Process.Start("socat", "pty,raw,echo=0,link=" & dir & "/COM5 pty,raw,echo=0,link=" & dir & "/EMU5")
-        CoreHost.WaitFor(Function() IO.File.Exists(dir & "/COM5"))
-        Using h As New CoreHost(New String() {Plugin & ".dll=IO,5", "[Ports]", "COM5=" & dir & "/COM5"})
-            Assert.True(h.Logged("Plug-in Insteon failed to start: Could not contact PLM on COM5"))
-            Assert.Equal(2, h.Call(Plugin, "InterfaceStatus"))
+        Using pty As New PtyDevice(5)
+            Using h As New CoreHost(New String() {Plugin & ".dll=IO,5"}.Concat(pty.Ports).ToArray)
+                Assert.True(h.Logged("Plug-in Insteon failed to start: Could not contact PLM on COM5"))
+                Assert.Equal(2, h.Call(Plugin, "InterfaceStatus"))
+            End Using
+            pty.Start("PLM.exe", "AA.BB.CC/30", "PLM ready")
+            Using h As New CoreHost(New String() {Plugin & ".dll=IO,5"}.Concat(pty.Ports).ToArray)
+                Assert.True(h.Logged("contains older firmware"))
+            End Using
         End Using
-        Dim plm As Process = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(CoreHost.Dir, "../../../../app/PLM.exe") & """ " & dir & "/EMU5 AA.BB.CC/30") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
-        Using h As New CoreHost(New String() {Plugin & ".dll=IO,5", "[Ports]", "COM5=" & dir & "/COM5"})
-            Assert.True(h.Logged("contains older firmware"))
-        End Using
-        plm.Kill()
-        socat.Kill()
     End Sub
 
     <Fact>
@@ -148,8 +122,7 @@ Public Class InsteonTests
             lamp.name = "Reading Lamp"
             lamp.location = "Study"
             m.Host.Call(Plugin, "HSEvent", New Object() {New Object() {32, 0, 0, lamp.ref}})
-            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
-            CoreHost.WaitFor(Function() ini.GetFile("Device 1", "DeviceName") = "Reading Lamp" AndAlso ini.GetFile("Device 1", "DeviceLocation") = "Study")
+            CoreHost.WaitFor(Function() Setting("Device 1", "DeviceName") = "Reading Lamp" AndAlso Setting("Device 1", "DeviceLocation") = "Study")
         End Using
     End Sub
 
@@ -186,8 +159,7 @@ Public Class InsteonTests
             Dim c As New PageClient
             Assert.Contains("You have 2 internal Insteon device(s) registered", c.Get("/insteon_config"))
             Assert.Contains("Your settings have been saved", Click(c, 0, "Save Changes On This Page", "hopsallowed=3", "numretries=2", "timeout=2", "loglevel=2"))
-            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
-            Assert.Equal({"3", "2", "2", "2"}, {ini.GetFile("Config", "MaxHops"), ini.GetFile("Config", "NumRetries"), ini.GetFile("Config", "WaitTimeout"), ini.GetFile("Config", "DetailedLog")})
+            Assert.Equal({"3", "2", "2", "2"}, {Setting("Config", "MaxHops"), Setting("Config", "NumRetries"), Setting("Config", "WaitTimeout"), Setting("Config", "DetailedLog")})
             Assert.Contains("A report was generated", Click(c, 0, "Generate Support Log File"))
             Assert.True(IO.File.Exists(IO.Path.Combine(CoreHost.Dir, "config/Insteon Error Report.Log")))
         End Using
@@ -204,8 +176,7 @@ Public Class InsteonTests
             CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("Garage Heater") IsNot Nothing)
             Assert.True(m.Printed("SEND 77.88.99 10 00"))
             Assert.True(m.Printed("SEND 77.88.99 29 "))
-            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
-            Assert.Equal("0209", ini.GetFile("Device 3", "DeviceType"))
+            Assert.Equal("0209", Setting("Device 3", "DeviceType"))
             Assert.Contains("devicecheck3", Click(c, 250, "Continue"))
             Click(c, 1, "Add a New Insteon Device")
             Assert.Contains("Main Insteon Configuration Page", Click(c, 21, "Confirm Add Device", "id1=7Z", "id2=88", "id3=99", "name=Bad", "location=Garage", "interval=0"))
@@ -221,8 +192,7 @@ Public Class InsteonTests
             Click(c, 0, "Manage Devices")
             Assert.Contains("Tap-link mode", Click(c, 1, "Tap-Add New Insteon Devices"))
             m.Type("linked 0A.0B.0C 1 01.20")
-            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
-            CoreHost.WaitFor(Function() ini.GetFile("Device 3", "DeviceID") = "0A.0B.0C")
+            CoreHost.WaitFor(Function() Setting("Device 3", "DeviceID") = "0A.0B.0C")
             Click(c, 251, "Done Tap-Adding Devices")
             CoreHost.WaitFor(Function() m.Printed("LINKING OFF"))
         End Using
@@ -249,11 +219,10 @@ Public Class InsteonTests
     Public Sub DevicesAreListedEditedReReadMappedAndDeleted()
         Using m As New Modem("11.22.33", "44.55.66")
             Dim c As New PageClient
-            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
             c.Get("/insteon_config")
             Assert.Contains("devicecheck2", Click(c, 0, "Manage Devices"))
             Assert.DoesNotContain("devicecheck2", Click(c, 1, "Set Filter", "locationfilter=1"))
-            Assert.Equal("1", ini.GetFile("Config", "DeviceLocationFilterIndex"))
+            Assert.Equal("1", Setting("Config", "DeviceLocationFilterIndex"))
             Click(c, 1, "Set Filter", "locationfilter=0")
             Assert.Contains("Currently Linked Devices", Click(c, 1, "Map Device Interconnections"))
             Click(c, 22, "Main Configuration Page")
@@ -262,7 +231,7 @@ Public Class InsteonTests
             Click(c, 255, "Continue")
             Assert.Contains("name=""name""", Click(c, 1, "Edit Selected Device", "devicecheck1=checked"))
             Click(c, 20, "Save Changes", "name=Desk+Lamp", "location=Study", "interval=5")
-            CoreHost.WaitFor(Function() ini.GetFile("Device 1", "DeviceName") = "Desk Lamp" AndAlso ini.GetFile("Device 1", "PollingInterval") = "5")
+            CoreHost.WaitFor(Function() Setting("Device 1", "DeviceName") = "Desk Lamp" AndAlso Setting("Device 1", "PollingInterval") = "5")
             Assert.NotNull(m.Host.Core.hs.GetDeviceEx("Study Desk Lamp"))
             Click(c, 20, "Re-Read Device Links and Settings")
             Assert.True(m.Printed("SEND 11.22.33 2B F8"))
@@ -273,7 +242,7 @@ Public Class InsteonTests
             Click(c, 26, "Yes")
             CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("Hall Fan") Is Nothing)
             Assert.True(m.Printed("LINK 80 44.55.66"))
-            Assert.Equal("1", ini.GetFile("Config", "NumDevices"))
+            Assert.Equal("1", Setting("Config", "NumDevices"))
         End Using
     End Sub
 
@@ -303,19 +272,18 @@ Public Class InsteonTests
     Public Sub TheEditPageProgramsTheDeviceDeletesALinkAndReplacesTheDevice()
         Using m As New Modem("11.22.33", "44.55.66", "0D.0E.0F/01.01")
             Dim c As New PageClient
-            Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/Insteon.ini")}
             c.Get("/insteon_config")
             Click(c, 0, "Manage Devices")
             Click(c, 1, "Edit Selected Device", "devicecheck1=checked")
             Click(c, 20, "Setup / Program Device for Use With BravoBex")
-            CoreHost.WaitFor(Function() ini.GetFile("Device 1", "NumLinks") <> "")
+            CoreHost.WaitFor(Function() Setting("Device 1", "NumLinks") <> "")
             Assert.Contains("removelink1", Click(c, 250, "Continue") & Click(c, 20, "Delete a Link Entry"))
             Assert.Contains("Links were deleted.", Click(c, 23, "Delete Selected Links", "removelink1=checked"))
             Assert.True(m.Printed("SEND 11.22.33 29 22"))
             Click(c, 250, "Continue")
             Assert.Contains("DO IT NOW", Click(c, 20, "Replace / Swap Out This Device"))
             Click(c, 24, "DO IT NOW", "id1=0D", "id2=0E", "id3=0F")
-            CoreHost.WaitFor(Function() ini.GetFile("Device 1", "DeviceID") = "0D.0E.0F")
+            CoreHost.WaitFor(Function() Setting("Device 1", "DeviceID") = "0D.0E.0F")
         End Using
     End Sub
 End Class

@@ -25,19 +25,8 @@ Public Class MediaPlayerTests
         Return h.Call(Plugin, "GetMusicAPI", 1)
     End Function
 
-    Private Shared Function Ours(ByVal h As CoreHost) As List(Of DeviceClass)
-        Dim found As New List(Of DeviceClass)
-        Dim e As DeviceEnumerator = h.Core.hs.GetDeviceEnumerator
-        Do While Not e.Finished
-            Dim dv As DeviceClass = e.GetNext
-            If dv.interface = "Media Player" Then found.Add(dv)
-        Loop
-        Return found
-    End Function
-
     Private Shared Function Setting(ByVal key As String) As String
-        Dim ini As New CiniFile With {.INIFile = IO.Path.Combine(CoreHost.Dir, "config/mediaplayer.ini")}
-        Return ini.GetFile("Settings", key)
+        Return CoreHost.Setting("mediaplayer.ini", "Settings", key)
     End Function
 
     <Fact>
@@ -45,8 +34,8 @@ Public Class MediaPlayerTests
         Using h As CoreHost = Start()
             Assert.True(h.Logged("Plug-in Media Player started"))
             Assert.True(IO.Directory.Exists(IO.Path.Combine(CoreHost.Dir, "html/MediaPlayer")))
-            Assert.Equal({"1", "2", "3", "4", "5"}, Ours(h).Select(Function(d) d.dc).OrderBy(Function(d) d).ToArray)
-            Assert.Contains("Play", Ours(h).First(Function(d) d.dc = "1").buttons)
+            Assert.Equal({"1", "2", "3", "4", "5"}, h.Devices("Media Player").Select(Function(d) d.dc).OrderBy(Function(d) d).ToArray)
+            Assert.Contains("Play", h.Devices("Media Player").First(Function(d) d.dc = "1").buttons)
             Assert.NotNull(h.Core.hs.GetEventEx("Media Player Controls VR"))
             Assert.NotNull(h.Core.hs.GetEventEx("Media Player Artist VR"))
             Assert.Contains("mediaplayer/MusicPage.aspx", New PageClient().Get("/Media_Player_control"))
@@ -149,7 +138,7 @@ Public Class MediaPlayerTests
         Using h As CoreHost = Start(library)
             Dim music As Object = Api(h)
             music.PlayMusic("Anna Berg")
-            CoreHost.WaitFor(Function() Ours(h).First(Function(d) d.dc = "1").dev_string.Contains("Playing <b>Slow River</b>"))
+            CoreHost.WaitFor(Function() h.Devices("Media Player").First(Function(d) d.dc = "1").dev_string.Contains("Playing <b>Slow River</b>"))
             Dim lines As List(Of String) = IO.File.ReadAllLines(library).ToList
             lines.Insert(1, "Harbour Bells" & vbTab & "Anna Berg" & vbTab & "Anna Berg" & vbTab & "Quiet Hours")
             IO.File.WriteAllLines(library, lines)
