@@ -112,6 +112,8 @@ Public Class UpdaterTests
             page = Click(c, "ButNext", "4%7CLamp+Control=on")
             Assert.Contains("The following updates will be installed:", page)
             Assert.True(Enabled(page, "ButNext"))
+            Assert.Contains("Select the updates you wish to install", Click(c, "ButMore"))
+            Click(c, "ButNext", "4%7CLamp+Control=on")
 
             page = Click(c, "ButNext")
             Assert.Contains("Update Download Status", page)
