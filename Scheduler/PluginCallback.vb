@@ -29,13 +29,12 @@ Public Class PluginCallback
     ''' Runs the events whose trigger is trig; False when no event has it.
     ''' </summary>
     Public Function CheckTrigger(ByVal trig As String) As Boolean
-        Dim fired As Boolean
+        Dim names() As String = PreCheckTrigger(trig)
 
-        For Each ev As EventClass In core.Config.Events.Where(Function(e) e.trigger <> "" AndAlso e.trigger = trig).ToList
-            core.hs.WriteLog("Event", "Event Trigger " & ev.name & " (" & trig & ")")
-            fired = True
+        For Each name As String In names
+            core.hs.WriteLog("Event", "Event Trigger " & name & " (" & trig & ")")
         Next
-        Return fired
+        Return names.Length > 0
     End Function
 
     ''' <summary>

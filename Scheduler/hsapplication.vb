@@ -316,9 +316,6 @@ Public Class hsapplication
         Return vbCrLf & "</body></html>"
     End Function
 
-    ''' <summary>
-    ''' The edition of the licence the core holds ("Standard" without one).
-    ''' </summary>
     Public ReadOnly Property ApplicationName() As String
         Get
             Return "BravoBex"
@@ -374,6 +371,9 @@ Public Class hsapplication
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' The edition of the licence the core holds ("Standard" without one).
+    ''' </summary>
     Public Function Edition() As String
         Return core.gEdition
     End Function
