@@ -430,8 +430,8 @@ Public Class hsapplication
     ''' </summary>
     Public Sub UpdaterStartDownloads()
         SyncLock Me
-            If Downloader IsNot Nothing AndAlso Downloader.IsAlive Then Exit Sub
             StopDownloads = False
+            If Downloader IsNot Nothing AndAlso Downloader.IsAlive Then Exit Sub
             Downloader = New Threading.Thread(AddressOf DownloadPending)
             Downloader.IsBackground = True
             Downloader.Start()
@@ -457,6 +457,7 @@ Public Class hsapplication
                 Using w As New Net.WebClient
                     w.DownloadFile(If(parts(2).Trim.StartsWith("http"), parts(2).Trim, server & file), IO.Path.Combine(Updates2, "zips", file))
                 End Using
+                If StopDownloads OrElse Not IO.File.Exists(queue) Then Exit Do
                 IO.File.AppendAllText(IO.Path.Combine(Updates2, "pending.txt"), line & vbCrLf)
                 WriteLog("Updater", "Downloaded " & parts(0))
             Catch ex As Exception

@@ -191,7 +191,8 @@ Imports Belikov.GenuineChannels.GenuineTcp
             lMainWidth = CInt(Val(Trim$(GetINISetting("Settings", "MainWidth", "640"))))
             lMainHeight = CInt(Val(Trim$(GetINISetting("Settings", "MainHeight", "480"))))
             ' These values override the 292 x 266 client size set in InitSystemTrayIcon, which
-            ' runs just before.
+            ' runs just before, and the designer's CenterScreen.
+            Me.StartPosition = FormStartPosition.Manual
             Me.Left = lMainLeft
             Me.Top = lMainTop
             Me.Width = lMainWidth
@@ -1754,7 +1755,7 @@ Imports Belikov.GenuineChannels.GenuineTcp
     End Sub
     Private Sub SubMenuInfraredSignals_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SubMenuInfraredSignals.Click
         ' Launch the IR script page
-        LaunchBrowser("\irsg")
+        LaunchBrowser("/irsg")
     End Sub
     ''' <summary>
     ''' With gUseIEBrowser set, the URL is passed to Internet Explorer with -new. Otherwise the URL

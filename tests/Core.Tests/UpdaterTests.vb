@@ -31,9 +31,24 @@ Public Class UpdaterTests
             Host = New CoreHost(New String() {}, New String() {"gWebUserRights=" & rights, "gUpdaterURL=http://127.0.0.1:8751/"}, New String() {})
         End Sub
 
+        ''' <summary>
+        ''' Holds the server's answers (a download stays running) or lets them go again.
+        ''' </summary>
+        Public Sub Hold(ByVal held As Boolean)
+            Process.Start("kill", If(held, "-STOP ", "-CONT ") & server.Id).WaitForExit()
+        End Sub
+
+        ''' <summary>
+        ''' Waits until the server has answered for name.
+        ''' </summary>
+        Public Sub Served(ByVal name As String)
+            Do Until server.StandardOutput.ReadLine().EndsWith(name)
+            Loop
+        End Sub
+
         Public Sub Dispose() Implements IDisposable.Dispose
             Host.Dispose()
-            If server IsNot Nothing Then server.Kill()
+            If server IsNot Nothing Then Hold(False) : server.Kill()
         End Sub
     End Class
 
@@ -129,6 +144,47 @@ Public Class UpdaterTests
 
             page = Click(c, "ButCancelPending")
             Assert.False(IO.File.Exists(pending))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The install step with Lamp Control's download held by the server; the status page.
+    ''' </summary>
+    Private Shared Function InstallHeld(ByVal u As Updater, ByVal c As PageClient) As String
+        c.Get(Url)
+        Click(c, "ButNext")
+        Click(c, "ButNext")
+        Click(c, "ButNext", "4%7CLamp+Control=on")
+        u.Hold(True)
+        Return Click(c, "ButNext")
+    End Function
+
+    <Fact>
+    Public Sub PackagesQueuedWhileADownloadRunsAreDownloaded()
+        Using u As New Updater
+            Dim c As New PageClient
+            InstallHeld(u, c)
+            Click(c, "ButMore")
+            Click(c, "ButNext", "7%7CNight+Script=on")
+            Assert.Contains("Update Download Status", Click(c, "ButNext"))
+            u.Hold(False)
+            Dim pending As String = IO.Path.Combine(CoreHost.Dir, "updates2/pending.txt")
+            CoreHost.WaitFor(Function() IO.File.Exists(pending) AndAlso IO.File.ReadAllText(pending).Contains("Night Script,"))
+            Assert.Contains("Lamp Control,", IO.File.ReadAllText(pending))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CancelPendingWhileADownloadRunsLeavesNothingQueued()
+        Using u As New Updater
+            Dim c As New PageClient
+            InstallHeld(u, c)
+            Click(c, "ButCancelPending")
+            u.Hold(False)
+            u.Served("lampcontrol.zip")
+            Threading.Thread.Sleep(1000)
+            Assert.False(IO.File.Exists(IO.Path.Combine(CoreHost.Dir, "updates2/pending.txt")))
+            Assert.False(IO.File.Exists(IO.Path.Combine(CoreHost.Dir, "updates2/DownloadPending.txt")))
         End Using
     End Sub
 

@@ -105,13 +105,15 @@ Public Class ConsoleMenuTests
         Process.Start("chmod", "+x " & browser).WaitForExit()
         If IO.File.Exists(opened) Then IO.File.Delete(opened)
         Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\IEXPLORE.EXE").SetValue("", browser)
-        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "DisableSplash=True", "gUseIEBrowser=True", "gWebSvrPort=8791")
+        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "DisableSplash=True", "gUseIEBrowser=True", "gWebSvrPort=8791", "gSelectedIRInterface=IR")
         Using h As New ConsoleHost
             h.Run(Sub() h.Form.SubMenuDevices.PerformClick())
             ConsoleHost.WaitFor(Function() IO.File.Exists(opened))
             h.Run(Sub() h.Form.SubMenuUpdates.PerformClick())
             ConsoleHost.WaitFor(Function() IO.File.ReadAllLines(opened).Length = 2)
-            Assert.Equal({"-new http://127.0.0.1:8791/stat", "-new http://127.0.0.1:8791/updater/updater.aspx"}, IO.File.ReadAllLines(opened))
+            h.Run(Sub() h.Form.SubMenuInfraredSignals.PerformClick())
+            ConsoleHost.WaitFor(Function() IO.File.ReadAllLines(opened).Length = 3)
+            Assert.Equal({"-new http://127.0.0.1:8791/stat", "-new http://127.0.0.1:8791/updater/updater.aspx", "-new http://127.0.0.1:8791/irsg"}, IO.File.ReadAllLines(opened))
 
             h.Run(Sub() h.Form.MenuView.ShowDropDown())
             Assert.False(h.Run(Function() h.Form.SubMenuStartPage.Enabled))

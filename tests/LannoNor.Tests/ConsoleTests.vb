@@ -19,8 +19,9 @@ Public Class ConsoleTests
 
     <Fact>
     Public Sub StartOpensTheWindowOnTheCoreWithTheSettingsShown()
-        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "configfile=House.xml", "gXcloses=True", "gMinimizeToSystemTray=False", "DisableSplash=False")
+        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "configfile=House.xml", "gXcloses=True", "gMinimizeToSystemTray=False", "DisableSplash=False", "MainLeft=40", "MainTop=30")
         Using h As New ConsoleHost
+            Assert.Equal(New Point(40, 30), h.Run(Function() h.Form.Location))
             Assert.True(h.Run(Function() Application.OpenForms.OfType(Of FrmSplash).Any))
             Assert.Equal("BravoBex - House.xml", h.Run(Function() h.Form.Text))
             Assert.Equal("Idle", h.Run(Function() h.Form.StatusBarPanel1.Text))
