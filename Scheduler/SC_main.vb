@@ -157,6 +157,26 @@ Public Class SC_main
     End Function
 
     ''' <summary>
+    ''' Hands an event of the core to the HSEvent of each plug-in registered for its type parms(0)
+    ''' (hs.RegisterEventCB), on the core's UI thread: {8, True} and {8, False} when an announcement
+    ''' starts and ends, {32, 0, 0, ref} when a device's configuration changed.
+    ''' </summary>
+    Public Sub RaiseHSEvent(ByVal ParamArray parms() As Object)
+        Dim targets As List(Of Object)
+
+        SyncLock hs.EventCallbacks
+            targets = hs.EventCallbacks.Where(Function(c) c.Key = CInt(parms(0))).Select(Function(c) c.Value).ToList
+        End SyncLock
+        For Each pi As Object In targets
+            Try
+                RunOnUI(Function() CallByName(pi, "HSEvent", CallType.Method, New Object() {parms}))
+            Catch ex As Exception
+                hs.WriteLog("Error", "Event " & CStr(parms(0)) & " of plug-in " & pi.name & ": " & ex.Message)
+            End Try
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Upper-case DNS name of this machine's "localhost", the same name the console resolves, so a
     ''' console on this host sees itself as local.
     ''' </summary>

@@ -1005,7 +1005,7 @@ Partial Public Class HSPI
                     Stat = Stat & "<br>" & vbCrLf
                     Stat = Stat & FormButton("button", "Save Changes", "", "", "formbutton", True)
                     Stat = Stat & FormButton("button", "Main Device Menu", "", "", "formbutton", True)
-                    Stat = Stat & FormButton("button", "Setup / Program Device for Use With HomeSeer", "", "", "formbutton", True)
+                    Stat = Stat & FormButton("button", "Setup / Program Device for Use With BravoBex", "", "", "formbutton", True)
 
                     Stat = Stat & "<hr noshade>"
                     Stat = Stat & "Device Utility Functions"

@@ -105,12 +105,11 @@ Partial Public Class HSPI
                                         SaveIntSetting("Config", "WaitTimeout", timeout)
                                         gWaitTimeout = timeout
                                         SaveIntSetting("Config", "DetailedLog", logLevel)
+                                        SaveBoolSetting("Config", "DoCleanups", DevCleanupFlag)
                                         ' These run after the saves, so anything they read from
                                         ' settings picks up the new values.
                                         gLogManager.ResetLogLevel()
                                         LoadGlobalConfigs()
-
-                                        SaveBoolSetting("Config", "DoCleanups", DevCleanupFlag)
 
                                         ' show a page with the result
                                         gHTMLInfoMessage = "Your settings have been saved."
@@ -149,7 +148,7 @@ Partial Public Class HSPI
                     Next
                 Case 1
                     ' this is on the devices configuration with the list of devices and all controls
-                    For idx2 = 1 To gNumDevices
+                    For idx2 = 1 To UBound(gHTMLSelectedArray)
                         gHTMLSelectedArray(idx2) = False
                     Next
                     For idx = 0 To lPairs - 1

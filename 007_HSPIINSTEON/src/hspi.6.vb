@@ -310,9 +310,8 @@ Partial Public Class HSPI
         Dim Name, Value As String
         Dim Vals() As String
         Dim SpecialValList As String = GetStringSetting("Device " & Trim(Str(DeviceIndex)), "EEValues", "")
-        ' An empty or missing list returns "" rather than DefaultValue. DefaultValue applies only
-        ' when the list exists but holds no matching name.
-        If SpecialValList = "" Then Return ""
+        ' An empty or missing list, like a list that holds no matching name, returns DefaultValue.
+        If SpecialValList = "" Then Return DefaultValue
         Vals = Split(SpecialValList, ",")
         For k = 0 To UBound(Vals)
             Dim EqualPos = Vals(k).IndexOf("=")      'is there any other way to do this?

@@ -6,8 +6,13 @@ Imports Scheduler
 ''' Starts the core in the program's folder with the plug-ins that config\settings.ini lists, prints
 ''' the core's log, and reads lines:
 '''   PLUGIN MEMBER ARG...   calls MEMBER of the plug-in loaded from PLUGIN.dll and prints its answer
-'''                          (an argument in double quotes may hold spaces; nothing passes Nothing)
+'''                          (an argument in double quotes may hold spaces; nothing passes Nothing;
+'''                          0x and hex digits pass those bytes, as a Byte()); an answer that is an
+'''                          array prints its items, one that is an object is kept for api
+'''   api MEMBER ARG...      calls MEMBER of the object last answered (a player's music API)
 '''   plc A1 on              the CM15A driver receives "A1 on" from the power line
+'''   rename A1 "NAME" "LOCATION"   the device UI renames a device: the core raises the change
+'''   announce start|end     the speech engine starts or ends an announcement: the core raises it
 '''   quit                   shuts the core down
 ''' </summary>
 Module DeviceControl
@@ -25,6 +30,7 @@ Module DeviceControl
         ui.Start()
         ready.WaitOne()
 
+        Dim api As Object = Nothing
         Dim line As String = Console.ReadLine()
         Do While line IsNot Nothing AndAlso line.Trim.ToLower <> "quit"
             Dim w() As String = Text.RegularExpressions.Regex.Matches(line, """([^""]*)""|\S+").Cast(Of Text.RegularExpressions.Match).Select(Function(m) If(m.Groups(1).Success, m.Groups(1).Value, m.Value)).ToArray
@@ -34,9 +40,31 @@ Module DeviceControl
                                      ActiveHomeScriptLib.ActiveHome.Receive(String.Join(" ", w, 1, w.Length - 1))
                                      Return Nothing
                                  End Function)
+                ElseIf w.Length = 4 AndAlso w(0).ToLower = "rename" Then
+                    Dim dv As DeviceClass = core.hs.GetDeviceByRef(core.hs.GetDeviceRef(w(1)))
+                    dv.name = w(2)
+                    dv.location = w(3)
+                    core.RaiseHSEvent(32, 0, 0, dv.ref)
+                ElseIf w.Length = 2 AndAlso w(0).ToLower = "announce" Then
+                    core.RaiseHSEvent(8, w(1).ToLower = "start")
                 ElseIf w.Length > 1 Then
-                    Dim args() As Object = w.Skip(2).Select(Function(a) If(a.ToLower = "nothing", Nothing, CObj(a))).ToArray
-                    Console.WriteLine("= " & CStr(core.CallPlugin(w(0), w(1), args)))
+                    Dim args() As Object = w.Skip(2).Select(Function(a) If(a.ToLower = "nothing", Nothing, If(a.StartsWith("0x"), CObj(Enumerable.Range(1, a.Length \ 2 - 1).Select(Function(i) Convert.ToByte(a.Substring(2 * i, 2), 16)).ToArray), a))).ToArray
+                    Dim answer As Object
+                    If w(0).ToLower = "api" Then
+                        answer = CallByName(api, w(1), CallType.Method, args)
+                    Else
+                        answer = core.CallPlugin(w(0), w(1), args)
+                    End If
+                    If TypeOf answer Is Array Then
+                        For Each item As Object In CType(answer, Array)
+                            Console.WriteLine("= " & CStr(item))
+                        Next
+                    ElseIf answer IsNot Nothing AndAlso Convert.GetTypeCode(answer) = TypeCode.Object Then
+                        api = answer
+                        Console.WriteLine("= " & TypeName(answer) & " (kept for api)")
+                    Else
+                        Console.WriteLine("= " & CStr(answer))
+                    End If
                 End If
             Catch ex As Exception
                 Console.WriteLine("! " & ex.Message)

@@ -1,7 +1,8 @@
 ' Stand-in for the X10 CM11A power-line interface, a device these machines lack. It sits on the
 ' other end of a pseudo-terminal pair (socat) and answers the PC as the interface does:
 '   mono CM11A.exe DEVICE
-' It prints each X10 command it is sent ("ADDRESS A1", "A1+A3 ON"), and a typed line makes the power line report
+' It prints each X10 command it is sent ("ADDRESS A1", "A1+A3 ON") and each page of macro memory
+' ("EEPROM 010" and its 16 bytes in hex), and a typed line makes the power line report
 ' one ("A1 ON", "A1+A3 DIM 40", "A ALL UNITS OFF"); "clock" asks the PC for the time.
 Imports System.IO
 Imports System.Threading
@@ -107,7 +108,7 @@ Module CM11A
                     Case b = &HFB
                         For i As Integer = 1 To 18 : frame.Add(ReadByte()) : Next
                         Send(Checksum(frame, 1))
-                        frameText = "EEPROM " & (frame(1) * 256 + frame(2)).ToString("X3")
+                        frameText = "EEPROM " & (frame(1) * 256 + frame(2)).ToString("X3") & " " & String.Join(" ", frame.Skip(3).Select(Function(x) x.ToString("X2")))
                     Case b = 7
                         For i As Integer = 1 To 4 : frame.Add(ReadByte()) : Next
                         Send(Checksum(frame, 0))

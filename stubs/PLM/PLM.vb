@@ -53,6 +53,8 @@ Module PLM
             d.ID = Bytes(parts(0).Split("/"c)(0))
             ' One link record, at the top of its database: a responder of the modem's group 1.
             Array.Copy(New Byte() {&HA2, 1}.Concat(Modem).Concat({&HFE, &H1F, 1}).ToArray, 0, d.Links, &HFF8, 8)
+            ' Its local on level (memory 0x32) is that of a new device: full on.
+            d.Links(&H32) = &HFE
             If parts(0).Contains("/") Then d.Category = Bytes(parts(0).Split("/"c)(1))
             Devices.Add(d)
         Next
@@ -131,15 +133,18 @@ Module PLM
     End Sub
 
     ''' <summary>
-    ''' The addressed device's 0x50 answer to a direct message (to, flags, cmd1, cmd2).
+    ''' The addressed device's 0x50 answer to a direct message (to, flags, cmd1, cmd2). A group
+    ''' clean-up (flags 0x4F, cmd2 the group) is acted on as the group's on or off and acknowledged
+    ''' with the clean-up ACK's flags (0x6B), echoing its command and group.
     ''' </summary>
     Private Sub Answer(ByVal data() As Byte)
         Dim d As Device = Devices.FirstOrDefault(Function(x) x.ID.SequenceEqual(data.Take(3)))
         If d Is Nothing OrElse d.Silent Then Exit Sub
         Dim cmd1 As Byte = data(4), cmd2 As Byte = data(5)
+        Dim cleanup As Boolean = data(3) = &H4F
         Threading.Thread.Sleep(50)
         Select Case cmd1
-            Case &H11 : d.Level = cmd2
+            Case &H11 : d.Level = If(cleanup, CByte(255), cmd2)
             Case &H12 : d.Level = 255 : cmd2 = 255
             Case &H13, &H14 : d.Level = 0 : cmd2 = 0
             Case &H15 : d.Level = CByte(Math.Min(255, d.Level + 8)) : cmd2 = d.Level
@@ -151,7 +156,7 @@ Module PLM
                 cmd2 = d.Links(d.Address And &HFFF)
             Case &H29 : d.Links(d.Address And &HFFF) = cmd2
         End Select
-        Send(New Byte() {2, &H50}.Concat(d.ID).Concat(Modem).Concat({&H2B, cmd1, cmd2}).ToArray)
+        Send(New Byte() {2, &H50}.Concat(d.ID).Concat(Modem).Concat(If(cleanup, New Byte() {&H6B, data(4), data(5)}, New Byte() {&H2B, cmd1, cmd2})).ToArray)
         If data(4) = &H10 Then
             Threading.Thread.Sleep(50)
             Send(New Byte() {2, &H50}.Concat(d.ID).Concat(d.Category).Concat({&H9B, &H8B, &H1, &H0}).ToArray)

@@ -51,10 +51,11 @@ Public Class CM11ATests
             h.Call("HSPI_CM11A", "Exec", Nothing, "D", "", 16, 0, 0, 0)
             CoreHost.WaitFor(Function() i.Count("EEPROM") = 65)
             Assert.True(i.Lines.IndexOf("D1 OFF") < i.Lines.IndexOf("D2 ON"))
-            Assert.True(i.Lines.IndexOf("D2 ON") < i.Lines.IndexOf("EEPROM 000"))
+            Assert.True(i.Lines.IndexOf("D2 ON") < i.Lines.FindIndex(Function(l) l.StartsWith("EEPROM 000")))
 
-            h.Call("HSPI_CM11A", "DownloadMacroData", New Byte(1023) {}, False)
+            h.Call("HSPI_CM11A", "DownloadMacroData", Enumerable.Range(0, 1024).Select(Function(n) CByte(n Mod 251)).ToArray, False)
             CoreHost.WaitFor(Function() i.Count("EEPROM") = 129)
+            Assert.True(i.Printed("EEPROM 3F0 04 05 06 07 08 09 0A 0B 0C 0D 0E 0F 10 11 12 13"))
         End Using
     End Sub
 

@@ -1,4 +1,5 @@
 Imports Scheduler
+Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' The INSTEON plug-in loaded by the core, against the PLM stand-in on a pseudo-terminal pair,
@@ -107,11 +108,14 @@ Public Class InsteonTests
 
     <Fact>
     Public Sub AButtonPressSetsTheDeviceAndFiresItsTrigger()
-        Using m As New Modem("11.22.33")
+        Using m As New Modem("11.22.33", "44.55.66")
             m.Host.Core.hs.NewEventEx("Lamp pressed").trigger = "Insteon" & Chr(2) & "Insteon Special Triggers" & Chr(2) & " [11.22.33:1]" & Chr(2) & "Transmits an On Command"
             m.Type("press 11.22.33 on")
             CoreHost.WaitFor(Function() m.Lamp.status = 2)
             CoreHost.WaitFor(Function() m.Host.Logged("Event Trigger Lamp pressed"))
+            ' The fan's EEValues are empty: its on level is the default, full on.
+            m.Type("press 44.55.66 on")
+            CoreHost.WaitFor(Function() m.Fan.status = 2)
         End Using
     End Sub
 
@@ -121,7 +125,7 @@ Public Class InsteonTests
             Dim lamp As DeviceClass = m.Lamp
             lamp.name = "Reading Lamp"
             lamp.location = "Study"
-            m.Host.Call(Plugin, "HSEvent", New Object() {New Object() {32, 0, 0, lamp.ref}})
+            m.Host.Core.RaiseHSEvent(32, 0, 0, lamp.ref)
             CoreHost.WaitFor(Function() Setting("Device 1", "DeviceName") = "Reading Lamp" AndAlso Setting("Device 1", "DeviceLocation") = "Study")
         End Using
     End Sub
@@ -235,6 +239,7 @@ Public Class InsteonTests
             Assert.NotNull(m.Host.Core.hs.GetDeviceEx("Study Desk Lamp"))
             Click(c, 20, "Re-Read Device Links and Settings")
             Assert.True(m.Printed("SEND 11.22.33 2B F8"))
+            Assert.Contains("DefaultOnLevel=254", Setting("Device 1", "EEValues"))
             Click(c, 250, "Continue")
             Assert.Contains("Continue", Click(c, 1, "Update programming on all new and updated devices"))
             Click(c, 250, "Continue")
@@ -243,6 +248,10 @@ Public Class InsteonTests
             CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("Hall Fan") Is Nothing)
             Assert.True(m.Printed("LINK 80 44.55.66"))
             Assert.Equal("1", Setting("Config", "NumDevices"))
+            Assert.Equal(1, Regex.Matches(Click(c, 1, "Delete Selected Device(s)", "devicecheck1=checked"), "Insteon Address:").Count)
+            Click(c, 26, "Yes")
+            CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("Study Desk Lamp") Is Nothing)
+            Assert.True(m.Printed("LINK 80 11.22.33"))
         End Using
     End Sub
 
@@ -269,12 +278,37 @@ Public Class InsteonTests
     End Sub
 
     <Fact>
+    Public Sub AGroupCommandCleansUpItsMembersUntilCleanUpsAreSwitchedOff()
+        Using m As New Modem("11.22.33", "44.55.66")
+            Dim c As New PageClient
+            c.Get("/insteon_config")
+            Click(c, 0, "Manage Groups")
+            Click(c, 2, "Add a new Insteon Group")
+            Click(c, 4, "Add And Program Group", "name=Evening", "location=House", "grpparticipate1=checked", "onlevel1=20", "ramprate1=31")
+            CoreHost.WaitFor(Function() m.Host.Core.hs.GetDeviceEx("House Evening") IsNot Nothing)
+            Dim group As DeviceClass = m.Host.Core.hs.GetDeviceEx("House Evening")
+            m.Host.Call(Plugin, "SetIOEx", Nothing, group.hc, group.dc, 19, 1, 0, 0, "", "")
+            CoreHost.WaitFor(Function() m.Printed("SEND 11.22.33 11 01"))
+            Threading.Thread.Sleep(2500)
+            Assert.Equal(1, m.Count("SEND 11.22.33 11 01"))
+
+            Click(c, 250, "Continue")
+            Click(c, 0, "Save Changes On This Page", "hopsallowed=3", "numretries=1", "timeout=1", "loglevel=1")
+            Assert.Equal("0", Setting("Config", "DoCleanups"))
+            m.Host.Call(Plugin, "SetIOEx", Nothing, group.hc, group.dc, 19, 2, 0, 0, "", "")
+            CoreHost.WaitFor(Function() m.Printed("SEND 00.00.01 13"))
+            Threading.Thread.Sleep(1500)
+            Assert.False(m.Printed("SEND 11.22.33 13 01"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheEditPageProgramsTheDeviceDeletesALinkAndReplacesTheDevice()
         Using m As New Modem("11.22.33", "44.55.66", "0D.0E.0F/01.01")
             Dim c As New PageClient
             c.Get("/insteon_config")
             Click(c, 0, "Manage Devices")
-            Click(c, 1, "Edit Selected Device", "devicecheck1=checked")
+            Assert.Contains("value=""Setup / Program Device for Use With BravoBex""", Click(c, 1, "Edit Selected Device", "devicecheck1=checked"))
             Click(c, 20, "Setup / Program Device for Use With BravoBex")
             CoreHost.WaitFor(Function() Setting("Device 1", "NumLinks") <> "")
             Assert.Contains("removelink1", Click(c, 250, "Continue") & Click(c, 20, "Delete a Link Entry"))
