@@ -77,6 +77,9 @@ Friend Class WebServer
             Dim plugin As Object = core.hs.LinkObject(path)
             If plugin IsNot Nothing Then
                 ServePlugin(ctx, plugin, path, body)
+            ElseIf String.Compare(IO.Path.GetFileName(path), "MusicPage.aspx", True) = 0 Then
+                ctx.Response.ContentType = "text/html"
+                Send(ctx, Text.Encoding.UTF8.GetBytes(MusicPage.Render(core, ctx.Request.Url.Query, Text.Encoding.UTF8.GetString(body))))
             ElseIf path.EndsWith(".aspx", StringComparison.OrdinalIgnoreCase) Then
                 ServeAsp(ctx, path, body)
             ElseIf path <> "" AndAlso IO.File.Exists(IO.Path.Combine(HtmlDir, path)) Then

@@ -470,11 +470,17 @@ Public Class hsapplication
         Loop
     End Sub
 
+    ''' <summary>
+    ''' config\FileName; as on Windows, an existing file there whose name differs only in case is
+    ''' the same file.
+    ''' </summary>
     Friend Function IniFile(ByVal FileName As String) As CiniFile
         Dim ini As New CiniFile
+        Dim folder As String = IO.Path.Combine(core.AppPath, "config")
 
         If FileName = "" Then FileName = "settings.ini"
-        ini.INIFile = core.AppPath & "\config\" & FileName
+        If IO.Directory.Exists(folder) Then FileName = If(IO.Path.GetFileName(IO.Directory.GetFiles(folder).FirstOrDefault(Function(f) String.Compare(IO.Path.GetFileName(f), FileName, True) = 0)), FileName)
+        ini.INIFile = IO.Path.Combine(folder, FileName)
         Return ini
     End Function
 End Class

@@ -1139,13 +1139,15 @@ Public Class HSMusicAPI
 
 
     Private Sub UpdatePlayerStatus()
+        Dim songChanged As Boolean
         Try
             If itunes.CurrentTrack Is Nothing = False Then
                 If itunes.PlayerState = ITPlayerState.ITPlayerStatePlaying Then 'this will only be called while things are actually playing
                     ' SongChanged fires only while playing, and it is checked before
-                    ' gCurrentStreamTitle is updated. A change seen while stopped is taken in
-                    ' without a notification.
-                    If gCurrentStreamTitle <> itunes.CurrentTrack.Name Then PlayChangeNotifyCallback(player_status_change.SongChanged)
+                    ' gCurrentStreamTitle is updated and sent at the end, once the track, album
+                    ' and artist are current. A change seen while stopped is taken in without a
+                    ' notification.
+                    songChanged = gCurrentStreamTitle <> itunes.CurrentTrack.Name
                 End If
                 gCurrentStreamTitle = itunes.CurrentTrack.Name
                 ' Null names are stored as "", so the cached properties never return Nothing once
@@ -1189,6 +1191,7 @@ Public Class HSMusicAPI
             End If
         Catch ex As Exception
         End Try
+        If songChanged Then PlayChangeNotifyCallback(player_status_change.SongChanged)
     End Sub
 
 #End Region
@@ -2267,6 +2270,7 @@ Public Class HSMusicAPI
             AllArtists = New SortedList
             AllGenres = New SortedList
             AllPlaylists = New SortedList
+            library = New System.Collections.Generic.List(Of Track)()
             Dim xmlSettings As New XmlReaderSettings
             ' The library file is a property list with a DOCTYPE, which default reader settings
             ' reject. Ignore skips it, and a Nothing resolver fetches nothing external.
@@ -2439,6 +2443,7 @@ Public Class HSMusicAPI
             ' Item and are ignored.
             If track_num <= itunes.CurrentPlaylist.Tracks.Count Then
                 itunes.CurrentPlaylist.Tracks.Item(track_num).Play()
+                UpdatePlayerStatus()
                 PlayChangeNotifyCallback(player_status_change.SongChanged)
                 PlayChangeNotifyCallback(player_status_change.PlayStatusChanged)
             End If
@@ -2684,6 +2689,7 @@ Public Class HSMusicAPI
 
             ' Faux suppresses the change notifications, but the playback itself still happens.
             If Faux = False Then
+                UpdatePlayerStatus()
                 PlayChangeNotifyCallback(player_status_change.SongChanged)
                 PlayChangeNotifyCallback(player_status_change.PlayStatusChanged)
                 PlayChangeNotifyCallback(player_status_change.PlayList)
@@ -2959,12 +2965,14 @@ Public Class HSMusicAPI
                     mp_item = New MPAPPQItem
                     mp_item.command = mp_command_types.player_next
                     QueueAndWaitForMPQueue(mp_item)
+                    UpdatePlayerStatus()
                     PlayChangeNotifyCallback(player_status_change.SongChanged)
                     PlayChangeNotifyCallback(player_status_change.PlayStatusChanged)
                 Case player_control_values.player_prev
                     mp_item = New MPAPPQItem
                     mp_item.command = mp_command_types.player_prev
                     QueueAndWaitForMPQueue(mp_item)
+                    UpdatePlayerStatus()
                     PlayChangeNotifyCallback(player_status_change.SongChanged)
                     PlayChangeNotifyCallback(player_status_change.PlayStatusChanged)
                 Case player_control_values.player_mute

@@ -319,10 +319,11 @@ Partial Public Class HSMusicAPI
             End If
             ' This also runs when the playlist was not found, since that branch only logs.
             If Not Faux Then
-                ' The two device triggers fire first, then the song, play-status and playlist
-                ' callbacks.
+                ' The two device triggers fire first, then, once the track is current, the song,
+                ' play-status and playlist callbacks.
                 RaiseEvent DeviceTrigger("Playlist Change")
                 RaiseEvent DeviceTrigger("Player Start Playing")
+                UpdatePlayerStatus()
                 PlayChangeNotifyCallback(player_status_change.SongChanged)
                 PlayChangeNotifyCallback(player_status_change.PlayStatusChanged)
                 PlayChangeNotifyCallback(player_status_change.PlayList)

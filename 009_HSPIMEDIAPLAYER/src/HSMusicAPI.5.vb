@@ -58,6 +58,7 @@ Partial Public Class HSMusicAPI
             MediaPlayerPlayPlaylist(playlist_name, StartWithTrack, TrackContains, Faux, True)
             RaiseEvent DeviceTrigger("Playlist Change")
             RaiseEvent DeviceTrigger("Player Start Playing")
+            UpdatePlayerStatus()
             Me.PlayChangeNotifyCallback(player_status_change.SongChanged)
             Me.PlayChangeNotifyCallback(player_status_change.PlayStatusChanged)
             Me.PlayChangeNotifyCallback(player_status_change.PlayList)
@@ -68,6 +69,7 @@ Partial Public Class HSMusicAPI
             MediaPlayerPlayPlaylist(playlist_name, track_name, TrackContains, Faux, False)
             RaiseEvent DeviceTrigger("Playlist Change")
             RaiseEvent DeviceTrigger("Player Start Playing")
+            UpdatePlayerStatus()
             Me.PlayChangeNotifyCallback(player_status_change.SongChanged)
             Me.PlayChangeNotifyCallback(player_status_change.PlayStatusChanged)
             Exit Sub

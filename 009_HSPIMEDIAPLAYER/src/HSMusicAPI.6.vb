@@ -294,7 +294,7 @@ Partial Public Class HSMusicAPI
         Try
             curPlaylist = mpapp.currentPlaylist
             If curPlaylist Is Nothing Then Exit Sub
-            If track_num < curPlaylist.count Then
+            If track_num <= curPlaylist.count Then
                 For i = 0 To curPlaylist.count - 1
                     ' track_num is 1-based: 1 plays Item(0).
                     If i + 1 = track_num Then

@@ -288,6 +288,7 @@ Partial Public Class HSMusicAPI
   End Sub
 
   Private Sub UpdatePlayerStatus()
+    Dim songChanged As Boolean
 
     Try
 
@@ -319,11 +320,9 @@ Partial Public Class HSMusicAPI
       If Not mpapp.currentMedia Is Nothing Then
 
         ' The compare must run before gCurrentStreamTitle is overwritten below. A song change is
-        ' only reported while playing and when the media name differs from the last one seen.
-        If mpapp.playState = WMPLib.WMPPlayState.wmppsPlaying And gCurrentStreamTitle <> mpapp.currentMedia.name Then
-          PlayChangeNotifyCallback(player_status_change.SongChanged)
-          RaiseEvent DeviceTrigger("track change")
-        End If
+        ' only reported while playing and when the media name differs from the last one seen, and
+        ' at the end, once the track, album and artist are current.
+        songChanged = mpapp.playState = WMPLib.WMPPlayState.wmppsPlaying And gCurrentStreamTitle <> mpapp.currentMedia.name
         gCurrentStreamTitle = mpapp.currentMedia.name
       Else
         gCurrentStreamTitle = ""
@@ -385,6 +384,10 @@ Partial Public Class HSMusicAPI
     Catch
     End Try
 
+    If songChanged Then
+      PlayChangeNotifyCallback(player_status_change.SongChanged)
+      RaiseEvent DeviceTrigger("track change")
+    End If
   End Sub
 
   Private Sub PlayerStateChanged(ByVal sender As Object, ByVal something As AxWMPLib._WMPOCXEvents_PlayStateChangeEvent) Handles mpapp.PlayStateChange

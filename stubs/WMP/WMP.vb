@@ -323,8 +323,15 @@ Namespace WMPLib
             Me.Player = player
         End Sub
 
+        ''' <summary>
+        ''' Plays the current media item, or with none the current playlist's first item.
+        ''' </summary>
         Public Sub play()
-            If Player.currentMedia IsNot Nothing Then Player.SetState(WMPPlayState.wmppsPlaying)
+            If Player.currentMedia IsNot Nothing Then
+                Player.SetState(WMPPlayState.wmppsPlaying)
+            ElseIf Player.currentPlaylist IsNot Nothing AndAlso Player.currentPlaylist.count > 0 Then
+                playItem(Player.currentPlaylist(0))
+            End If
         End Sub
 
         Public Sub [stop]()

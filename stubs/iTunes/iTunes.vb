@@ -78,21 +78,35 @@ Namespace iTunesLib
         Public Artwork As New IITArtworkCollection
         Friend Seconds As Integer
         Friend PersistentID As String = ""
+        ''' <summary>
+        ''' The playlist whose tracks this was last taken from (Nothing: the library).
+        ''' </summary>
+        Friend From As IITPlaylist
 
         ''' <summary>
-        ''' Length as "m:ss".
+        ''' Length in whole seconds.
         ''' </summary>
-        Public ReadOnly Property Duration() As String
+        Public ReadOnly Property Duration() As Integer
             Get
-                Return Seconds \ 60 & ":" & (Seconds Mod 60).ToString("00")
+                Return Seconds
             End Get
         End Property
 
+        ''' <summary>
+        ''' Plays the track in the playlist it was taken from.
+        ''' </summary>
         Public Sub Play()
-            App.PlayTrack(Me, Nothing)
+            App.PlayTrack(Me, From)
         End Sub
 
+        ''' <summary>
+        ''' A track of the library leaves every playlist; one taken from a user playlist leaves that.
+        ''' </summary>
         Public Sub Delete()
+            If From IsNot Nothing AndAlso From IsNot App.LibraryPlaylist Then
+                From.TrackList.Remove(Me)
+                Exit Sub
+            End If
             For Each pl As IITPlaylist In App.AllPlaylists
                 pl.TrackList.Remove(Me)
             Next
@@ -101,10 +115,17 @@ Namespace iTunesLib
 
     Public Class IITTrackCollection
         Friend List As List(Of IITTrack)
+        Private Owner As IITPlaylist
 
-        Friend Sub New(ByVal tracks As List(Of IITTrack))
-            List = tracks
+        Friend Sub New(ByVal pl As IITPlaylist)
+            Owner = pl
+            List = pl.TrackList
         End Sub
+
+        Private Function Taken(ByVal t As IITTrack) As IITTrack
+            If t IsNot Nothing Then t.From = Owner
+            Return t
+        End Function
 
         Public ReadOnly Property Count() As Integer
             Get
@@ -115,21 +136,21 @@ Namespace iTunesLib
         Public ReadOnly Property Item(ByVal index As Integer) As IITTrack
             Get
                 If index < 1 OrElse index > List.Count Then Return Nothing
-                Return List(index - 1)
+                Return Taken(List(index - 1))
             End Get
         End Property
 
         Public Function ItemByName(ByVal name As String) As IITTrack
-            Return List.FirstOrDefault(Function(t) String.Compare(t.Name, name, True) = 0)
+            Return Taken(List.FirstOrDefault(Function(t) String.Compare(t.Name, name, True) = 0))
         End Function
 
         Public Function ItemByPersistentID(ByVal high As Integer, ByVal low As Integer) As IITTrack
             Dim id As String = high.ToString("X8") & low.ToString("X8")
-            Return List.FirstOrDefault(Function(t) String.Compare(t.PersistentID, id, True) = 0)
+            Return Taken(List.FirstOrDefault(Function(t) String.Compare(t.PersistentID, id, True) = 0))
         End Function
 
         Public Function GetEnumerator() As IEnumerator
-            Return List.ToList.GetEnumerator
+            Return List.Select(Function(t) Taken(t)).ToList.GetEnumerator
         End Function
     End Class
 
@@ -142,7 +163,7 @@ Namespace iTunesLib
 
         Public ReadOnly Property Tracks() As IITTrackCollection
             Get
-                Return New IITTrackCollection(TrackList)
+                Return New IITTrackCollection(Me)
             End Get
         End Property
 
@@ -156,7 +177,7 @@ Namespace iTunesLib
 
         Public Sub Delete()
             App.AllPlaylists.Remove(Me)
-            If App.Playlist Is Me Then App.Playlist = App.LibraryPlaylist
+            If App.Playlist Is Me Then App.Playlist = Nothing
         End Sub
     End Class
 
@@ -225,6 +246,9 @@ Namespace iTunesLib
         Public FullScreenVisuals As Boolean
         Public VisualSize As ITVisualSize
 
+        ''' <summary>
+        ''' Nothing until something plays, and after the current playlist is deleted.
+        ''' </summary>
         Public ReadOnly Property CurrentPlaylist() As IITPlaylist
             Get
                 Return Playlist
@@ -247,7 +271,6 @@ Namespace iTunesLib
             End If
             LibraryPlaylist.App = Me
             AllPlaylists.Add(LibraryPlaylist)
-            Playlist = LibraryPlaylist
             If IO.File.Exists(LibraryXMLPath) Then Load(XDocumentOf(LibraryXMLPath))
         End Sub
 
@@ -321,7 +344,7 @@ Namespace iTunesLib
         Friend Sub PlayTrack(ByVal t As IITTrack, ByVal pl As IITPlaylist)
             If pl IsNot Nothing Then
                 Playlist = pl
-            ElseIf Not Playlist.TrackList.Contains(t) Then
+            ElseIf Playlist Is Nothing OrElse Not Playlist.TrackList.Contains(t) Then
                 Playlist = LibraryPlaylist
             End If
             Track = t
@@ -331,7 +354,7 @@ Namespace iTunesLib
 
         Public Sub Play()
             If CurrentTrack Is Nothing Then
-                CurrentPlaylist.PlayFirstTrack()
+                Call If(CurrentPlaylist, LibraryPlaylist).PlayFirstTrack()
             Else
                 PlayerState = ITPlayerState.ITPlayerStatePlaying
             End If
@@ -358,8 +381,8 @@ Namespace iTunesLib
         End Sub
 
         Private Sub Skip(ByVal by As Integer)
+            If CurrentPlaylist Is Nothing OrElse CurrentPlaylist.TrackList.Count = 0 Then Exit Sub
             Dim list As List(Of IITTrack) = CurrentPlaylist.TrackList
-            If list.Count = 0 Then Exit Sub
             Dim i As Integer = (list.IndexOf(CurrentTrack) + by + list.Count) Mod list.Count
             PlayTrack(list(i), CurrentPlaylist)
         End Sub

@@ -110,9 +110,10 @@ Public Class CoreHost
     End Function
 
     ''' <summary>
-    ''' A value of the ini file config\file that a plug-in writes.
+    ''' A value of the ini file config\file that a plug-in writes (a name in any case, as the core's).
     ''' </summary>
     Public Shared Function Setting(ByVal file As String, ByVal section As String, ByVal key As String) As String
+        file = If(IO.Directory.GetFiles(IO.Path.Combine(Dir, "config")).FirstOrDefault(Function(f) String.Compare(IO.Path.GetFileName(f), file, True) = 0), file)
         Return New CiniFile With {.INIFile = IO.Path.Combine(Dir, "config", file)}.GetFile(section, key)
     End Function
 

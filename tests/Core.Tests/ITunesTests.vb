@@ -14,6 +14,14 @@ Public Class ITunesTests
     Private Shared Function Start(ByVal ParamArray settings() As String) As CoreHost
         IO.Directory.CreateDirectory(IO.Path.Combine(CoreHost.Dir, "config"))
         IO.File.Delete(IO.Path.Combine(CoreHost.Dir, "config/iTunes.ini"))
+        IO.File.Delete(IO.Path.Combine(CoreHost.Dir, "config/itunes.ini"))
+        Return Restart(settings)
+    End Function
+
+    ''' <summary>
+    ''' As Start, keeping what the plug-in saved in iTunes.ini.
+    ''' </summary>
+    Private Shared Function Restart(ByVal ParamArray settings() As String) As CoreHost
         Dim library As String = IO.Path.GetFullPath(IO.Path.Combine(CoreHost.Dir, "../../../data/itunes/iTunes Music Library.xml"))
         Dim h As New CoreHost(New String() {"HSPI_ITUNES.dll=IO,0"}, {"gWebUserRights=2", "iTunesLibraryXML=" & library}.Concat(settings).ToArray, New String() {})
         CoreHost.WaitFor(Function() h.Logged("iTunes~!~Library loading completed."))
@@ -47,6 +55,9 @@ Public Class ITunesTests
     Public Sub ButtonsDriveThePlayerAndRepeatAndShuffleAreSaved()
         Using h As CoreHost = Start()
             Dim music As MusicAPI = Api(h)
+            ' Play starts the current playlist, which iTunes has once something played.
+            music.PlayMusic("", "", "Road Trip")
+            music.StopPlay()
             h.Call("HSPI_ITUNES", "ButtonPress", "Play")
             CoreHost.WaitFor(Function() music.PlayerState = player_state_values.playing)
             Dim first As String = music.CurrentTrack
@@ -61,6 +72,9 @@ Public Class ITunesTests
             h.Call("HSPI_ITUNES", "ButtonPress", "Shuffle")
             CoreHost.WaitFor(Function() music.Shuffle = 1)
         End Using
+        Using h As CoreHost = Restart()
+            CoreHost.WaitFor(Function() Api(h).Repeat = repeat_modes.repeat_all)
+        End Using
     End Sub
 
     <Fact>
@@ -71,6 +85,9 @@ Public Class ITunesTests
             CoreHost.WaitFor(Function() music.Volume = 45)
             h.Call("HSPI_ITUNES", "SetIOEx", Nothing, "Q", "1", 13, 0, 0, 0, "Play Artist The Valves", "")
             CoreHost.WaitFor(Function() music.CurrentArtist = "The Valves" AndAlso music.PlayerState = player_state_values.playing)
+            ' Each song change names the track that now plays.
+            CoreHost.WaitFor(Function() h.Logged("SongChanged: 1, iTunes, "))
+            Assert.All(h.Log.ToList.Where(Function(l) l.Contains("SongChanged: ")), Sub(l) Assert.Contains(", The Valves, ", l))
             h.Call("HSPI_ITUNES", "SetIOEx", Nothing, "Q", "1", 13, 0, 0, 0, "Player Stop", "")
             CoreHost.WaitFor(Function() music.PlayerState = player_state_values.stopped)
         End Using
@@ -99,6 +116,8 @@ Public Class ITunesTests
     <Fact>
     Public Sub TriggersFireCoreEventsAndConditionsReadThePlayer()
         Using h As CoreHost = Start()
+            Api(h).PlayMusic("Mia Stone")
+            Api(h).StopPlay()
             h.Core.hs.NewEventEx("Music started").trigger = Trigger & "Player Start Playing"
             h.Call("HSPI_ITUNES", "ButtonPress", "Play")
             CoreHost.WaitFor(Function() h.Logged("Event Trigger Music started"))
@@ -115,6 +134,9 @@ Public Class ITunesTests
             Assert.Equal({"Ann Lake", "Mia Stone", "The Valves"}, CType(music.LibGetArtists("", ""), String()))
             Assert.Equal({"Harbor Lights", "City Nights"}.OrderBy(Function(a) a), CType(music.LibGetAlbums("Ann Lake", ""), String()).OrderBy(Function(a) a))
             Assert.Contains("Road Trip", CType(music.LibGetPlaylists(), String()))
+            ' Nothing has played: the track goes to a new current playlist of its own.
+            CObj(music).AddTrackToCurrentPlaylist("Ann Lake", "", "Blue Morning")
+            Assert.Equal({"Blue Morning"}, music.GetCurrentPlaylist.Where(Function(t) t IsNot Nothing).Select(Function(t) t.name).ToArray)
 
             music.PlayMusic("", "", "Road Trip")
             CoreHost.WaitFor(Function() music.CurrentTrack = "Red Engine")
@@ -125,10 +147,15 @@ Public Class ITunesTests
             CoreHost.WaitFor(Function() music.CurrentTrack = "Gravel Road")
             Assert.Equal(2019, music.CTYear)
             Assert.Equal("Full Throttle", music.CurrentAlbum)
+            Assert.Equal(222, music.CTDuration)
 
             Assert.Equal("", music.PlayListCreateNew("Mine"))
             Assert.True(String.IsNullOrEmpty(music.PlayListAddTrack("Mine", "Paper Planes")))
             Assert.Equal({"Paper Planes"}, CType(music.LibGetPlaylistTracks("Mine"), String()))
+            music.PlayListAddTrack("Mine", "Red Engine")
+            music.PlayListDeleteTrack("Mine", "Red Engine")
+            Assert.Equal({"Paper Planes"}, CType(music.LibGetPlaylistTracks("Mine"), String()))
+            Assert.Equal(3, CType(music.LibGetPlaylistTracks("Road Trip"), String()).Length)
             Assert.Equal("", music.PlayListDeletePlaylist("Mine"))
         End Using
     End Sub
@@ -141,6 +168,24 @@ Public Class ITunesTests
             CoreHost.WaitFor(Function() h.Devices("iTunes").First(Function(d) d.dc = "1").dev_string.Contains("Playing <b>Paper Planes</b>"))
             CObj(music).PlayMusicEx(player_selections.URL, "", "", "", "", "", False, False, "http://127.0.0.1/radio.mp3")
             CoreHost.WaitFor(Function() h.Logged("The number of tracks in the main library has changed from 6 to 7"))
+            CoreHost.WaitFor(Function() h.Log.ToList.Where(Function(l) l.EndsWith("Library loading completed.")).Count = 2)
+            ' The library file is read again: each of its tracks once.
+            Assert.Equal(6, music.LibGetTracks("", "", "").Length)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheMusicPageShowsThePlayerAndItsButtonsDriveIt()
+        Using h As CoreHost = Start()
+            Dim c As New PageClient
+            Api(h).PlayMusic("", "", "Road Trip")
+            Assert.Contains("Track: Red Engine<br>", c.Get("/itunes/MusicPage.aspx?plugin=itunes"))
+            Assert.Contains("State: stopped", c.Post("button=Stop"))
+            c.Post("button=Play")
+            CoreHost.WaitFor(Function() Api(h).PlayerState = player_state_values.playing)
+            c.Post("button=Next")
+            CoreHost.WaitFor(Function() Api(h).CurrentTrack = "Gravel Road")
+            Assert.Contains("No music plug-in named Radio is loaded", c.Get("/itunes/MusicPage.aspx?plugin=Radio"))
         End Using
     End Sub
 

@@ -39,6 +39,7 @@ Public Class MediaPlayerTests
             Assert.NotNull(h.Core.hs.GetEventEx("Media Player Controls VR"))
             Assert.NotNull(h.Core.hs.GetEventEx("Media Player Artist VR"))
             Assert.Contains("mediaplayer/MusicPage.aspx", New PageClient().Get("/Media_Player_control"))
+            Assert.Contains("<h3>Media Player</h3>", New PageClient().Get("/mediaplayer/MusicPage.aspx?plugin=media%20player"))
         End Using
     End Sub
 
@@ -81,6 +82,11 @@ Public Class MediaPlayerTests
             CoreHost.WaitFor(Function() music.Volume = 45)
             h.Call(Plugin, "SetIOEx", Nothing, "Q", "1", 13, 0, 0, 0, "Play Album Quiet Hours", "")
             CoreHost.WaitFor(Function() music.CurrentAlbum = "Quiet Hours" AndAlso CInt(music.PlayerState) = 1)
+            ' Each song change names the track that now plays.
+            CoreHost.WaitFor(Function() h.Logged("SongChanged: "))
+            h.Call(Plugin, "SetIOEx", Nothing, "Q", "1", 13, 0, 0, 0, "Play Playlist Road Trip", "")
+            CoreHost.WaitFor(Function() h.Logged(", Harbour Lights, Road Trip, "))
+            Assert.All(h.Log.ToList.Where(Function(l) l.Contains("SongChanged: ")), Sub(l) Assert.Matches(", (Quiet Hours|Harbour Lights), ", l))
             h.Call(Plugin, "SetIOEx", Nothing, "Q", "1", 13, 0, 0, 0, "Player Stop", "")
             CoreHost.WaitFor(Function() CInt(music.PlayerState) = 2)
         End Using
@@ -173,6 +179,8 @@ Public Class MediaPlayerTests
             CoreHost.WaitFor(Function() music.CurrentTrack = "Morning Tide")
             music.AddTrackToCurrentPlaylist("Anna Berg", "", "Slow River")
             Assert.Equal({"Morning Tide", "Night Ferry", "Slow River"}, CType(music.GetCurrentPlaylistTracks(), String()))
+            music.SkipToTrack(3)
+            CoreHost.WaitFor(Function() music.CurrentTrack = "Slow River")
             music.SkipToTrack(2)
             CoreHost.WaitFor(Function() music.CurrentTrack = "Night Ferry")
             music.SkipToTrack("Morning Tide")
@@ -183,6 +191,9 @@ Public Class MediaPlayerTests
             CoreHost.WaitFor(Function() music.CurrentTrack = "radio")
             music.ClearCurrentPlaylist()
             Assert.Equal({""}, CType(music.GetCurrentPlaylistTracks(), String()))
+            music.AddTrackToCurrentPlaylist("Anna Berg", "", "Slow River")
+            music.Play()
+            CoreHost.WaitFor(Function() music.CurrentTrack = "Slow River" AndAlso CInt(music.PlayerState) = 1)
 
             Assert.Equal("", music.PlayListCreateNew("Mine"))
             Assert.Equal("", music.PlayListAddTrack("Mine", "slow river "))
