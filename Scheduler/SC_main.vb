@@ -306,7 +306,8 @@ Public Class SC_main
     Private Sub SetConfigFile(ByVal FileName As String)
         If String.Compare(IO.Path.GetDirectoryName(FileName), IO.Path.Combine(AppPath, "config"), True) = 0 Then FileName = IO.Path.GetFileName(FileName)
         hs.SaveINISetting("Settings", "configfile", FileName)
-        RaiseEvent ConfigFileChanged()
+        RaiseLocal(ConfigFileChangedEvent)
+        TellConsoles(Sub(c) c.ConfigFileChanged())
     End Sub
 
     ''' <summary>
@@ -335,14 +336,54 @@ Public Class SC_main
     End Function
 
     ''' <summary>
-    ''' A console reached this core through remoting (service mode).
+    ''' A console reached this core through remoting (service mode): from now on it is handed each
+    ''' log line and each change of the configuration file, at its RemoteReceiver.rem.
     ''' </summary>
     Public Sub Connect()
+        Dim receiver As IAdminMessageReceiver = CType(Activator.GetObject(GetType(IAdminMessageReceiver), Belikov.GenuineChannels.GenuineUtility.CurrentRemoteUri & "/RemoteReceiver.rem"), IAdminMessageReceiver)
+
+        SyncLock Consoles
+            Consoles.Add(receiver)
+        End SyncLock
         hs.WriteLog("Startup", "A console connected")
     End Sub
 
+    Private ReadOnly Consoles As New List(Of IAdminMessageReceiver)
+
+    ''' <summary>
+    ''' Hands tell to each connected console; a console that is gone is dropped.
+    ''' </summary>
+    Private Sub TellConsoles(ByVal tell As Action(Of IAdminMessageReceiver))
+        Dim list() As IAdminMessageReceiver
+
+        SyncLock Consoles
+            list = Consoles.ToArray
+        End SyncLock
+        For Each c As IAdminMessageReceiver In list
+            Try
+                tell(c)
+            Catch ex As Exception
+                SyncLock Consoles
+                    Consoles.Remove(c)
+                End SyncLock
+            End Try
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Calls the handlers of one of the core's events that live in this process; a console in
+    ''' service mode, whose handlers the events would reach as well, hears of it from TellConsoles.
+    ''' </summary>
+    Private Shared Sub RaiseLocal(ByVal handlers As [Delegate], ByVal ParamArray args() As Object)
+        If handlers Is Nothing Then Exit Sub
+        For Each d As [Delegate] In handlers.GetInvocationList
+            If Not Runtime.Remoting.RemotingServices.IsTransparentProxy(d.Target) Then d.DynamicInvoke(args)
+        Next
+    End Sub
+
     Friend Sub Log(ByVal entry As String)
-        RaiseEvent LogEntry(entry)
+        RaiseLocal(LogEntryEvent, entry)
+        TellConsoles(Sub(c) c.LogMessage(entry))
     End Sub
 
     ''' <summary>

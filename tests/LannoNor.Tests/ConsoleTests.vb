@@ -110,4 +110,22 @@ Public Class ConsoleTests
         Assert.Equal("640", ConsoleHost.Setting(dir, "MainWidth"))
         Assert.Equal("480", ConsoleHost.Setting(dir, "MainHeight"))
     End Sub
+    <Fact>
+    Public Sub ServiceModeConnectsToTheServiceAndShowsItsLog()
+        ConsoleHost.WriteSettings(ConsoleHost.AppDir, "DisableSplash=True")
+        Dim lock As String = IO.Path.Combine(ConsoleHost.AppDir, "service.lock")
+        IO.File.Delete(lock)
+        Dim service As Process = Process.Start(New ProcessStartInfo("mono-service", "--no-daemon -l:" & lock & " BravoBexService.exe") With {.UseShellExecute = False, .WorkingDirectory = IO.Path.Combine(ConsoleHost.AppDir, "../../../../app")})
+        Try
+            ConsoleHost.WaitFor(Function() New Net.Sockets.TcpClient("127.0.0.1", 8739).Connected)
+            Using h As New ConsoleHost
+                Assert.True(h.Run(Function() h.Form.ConnectToService()))
+                h.Core.hs.WriteLog("Service", "written by the service's core")
+                RowWith(h, "written by the service's core")
+                Assert.Single(Rows(h), Function(r) r.SubItems(2).Text = "written by the service's core")
+            End Using
+        Finally
+            service.Kill()
+        End Try
+    End Sub
 End Class
