@@ -479,7 +479,7 @@ Public Class hsapplication
         Dim folder As String = IO.Path.Combine(core.AppPath, "config")
 
         If FileName = "" Then FileName = "settings.ini"
-        If IO.Directory.Exists(folder) Then FileName = If(IO.Path.GetFileName(IO.Directory.GetFiles(folder).FirstOrDefault(Function(f) String.Compare(IO.Path.GetFileName(f), FileName, True) = 0)), FileName)
+        If Not IO.File.Exists(IO.Path.Combine(folder, FileName)) AndAlso IO.Directory.Exists(folder) Then FileName = If(IO.Path.GetFileName(IO.Directory.GetFiles(folder).FirstOrDefault(Function(f) String.Compare(IO.Path.GetFileName(f), FileName, True) = 0)), FileName)
         ini.INIFile = IO.Path.Combine(folder, FileName)
         Return ini
     End Function
