@@ -457,7 +457,7 @@ Public Class hsapplication
                 Using w As New Net.WebClient
                     w.DownloadFile(If(parts(2).Trim.StartsWith("http"), parts(2).Trim, server & file), IO.Path.Combine(Updates2, "zips", file))
                 End Using
-                If StopDownloads OrElse Not IO.File.Exists(queue) Then Exit Do
+                If Not IO.File.Exists(queue) OrElse Not IO.File.ReadAllLines(queue).Contains(line) Then Continue Do
                 IO.File.AppendAllText(IO.Path.Combine(Updates2, "pending.txt"), line & vbCrLf)
                 WriteLog("Updater", "Downloaded " & parts(0))
             Catch ex As Exception
@@ -482,5 +482,12 @@ Public Class hsapplication
         If Not IO.File.Exists(IO.Path.Combine(folder, FileName)) AndAlso IO.Directory.Exists(folder) Then FileName = If(IO.Path.GetFileName(IO.Directory.GetFiles(folder).FirstOrDefault(Function(f) String.Compare(IO.Path.GetFileName(f), FileName, True) = 0)), FileName)
         ini.INIFile = IO.Path.Combine(folder, FileName)
         Return ini
+    End Function
+
+    ''' <summary>
+    ''' Lives as long as the core: the ASP.NET domain's reference, handed over once, never expires.
+    ''' </summary>
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
     End Function
 End Class

@@ -1,3 +1,4 @@
+Imports System.Runtime.Remoting.Lifetime
 Imports System.Text.RegularExpressions
 
 ''' <summary>
@@ -69,5 +70,29 @@ Public Class CalendarTests
             Assert.StartsWith("You do not have permission to access this page.", page)
             Assert.DoesNotContain("__doPostBack('HSCal'", page)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' The page's reference to the core's hs, handed to ASP.NET once, outlives an idle time longer
+    ''' than a remoting lease (shortened here to a second).
+    ''' </summary>
+    <Fact>
+    Public Sub PagesAnswerAfterTheCoreWasIdlePastALease()
+        Dim lease As TimeSpan = LifetimeServices.LeaseTime, renew As TimeSpan = LifetimeServices.RenewOnCallTime, poll As TimeSpan = LifetimeServices.LeaseManagerPollTime
+        LifetimeServices.LeaseTime = TimeSpan.FromSeconds(1)
+        LifetimeServices.RenewOnCallTime = TimeSpan.FromSeconds(1)
+        LifetimeServices.LeaseManagerPollTime = TimeSpan.FromSeconds(1)
+        Try
+            Using h As New CoreHost(New String() {})
+                Dim c As New PageClient
+                Assert.Contains("id=""HSCal""", c.Get("/hs_calendar.aspx?EvRef=1"))
+                Threading.Thread.Sleep(4000)
+                Assert.Contains("id=""HSCal""", c.Get("/hs_calendar.aspx?EvRef=1"))
+            End Using
+        Finally
+            LifetimeServices.LeaseTime = lease
+            LifetimeServices.RenewOnCallTime = renew
+            LifetimeServices.LeaseManagerPollTime = poll
+        End Try
     End Sub
 End Class

@@ -189,6 +189,33 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub ADownloadThatEndsAfterMoreIsRecorded()
+        Using u As New Updater
+            Dim c As New PageClient
+            InstallHeld(u, c)
+            Click(c, "ButMore")
+            u.Hold(False)
+            Dim pending As String = IO.Path.Combine(CoreHost.Dir, "updates2/pending.txt")
+            CoreHost.WaitFor(Function() IO.File.Exists(pending) AndAlso IO.File.ReadAllText(pending).StartsWith("Lamp Control,") AndAlso IO.File.ReadAllText(IO.Path.Combine(CoreHost.Dir, "updates2/DownloadPending.txt")).Trim = "")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADownloadCancelledPendingStaysCancelledWhenAnotherIsInstalledDuringIt()
+        Using u As New Updater
+            Dim c As New PageClient
+            InstallHeld(u, c)
+            Click(c, "ButCancelPending")
+            Click(c, "ButNext", "7%7CNight+Script=on")
+            Assert.Contains("Update Download Status", Click(c, "ButNext"))
+            u.Hold(False)
+            Dim pending As String = IO.Path.Combine(CoreHost.Dir, "updates2/pending.txt")
+            CoreHost.WaitFor(Function() IO.File.Exists(pending) AndAlso IO.File.ReadAllText(pending).Contains("Night Script,"))
+            Assert.DoesNotContain("Lamp Control,", IO.File.ReadAllText(pending))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AUserWithoutRightsIsRefused()
         Using u As New Updater(True, "1")
             Dim page As String = New PageClient().Get(Url)
