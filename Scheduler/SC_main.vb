@@ -364,7 +364,7 @@ Public Class SC_main
                 tell(c)
             Catch ex As Exception
                 SyncLock Consoles
-                    Consoles.Remove(c)
+                    Consoles.RemoveAll(Function(x) x Is c)
                 End SyncLock
             End Try
         Next

@@ -11,12 +11,15 @@ Imports Scheduler
 ''' The program as the Windows service BravoBexService: on start it runs the core in the program's
 ''' folder, on a thread with a message loop as the console does, and publishes it on port 8739 as
 ''' admin_server.rem, where the console's service mode reaches it; on stop it shuts the core down.
+''' The core runs in an application domain of its own, unloaded at stop: that ends the threads
+''' plug-ins leave running (the iTunes plug-in's worker never ends), so the process ends.
 ''' </summary>
 Public Class BravoBexService
     Inherits ServiceBase
 
-    Private core As SC_main
-    Private channel As GenuineTcpChannel
+    Private Shared core As SC_main
+    Private Shared channel As GenuineTcpChannel
+    Private domain As AppDomain
 
     Public Sub New()
         ServiceName = "BravoBexService"
@@ -27,6 +30,16 @@ Public Class BravoBexService
     End Sub
 
     Protected Overrides Sub OnStart(ByVal args() As String)
+        domain = AppDomain.CreateDomain("BravoBex", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        domain.DoCallBack(AddressOf StartCore)
+    End Sub
+
+    Protected Overrides Sub OnStop()
+        domain.DoCallBack(AddressOf StopCore)
+        AppDomain.Unload(domain)
+    End Sub
+
+    Private Shared Sub StartCore()
         Dim ready As New ManualResetEvent(False)
         Dim ui As New Thread(Sub()
                                  core = New SC_main
@@ -47,7 +60,7 @@ Public Class BravoBexService
         RemotingServices.Marshal(core, "admin_server.rem")
     End Sub
 
-    Protected Overrides Sub OnStop()
+    Private Shared Sub StopCore()
         RemotingServices.Disconnect(core)
         ChannelServices.UnregisterChannel(channel)
         core.RunOnUI(Function()

@@ -64,7 +64,7 @@ Namespace Belikov.GenuineChannels.GenuineTcp
     ''' <summary>
     ''' A TcpChannel that also answers "gtcp://" URLs, reaching them as "tcp://". It listens on the
     ''' properties' "port", or on a free port, where the side it calls calls it back: its address
-    ''' goes with the calls made from the thread that created it (GenuineUtility.CurrentRemoteUri).
+    ''' goes with each call it sends (GenuineUtility.CurrentRemoteUri), and not back with the answer.
     ''' </summary>
     Public Class GenuineTcpChannel
         Inherits TcpChannel
@@ -72,8 +72,6 @@ Namespace Belikov.GenuineChannels.GenuineTcp
 
         Public Sub New(ByVal properties As IDictionary, ByVal clientSinkProvider As IClientChannelSinkProvider, ByVal serverSinkProvider As IServerChannelSinkProvider)
             MyBase.New(Listening(properties), clientSinkProvider, serverSinkProvider)
-            Dim address As String = CType(ChannelData, ChannelDataStore).ChannelUris(0)
-            CallContext.SetData("GenuineChannels.CallerUri", New CallerUri With {.Uri = "g" & address})
         End Sub
 
         Private Shared Function Listening(ByVal properties As IDictionary) As IDictionary
@@ -90,27 +88,32 @@ Namespace Belikov.GenuineChannels.GenuineTcp
             Dim sink As IMessageSink = MyBase.CreateMessageSink(url, remoteChannelData, objectURI)
             If sink IsNot Nothing Then
                 GenuineGlobalEventProvider.Fire(Me, New GenuineEventArgs(GenuineEventType.GeneralConnectionEstablished, url))
-                sink = New TcpUriSink With {.Inner = sink}
+                sink = New TcpUriSink With {.Inner = sink, .Caller = New CallerUri With {.Uri = "g" & CType(ChannelData, ChannelDataStore).ChannelUris(0)}}
             End If
             Return sink
         End Function
 
         ''' <summary>
-        ''' Sends each call to its object's "tcp://" URL, which the other side's TcpChannel reads.
+        ''' Sends each call to its object's "tcp://" URL, which the other side's TcpChannel reads, with
+        ''' the caller's address in its call context.
         ''' </summary>
         Private Class TcpUriSink
             Implements IMessageSink
 
             Public Inner As IMessageSink
+            Public Caller As CallerUri
 
-            Private Shared Function TcpUri(ByVal msg As IMessage) As IMessage
+            Private Function TcpUri(ByVal msg As IMessage) As IMessage
                 Dim uri As String = CStr(msg.Properties("__Uri"))
                 If uri IsNot Nothing AndAlso uri.StartsWith("gtcp://", StringComparison.OrdinalIgnoreCase) Then msg.Properties("__Uri") = uri.Substring(1)
+                CType(msg, IMethodMessage).LogicalCallContext.SetData("GenuineChannels.CallerUri", Caller)
                 Return msg
             End Function
 
             Public Function SyncProcessMessage(ByVal msg As IMessage) As IMessage Implements IMessageSink.SyncProcessMessage
-                Return Inner.SyncProcessMessage(TcpUri(msg))
+                Dim answer As IMessage = Inner.SyncProcessMessage(TcpUri(msg))
+                If TypeOf answer Is IMethodMessage AndAlso CType(answer, IMethodMessage).LogicalCallContext IsNot Nothing Then CType(answer, IMethodMessage).LogicalCallContext.FreeNamedDataSlot("GenuineChannels.CallerUri")
+                Return answer
             End Function
 
             Public Function AsyncProcessMessage(ByVal msg As IMessage, ByVal replySink As IMessageSink) As IMessageCtrl Implements IMessageSink.AsyncProcessMessage

@@ -115,6 +115,9 @@ Public Class ConsoleTests
         ConsoleHost.WriteSettings(ConsoleHost.AppDir, "DisableSplash=True")
         Dim lock As String = IO.Path.Combine(ConsoleHost.AppDir, "service.lock")
         IO.File.Delete(lock)
+        ' The service also loads the iTunes plug-in, whose worker thread never ends by itself.
+        Dim settings As String = IO.Path.Combine(ConsoleHost.AppDir, "../../../../app/config/settings.ini"), shipped As String = IO.File.ReadAllText(settings)
+        IO.File.WriteAllText(settings, shipped.Replace("[Plugins]", "[Plugins]" & vbLf & "HSPI_ITUNES.dll=IO,0"))
         Dim service As Process = Process.Start(New ProcessStartInfo("mono-service", "--no-daemon -l:" & lock & " BravoBexService.exe") With {.UseShellExecute = False, .WorkingDirectory = IO.Path.Combine(ConsoleHost.AppDir, "../../../../app")})
         Try
             ConsoleHost.WaitFor(Function() New Net.Sockets.TcpClient("127.0.0.1", 8739).Connected)
@@ -123,9 +126,29 @@ Public Class ConsoleTests
                 h.Core.hs.WriteLog("Service", "written by the service's core")
                 RowWith(h, "written by the service's core")
                 Assert.Single(Rows(h), Function(r) r.SubItems(2).Text = "written by the service's core")
+
+                ' A console in a process of its own connects and is killed: the next line still
+                ' comes, once.
+                Dim other As Process = Process.Start(New ProcessStartInfo("mono", """" & New Uri(GetType(ConsoleTests).Assembly.CodeBase).LocalPath & """ connect") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                Dim said As String
+                Do
+                    said = other.StandardOutput.ReadLine()
+                Loop Until said Is Nothing OrElse said = "True"
+                Assert.Equal("True", said)
+                other.Kill()
+                other.WaitForExit()
+                h.Core.hs.WriteLog("Service", "written once a console went")
+                RowWith(h, "written once a console went")
+                Assert.Single(Rows(h), Function(r) r.SubItems(2).Text = "written once a console went")
+
+                ' Stopping the service, as mono-service is stopped, ends its process.
+                Process.Start("kill", IO.File.ReadAllText(lock).Trim).WaitForExit()
+                Assert.True(service.WaitForExit(30000))
+                Assert.Equal(0, service.ExitCode)
             End Using
         Finally
-            service.Kill()
+            If Not service.HasExited Then service.Kill()
+            IO.File.WriteAllText(settings, shipped)
         End Try
     End Sub
 End Class

@@ -2,7 +2,8 @@ Imports LannoNor
 
 ''' <summary>
 ''' Started by a test as a process of its own: opens the console window like the program's Main
-''' and, once the core has started, chooses File > Exit, which ends this process.
+''' and, once the core has started, chooses File > Exit, which ends this process; with "connect",
+''' it connects to the service instead, says whether it could, and stays until it is killed.
 ''' </summary>
 Module Program
     Sub Main(ByVal args() As String)
@@ -12,7 +13,7 @@ Module Program
                                 AddHandler t.Tick, Sub()
                                                        If f.MenuFile.Enabled Then
                                                            t.Enabled = False
-                                                           f.SubMenuExit.PerformClick()
+                                                           If args.Contains("connect") Then Console.WriteLine(f.ConnectToService()) Else f.SubMenuExit.PerformClick()
                                                        End If
                                                    End Sub
                             End Sub
