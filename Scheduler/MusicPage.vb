@@ -1,8 +1,8 @@
 ''' <summary>
 ''' The program's music page, which the player plug-ins' control pages open (itunes/MusicPage.aspx,
-''' mediaplayer/MusicPage.aspx): the current track, artist, album and state of the plug-in that
-''' "plugin" names (its name, in any case), and its play, pause, stop, next and previous buttons,
-''' through the plug-in's GetMusicAPI(1).
+''' mediaplayer/MusicPage.aspx): the current track, artist, album and state of the player plug-in
+''' (one with GetMusicAPI) that "plugin" names (its name, in any case), and its play, pause, stop,
+''' next and previous buttons, through the plug-in's GetMusicAPI(1).
 ''' </summary>
 Friend Class MusicPage
     Private Shared ReadOnly States() As String = {"", "playing", "stopped", "paused", "forwarding", "rewinding"}
@@ -16,7 +16,7 @@ Friend Class MusicPage
     ''' </summary>
     Public Shared Function Render(ByVal core As SC_main, ByVal query As String, ByVal body As String) As String
         Dim name As String = Web.HttpUtility.ParseQueryString(query)("plugin")
-        Dim pi As Object = core.Plugins.Values.FirstOrDefault(Function(p) String.Compare(CStr(p.name), name, True) = 0)
+        Dim pi As Object = core.Plugins.Values.FirstOrDefault(Function(p) String.Compare(CStr(p.name), name, True) = 0 AndAlso p.GetType.GetMember("GetMusicAPI", Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).Length > 0)
         Dim page As New Text.StringBuilder(core.hs.GetPageHeader("Music", "", "", True, False, False, False, False))
 
         If pi Is Nothing Then

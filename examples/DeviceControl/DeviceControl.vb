@@ -7,8 +7,10 @@ Imports Scheduler
 ''' the core's log, and reads lines:
 '''   PLUGIN MEMBER ARG...   calls MEMBER of the plug-in loaded from PLUGIN.dll and prints its answer
 '''                          (an argument in double quotes may hold spaces; nothing passes Nothing;
-'''                          0x and hex digits pass those bytes, as a Byte()); an answer that is an
-'''                          array prints its items, one that is an object is kept for api
+'''                          0x and hex digits pass those bytes, as a Byte(); # and digits pass an
+'''                          Integer); an answer that is an array prints its items (an object's
+'''                          fields on its line), one that is an object is kept for api; an error
+'''                          prints the message of the exception the member threw
 '''   api MEMBER ARG...      calls MEMBER of the object last answered (a player's music API)
 '''   plc A1 on              the CM15A driver receives "A1 on" from the power line
 '''   rename A1 "NAME" "LOCATION"   the device UI renames a device: the core raises the change
@@ -48,7 +50,7 @@ Module DeviceControl
                 ElseIf w.Length = 2 AndAlso w(0).ToLower = "announce" Then
                     core.RaiseHSEvent(8, w(1).ToLower = "start")
                 ElseIf w.Length > 1 Then
-                    Dim args() As Object = w.Skip(2).Select(Function(a) If(a.ToLower = "nothing", Nothing, If(a.StartsWith("0x"), CObj(Enumerable.Range(1, a.Length \ 2 - 1).Select(Function(i) Convert.ToByte(a.Substring(2 * i, 2), 16)).ToArray), a))).ToArray
+                    Dim args() As Object = w.Skip(2).Select(Function(a) If(a.ToLower = "nothing", Nothing, If(a.StartsWith("0x"), CObj(Enumerable.Range(1, a.Length \ 2 - 1).Select(Function(i) Convert.ToByte(a.Substring(2 * i, 2), 16)).ToArray), If(a.StartsWith("#"), CObj(CInt(a.Substring(1))), a)))).ToArray
                     Dim answer As Object
                     If w(0).ToLower = "api" Then
                         answer = CallByName(api, w(1), CallType.Method, args)
@@ -57,7 +59,7 @@ Module DeviceControl
                     End If
                     If TypeOf answer Is Array Then
                         For Each item As Object In CType(answer, Array)
-                            Console.WriteLine("= " & CStr(item))
+                            Console.WriteLine("= " & If(Convert.GetTypeCode(item) = TypeCode.Object, String.Join(" | ", item.GetType.GetFields.Select(Function(f) f.GetValue(item))), CStr(item)))
                         Next
                     ElseIf answer IsNot Nothing AndAlso Convert.GetTypeCode(answer) = TypeCode.Object Then
                         api = answer
@@ -67,7 +69,7 @@ Module DeviceControl
                     End If
                 End If
             Catch ex As Exception
-                Console.WriteLine("! " & ex.Message)
+                Console.WriteLine("! " & ex.GetBaseException.Message)
             End Try
             line = Console.ReadLine()
         Loop

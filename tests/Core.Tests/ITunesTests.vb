@@ -187,6 +187,9 @@ Public Class ITunesTests
             CoreHost.WaitFor(Function() Api(h).CurrentTrack = "Gravel Road")
             Assert.Contains("No music plug-in named Radio is loaded", c.Get("/itunes/MusicPage.aspx?plugin=Radio"))
         End Using
+        Using h As New CoreHost(New String() {"HSPI_CM15AUSB.dll=X10,1"})
+            Assert.Contains("No music plug-in named X10 CM15AUSB is loaded", New PageClient().Get("/itunes/MusicPage.aspx?plugin=X10%20CM15AUSB"))
+        End Using
     End Sub
 
     <Fact>
