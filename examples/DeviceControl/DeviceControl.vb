@@ -69,7 +69,10 @@ Module DeviceControl
                     End If
                 End If
             Catch ex As Exception
-                Console.WriteLine("! " & ex.GetBaseException.Message)
+                Do While TypeOf ex Is Reflection.TargetInvocationException AndAlso ex.InnerException IsNot Nothing
+                    ex = ex.InnerException
+                Loop
+                Console.WriteLine("! " & ex.Message)
             End Try
             line = Console.ReadLine()
         Loop
