@@ -43,6 +43,7 @@ Namespace Belikov.GenuineChannels
     <Serializable()> Friend Class CallerUri
         Implements ILogicalThreadAffinative
 
+        Friend Const Slot As String = "GenuineChannels.CallerUri"
         Public Uri As String
     End Class
 
@@ -52,7 +53,7 @@ Namespace Belikov.GenuineChannels
         ''' </summary>
         Public Shared ReadOnly Property CurrentRemoteUri() As String
             Get
-                Return CType(CallContext.GetData("GenuineChannels.CallerUri"), CallerUri).Uri
+                Return CType(CallContext.GetData(CallerUri.Slot), CallerUri).Uri
             End Get
         End Property
     End Class
@@ -106,13 +107,14 @@ Namespace Belikov.GenuineChannels.GenuineTcp
             Private Function TcpUri(ByVal msg As IMessage) As IMessage
                 Dim uri As String = CStr(msg.Properties("__Uri"))
                 If uri IsNot Nothing AndAlso uri.StartsWith("gtcp://", StringComparison.OrdinalIgnoreCase) Then msg.Properties("__Uri") = uri.Substring(1)
-                CType(msg, IMethodMessage).LogicalCallContext.SetData("GenuineChannels.CallerUri", Caller)
+                CType(msg, IMethodMessage).LogicalCallContext.SetData(CallerUri.Slot, Caller)
                 Return msg
             End Function
 
             Public Function SyncProcessMessage(ByVal msg As IMessage) As IMessage Implements IMessageSink.SyncProcessMessage
                 Dim answer As IMessage = Inner.SyncProcessMessage(TcpUri(msg))
-                If TypeOf answer Is IMethodMessage AndAlso CType(answer, IMethodMessage).LogicalCallContext IsNot Nothing Then CType(answer, IMethodMessage).LogicalCallContext.FreeNamedDataSlot("GenuineChannels.CallerUri")
+                Dim returned As IMethodMessage = TryCast(answer, IMethodMessage)
+                If returned IsNot Nothing AndAlso returned.LogicalCallContext IsNot Nothing Then returned.LogicalCallContext.FreeNamedDataSlot(CallerUri.Slot)
                 Return answer
             End Function
 

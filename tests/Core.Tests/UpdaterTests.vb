@@ -159,19 +159,27 @@ Public Class UpdaterTests
         Return Click(c, "ButNext")
     End Function
 
-    <Fact>
-    Public Sub PackagesQueuedWhileADownloadRunsAreDownloaded()
+    ''' <summary>
+    ''' While Lamp Control's download is held, button (More or Cancel Pending) and then Night Script
+    ''' installed; pending.txt once Night Script is downloaded.
+    ''' </summary>
+    Private Shared Function PendingAfterNightScriptInstalledDuringADownload(ByVal button As String) As String
         Using u As New Updater
             Dim c As New PageClient
             InstallHeld(u, c)
-            Click(c, "ButMore")
+            Click(c, button)
             Click(c, "ButNext", "7%7CNight+Script=on")
             Assert.Contains("Update Download Status", Click(c, "ButNext"))
             u.Hold(False)
             Dim pending As String = IO.Path.Combine(CoreHost.Dir, "updates2/pending.txt")
             CoreHost.WaitFor(Function() IO.File.Exists(pending) AndAlso IO.File.ReadAllText(pending).Contains("Night Script,"))
-            Assert.Contains("Lamp Control,", IO.File.ReadAllText(pending))
+            Return IO.File.ReadAllText(pending)
         End Using
+    End Function
+
+    <Fact>
+    Public Sub PackagesQueuedWhileADownloadRunsAreDownloaded()
+        Assert.Contains("Lamp Control,", PendingAfterNightScriptInstalledDuringADownload("ButMore"))
     End Sub
 
     <Fact>
@@ -202,17 +210,7 @@ Public Class UpdaterTests
 
     <Fact>
     Public Sub ADownloadCancelledPendingStaysCancelledWhenAnotherIsInstalledDuringIt()
-        Using u As New Updater
-            Dim c As New PageClient
-            InstallHeld(u, c)
-            Click(c, "ButCancelPending")
-            Click(c, "ButNext", "7%7CNight+Script=on")
-            Assert.Contains("Update Download Status", Click(c, "ButNext"))
-            u.Hold(False)
-            Dim pending As String = IO.Path.Combine(CoreHost.Dir, "updates2/pending.txt")
-            CoreHost.WaitFor(Function() IO.File.Exists(pending) AndAlso IO.File.ReadAllText(pending).Contains("Night Script,"))
-            Assert.DoesNotContain("Lamp Control,", IO.File.ReadAllText(pending))
-        End Using
+        Assert.DoesNotContain("Lamp Control,", PendingAfterNightScriptInstalledDuringADownload("ButCancelPending"))
     End Sub
 
     <Fact>
