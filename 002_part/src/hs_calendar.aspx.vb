@@ -106,7 +106,7 @@ Public Class HS_Calendar
             ' If hs is Nothing this call throws, so the catch ends the request.
             sPath = hs.GetAppPath
         Catch EX As Exception
-            MsgBox("Error getting hs reference: " & EX.Message)
+            Response.Write("Error getting hs reference: " & EX.Message)
             Exit Sub
         End Try
 
