@@ -86,6 +86,7 @@ Public Class HSPI
 
         Catch ex As Exception
             hs.WriteLog("CM15A", "initx10 failed")
+            Return "initx10 failed: " & ex.Message
 
         End Try
     End Function
@@ -101,6 +102,7 @@ Public Class HSPI
             SendCommand(housecode, devicecode, command, brightness, data1, data2)
         Catch ex As Exception
             hs.WriteLog("CM15A", "error in exec")
+            Return "error in exec: " & ex.Message
 
 
         End Try
@@ -123,9 +125,7 @@ Public Class HSPI
     ''' sends nothing. The address is house code then unit, e.g. "A" and "1" give "A1 on".
     ''' </summary>
     Private Function SendCommand(ByRef houseCode As String, ByRef deviceCode As String, ByRef command As Short, ByRef dimpercent As Short, ByRef data1 As Byte, ByRef data2 As Byte) As Short
-        ' Errors from SendAction are skipped here, so exec never sees them and always returns
-        ' Nothing.
-        On Error Resume Next
+        ' Errors from SendAction reach exec, which logs them and returns an error text.
         Select Case command.ToString
 
             Case "2"
