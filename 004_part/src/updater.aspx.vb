@@ -152,13 +152,17 @@ Partial Public Class _WebForm1
                 Case "updates_list"
                     LoadItems("all")
                 Case "updates_review"
-                    Response.Write("<META HTTP-EQUIV=""refresh"" content=""10;url=/updater/updater.aspx?page=download_status"">")
+                    If Request.Form(ButPrev.UniqueID) Is Nothing Then
+                        Response.Write("<META HTTP-EQUIV=""refresh"" content=""10;url=/updater/updater.aspx?page=download_status"">")
+                    End If
                     LoadItems("all")
                 Case "updates_install"
                     ' Once downloads start, the session lifetime drops to 10 minutes from the 60
                     ' set on the start page.
                     Session.Timeout = 10
-                    Response.Write("<META HTTP-EQUIV=""refresh"" content=""10;url=/updater/updater.aspx?page=download_status"">")
+                    If Request.Form(ButPrev.UniqueID) Is Nothing Then
+                        Response.Write("<META HTTP-EQUIV=""refresh"" content=""10;url=/updater/updater.aspx?page=download_status"">")
+                    End If
                     LoadItems("all")
                 Case Else
                     Response.Write("<META HTTP-EQUIV=""refresh"" content=""10;url=/updater/updater.aspx"">")
@@ -353,6 +357,7 @@ Partial Public Class _WebForm1
         Dim productid As String = ""
         Dim release_notes_file As String = ""
         Dim hasCartURLFromServer As Boolean = False
+        Cart_URL = ""
 
         ' UpdaterPrepForUpdates runs only when the list is rebuilt on a postback from the list
         ' step.
@@ -550,8 +555,8 @@ Partial Public Class _WebForm1
                                                     ' The cart URL template is the text after ">". It
                                                     ' applies to every row after this line in the file,
                                                     ' and a later CARTURL line replaces it. Cart_URL
-                                                    ' starts empty on each request, so rows above this
-                                                    ' line get no cart link.
+                                                    ' starts empty on each LoadItems call, so rows above
+                                                    ' this line get no cart link.
                                                     Cart_URL = Mid(UpdatesFileLines(i).Trim, InStr(UpdatesFileLines(i).Trim, ">") + 1)
                                                     section_heading_type = ""
 
@@ -1330,6 +1335,10 @@ Partial Public Class _WebForm1
             ' pending.txt also clears the Downloaded Successfully and Pending Restart states.
             ' Errors are ignored.
             File.SetAttributes(hs.GetAppPath & "\updates2\pending.txt", FileAttributes.Normal)
+        Catch ex As Exception
+
+        End Try
+        Try
             File.SetAttributes(hs.GetAppPath & "\updates2\DownloadPending.txt", FileAttributes.Normal)
         Catch ex As Exception
 
@@ -1412,8 +1421,11 @@ Partial Public Class _WebForm1
                             ' and put back afterwards.
                             ST_Timeout = hs.GetRemoteTimeout()
                             hs.SetRemoteTimeout(30)
-                            response = hs.GetURL(tmpstr, "", True, 80, False).Trim
-                            hs.SetRemoteTimeout(ST_Timeout)
+                            Try
+                                response = hs.GetURL(tmpstr, "", True, 80, False).Trim
+                            Finally
+                                hs.SetRemoteTimeout(ST_Timeout)
+                            End Try
                             If Mid(response.ToLower, 1, 5) = "error" Then
                                 'put in dummary entry that shows this is unavailable
                                 TextLine = "(U1) Plug-in information is temporarily unavailable,,,XXXXXXXX,&hFF,2,,,,999,Unknown,Unknown,Unknown,,remoteserverunavailable.htm"
