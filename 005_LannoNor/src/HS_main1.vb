@@ -368,8 +368,9 @@ Imports Belikov.GenuineChannels.GenuineTcp
 
             End If
 
-            ' Polls the service status every second on a thread-pool timer. This drives the
-            ' connect and disconnect steps in ServiceTimer_Elapsed.
+            ' Polls the service status every second, with Elapsed raised on the UI thread. This
+            ' drives the connect and disconnect steps in ServiceTimer_Elapsed.
+            ServiceTimer.SynchronizingObject = Me
             ServiceTimer.Interval = 1000
             ServiceTimer.AutoReset = True
             ServiceTimer.Start()
@@ -398,7 +399,7 @@ Imports Belikov.GenuineChannels.GenuineTcp
         NTitleFontName = Trim$(GetINISetting("Settings", "NTitleFontName", "Tahoma"))
         NTitleFontSize = Val(Trim$(GetINISetting("Settings", "NTitleFontSize", "12")))
         NContentFontName = Trim$(GetINISetting("Settings", "NContentFontName", "Tahoma"))
-        NContentFontSize = Val(Trim$(GetINISetting("Settings", "NTimeToShow", "12")))
+        NContentFontSize = Val(Trim$(GetINISetting("Settings", "NContentFontSize", "12")))
 
         'init the config
         If Not gServiceInstalled Then
@@ -2191,7 +2192,7 @@ Imports Belikov.GenuineChannels.GenuineTcp
 
 
     ''' <summary>
-    ''' Runs every second on a thread-pool thread. Each flag is cleared before its steps run, so
+    ''' Runs every second on the UI thread. Each flag is cleared before its steps run, so
     ''' they happen once per menu command.
     ''' </summary>
     Private Sub ServiceTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ServiceTimer.Elapsed
@@ -2350,8 +2351,8 @@ Imports Belikov.GenuineChannels.GenuineTcp
                     ' LaunchApp does not wait, so the message below can appear before installutil
                     ' has finished. A console restart is needed either way, so the Service menu is
                     ' disabled.
-                    LaunchApp(p & "\installutil.exe", "/u BravoBexService.exe")
-                    LaunchApp(p & "\installutil.exe", "/u HS2SentryService.exe")
+                    LaunchApp(p & "\installutil.exe", "/u """ & p & "\BravoBexService.exe""")
+                    LaunchApp(p & "\installutil.exe", "/u """ & p & "\HS2SentryService.exe""")
                     MsgBox("The service has been uninstalled. You need to exit and restart BravoBex before running as an application.", MsgBoxStyle.OkOnly, "BravoBex")
                     MenuService.Enabled = False
                 Else
@@ -2362,8 +2363,8 @@ Imports Belikov.GenuineChannels.GenuineTcp
             a = MsgBox("This command will install BravoBex as a service and BravoBex will run whenever the computer starts", MsgBoxStyle.OkCancel Or MsgBoxStyle.Information, "Install/Remove BravoBex Service")
             If a = MsgBoxResult.Ok Then
                 If IO.File.Exists(p & "\installutil.exe") And IO.File.Exists(p & "\BravoBexService.exe") Then
-                    LaunchApp(p & "\installutil.exe", "BravoBexService.exe")
-                    LaunchApp(p & "\installutil.exe", "HS2SentryService.exe")
+                    LaunchApp(p & "\installutil.exe", """" & p & "\BravoBexService.exe""")
+                    LaunchApp(p & "\installutil.exe", """" & p & "\HS2SentryService.exe""")
                     MsgBox("The service has been installed. You need to exit and restart BravoBex before you can start the service.", MsgBoxStyle.OkOnly Or MsgBoxStyle.Information, "BravoBex")
                     MenuService.Enabled = False
                 Else
@@ -2601,11 +2602,11 @@ Imports Belikov.GenuineChannels.GenuineTcp
 
             For i = 0 To UBound(s)
                 Try
-                    ' Applies the same two-match rule as IsBravoBexRunning to the service
-                    ' executable's process name.
+                    ' The console is not the service process, so a single match of the service
+                    ' executable's process name means the service is running.
                     If s(i).ProcessName.Trim.ToUpper = "BRAVOBEXSERVICE" Then
                         hs = hs + 1
-                        If hs = 2 Then
+                        If hs = 1 Then
                             Return True
                         End If
 
