@@ -11,6 +11,7 @@ Public Class HSPI
     Private WithEvents rscomm As Rs232
     Private callback As Object
     Private gCheckThread As Thread
+    Private ReadOnly gCommLock As New Object
     Public gCommDebug As Short
     Public gShutDown As Boolean
     Public gNoSend As Boolean
@@ -248,6 +249,7 @@ Public Class HSPI
 
     Public Sub Exec(ByVal dvclass As Object, ByVal housecode As String, ByVal devicecode As String, ByVal command As Integer, ByVal dimpercent As Integer, ByVal data1 As Integer, ByVal data2 As Integer)
         ' When the queue is full, the command is dropped and the caller is not told.
+        SyncLock gCmdQueue
         If gQsize < QMAX Then
             gCmdQueue(gQhead).hcc = housecode
             gCmdQueue(gQhead).dv = devicecode
@@ -259,6 +261,7 @@ Public Class HSPI
             If gQhead >= QMAX Then gQhead = 0
             gQsize = gQsize + 1
         End If
+        End SyncLock
     End Sub
 
     Public Function ExecWait(ByVal dv As Object, ByVal housecode As String, ByVal devicecode As String, ByVal command As Integer, ByVal brightness As Integer, ByVal data1 As Integer, ByVal data2 As Integer) As Object
@@ -268,7 +271,9 @@ Public Class HSPI
         Dim d1 As Byte = CType(data1, Byte)
         Dim d2 As Byte = CType(data2, Byte)
 
-        ExecWait = SendCommand(housecode, devicecode, c, b, d1, d2)
+        SyncLock gCommLock
+            ExecWait = SendCommand(housecode, devicecode, c, b, d1, d2)
+        End SyncLock
 
         data2 = d2
         data1 = d1
@@ -299,15 +304,19 @@ Public Class HSPI
 
                 ' C_CLEAR_MEM (16) is not an X10 function code. It only marks a queued request to
                 ' wipe the interface memory.
-                If gCmdQueue(gQtail).cm = C_CLEAR_MEM Then
-                    ClearMem(True)
-                Else
-                    SendCommand(gCmdQueue(gQtail).hcc, gCmdQueue(gQtail).dv, gCmdQueue(gQtail).cm, gCmdQueue(gQtail).br, gCmdQueue(gQtail).d1, gCmdQueue(gQtail).d2)
-                End If
+                SyncLock gCommLock
+                    If gCmdQueue(gQtail).cm = C_CLEAR_MEM Then
+                        ClearMem(True)
+                    Else
+                        SendCommand(gCmdQueue(gQtail).hcc, gCmdQueue(gQtail).dv, gCmdQueue(gQtail).cm, gCmdQueue(gQtail).br, gCmdQueue(gQtail).d1, gCmdQueue(gQtail).d2)
+                    End If
+                End SyncLock
 
-                gQtail = gQtail + 1
-                If gQtail >= QMAX Then gQtail = 0
-                gQsize = gQsize - 1
+                SyncLock gCmdQueue
+                    gQtail = gQtail + 1
+                    If gQtail >= QMAX Then gQtail = 0
+                    gQsize = gQsize - 1
+                End SyncLock
 
             Else
 
@@ -317,7 +326,9 @@ Public Class HSPI
 
             ' One byte is polled on every pass, after a queued command or a 100 ms sleep. This
             ' lets interface requests be seen while commands are waiting. The lock keeps the poll
-            ' from taking the reply to a send that SendIt makes on another thread.
+            ' from taking the reply to a send that SendIt makes on another thread. gCommLock comes
+            ' first, in the order that ExecWait and the queue take it before SendIt locks Me.
+            SyncLock gCommLock
             SyncLock Me
             count = ReadOne(buf)
 
@@ -330,6 +341,7 @@ Public Class HSPI
                     uploadcheck(si)
                 End If
             End If
+            End SyncLock
             End SyncLock
 
 
@@ -376,7 +388,7 @@ Public Class HSPI
                 Exit Function
             End If
             System.Windows.Forms.Application.DoEvents()
-        Loop While (Timer - t < 4)
+        Loop While (SecondsSince(t) < 4)
 
     End Function
 
@@ -520,7 +532,7 @@ Public Class HSPI
                 buf(cc) = dum(0)
             End If
             If cc >= 2 Then Exit Do
-            If Timer - t > 1 Then GoTo GetDone
+            If SecondsSince(t) > 1 Then GoTo GetDone
             System.Windows.Forms.Application.DoEvents()
         Loop
 
@@ -578,7 +590,7 @@ GetDone:
 
                 If count > 0 Then Exit Do
 
-                If Timer - t > 1 Then GoTo GetDone
+                If SecondsSince(t) > 1 Then GoTo GetDone
                 System.Windows.Forms.Application.DoEvents()
             Loop
 
@@ -612,7 +624,7 @@ GetDone:
                 buf(count) = dum(0)
                 count = count + 1
             End If
-            If Timer - t > 5 Then
+            If SecondsSince(t) > 5 Then
                 GoTo GetDone
             End If
 
@@ -724,7 +736,7 @@ GetDone:
     End Sub
 
     Public Sub SetInterface(Optional ByRef dtmDate As Date = #12:00:00 AM#, Optional ByRef bClearBatteryTimer As Boolean = False, Optional ByRef bClearMonitorStatus As Boolean = False, Optional ByRef bPurgeTimer As Boolean = False)
-        Dim d(7) As Byte
+        Dim d(6) As Byte
         Dim x As Byte
         Dim t As Integer
         Dim temp As Short
@@ -754,7 +766,7 @@ GetDone:
 
         ' set d(5) bit 7 = high bit of day of year
 
-        d(5) = (DatePart(DateInterval.DayOfYear, LocDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) \ 256) * 128
+        d(5) = ((DatePart(DateInterval.DayOfYear, LocDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) - 1) \ 256) * 128
 
 
         ' day of week mask, bit 0 = Sunday
@@ -805,7 +817,7 @@ GetDone:
 
             If temp > 0 Then Exit Do
             System.Windows.Forms.Application.DoEvents()
-        Loop While (Timer - t < 5)
+        Loop While (SecondsSince(t) < 5)
 
         ClearInput()
     End Sub
@@ -1082,7 +1094,7 @@ SendDone:
         Loop
 
         'transmit was a success?
-        If retries >= SendRetryCountVal Then
+        If success = False Then
             ' data was not sent...
             SendCommand = ERR_SEND
             WriteMon("Error", "Unable to send to CM11A/CM12U")
@@ -1200,11 +1212,16 @@ SendDone:
                 buf(3 + k) = CType(data(pos + k), Byte)
             Next k
 
-            SendIt(buf, 19)
+            If SendIt(buf, 19) = False Then
+                DownloadMacroData = False
+                Exit Function
+            End If
 
             pos = pos + 16
             temp = temp + 16
         Next j
+
+        DownloadMacroData = True
 
     End Function
 
@@ -1251,7 +1268,7 @@ previousex:
             s = ReadOne(dum1)
 
             If s > 0 Then Exit Do
-            If Timer - t > 10 Then
+            If SecondsSince(t) > 10 Then
 
                 ' A checksum timeout rewrites the frame once. The retry count is shared with the
                 ' ack wait, so after an ack-phase retry a checksum timeout fails at once.
@@ -1339,7 +1356,7 @@ previousex:
 
                 ' After 15 seconds with no reply, the frame is resent up to twice, then the send
                 ' fails.
-                If Timer - t > 15 Then
+                If SecondsSince(t) > 15 Then
 
                     If retries < 2 Then
                         retries = retries + 1
@@ -1400,6 +1417,12 @@ TransmitFail:
 
         ComputeCheckSum = l And 255
 
+    End Function
+
+    Private Function SecondsSince(ByVal t As Integer) As Double
+        Dim e As Double = Timer - t
+        If e < -1 Then e = e + 86400
+        Return e
     End Function
 
     Private Sub WriteMon(ByVal tp As String, ByVal info As String)
