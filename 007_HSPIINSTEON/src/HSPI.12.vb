@@ -722,8 +722,9 @@ Partial Public Class HSPI
                                             gBkUpdate.StartJob(2)
                                             gHTMLSetupPage = PAGE_PROGRESS
                                             gHTMLInfoContinue = PAGE_EDIT_DEVICE
+                                        Else
+                                            gHTMLSetupPage = PAGE_EDIT_DEVICE
                                         End If
-                                        gHTMLSetupPage = PAGE_EDIT_DEVICE
                                     Case "Delete a Link Entry"
                                         gLogManager.OutputHSLog("Delete a Link Selected", 3)
                                         ' off to a link deleter page
