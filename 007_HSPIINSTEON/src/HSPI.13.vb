@@ -372,7 +372,7 @@ Partial Public Class HSPI
             For Ctr = 1 To gNumGroups - 1
 
                 'Look for the device address to be replaced in the participant's list
-                gGroup(Ctr).Participants.Replace(SrcID, DestID)
+                gGroup(Ctr).Participants = gGroup(Ctr).Participants.Replace(SrcID, DestID)
                 url = "Group " & Trim(Str(Ctr))
                 OtherDeviceAddr = GetStringSetting(url, "Participants", "")
                 ' Replace works on the whole list text, so every occurrence of SrcID in it is
