@@ -22,9 +22,9 @@ Partial Public Class HSPI
                 gLogManager.OutputHSLog("In BackgroundUpdate Thread...", 3)
                 Select Case JobType
                     Case 12
-                        ' Polling is switched off before the hard reset and is only switched back
-                        ' on after the link database reload returns. Both steps therefore run with
-                        ' polling off.
+                        ' Polling is switched off before the hard reset and is switched back on
+                        ' after the link database reload returns, or in Finally if either step
+                        ' throws. Both steps therefore run with polling off.
                         Root.gPollingEnabled = False
                         Root.ScheduledPollTimer.Enabled = False
                         StatusMsg = "Now resetting your interface.  This will take some time..."
@@ -395,6 +395,10 @@ Partial Public Class HSPI
                 ' The progress text is cleared and JobRunning reset here so that these run even
                 ' when a job throws.
                 Me.SetPrimaryProgressMsg("")
+                If JobType = 12 Then
+                    Root.ScheduledPollTimer.Enabled = True
+                    Root.gPollingEnabled = True
+                End If
                 JobRunning = False
                 gLogManager.OutputHSLog("BackgroundUpdate Thread Complete...", 3)
             End Try
