@@ -410,7 +410,10 @@ Partial Public Class HSPI
             ' With gLLRetries below 1 no ping is sent and the result is False.
             For i = 1 To gLLRetries 'try a few times
 
-                If gShutdown = True Then Return (False)
+                If gShutdown = True Then
+                    gResourceMgr.ReleaseExclusive(1)
+                    Return (False)
+                End If
                 ' DevNum of -1 means the ID is not in the device table, so no statistics are kept.
                 If (DevNum > -1) Then gDevice(DevNum).TotalInteractions += 1
 
