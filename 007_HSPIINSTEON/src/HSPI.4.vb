@@ -416,8 +416,8 @@ Partial Public Class HSPI
 
             End If
 
-            ' Polling stays off from here. The no-response path below and the exception handler
-            ' both turn it back on.
+            ' Polling stays off from here. The failure paths below and the exception handler
+            ' all turn it back on.
             gPollingEnabled = False 'Disable background polling
             Interface_AddRecord(DeviceID, 1, True) 'Create entry for Insteon Dimmer
             Interface_AddRecord(DeviceID, 1, False) 'Create entry for interface
@@ -429,6 +429,7 @@ Partial Public Class HSPI
                 If Not PingAndWaitForInsteonIDBroadcast(DeviceID, DeviceType, FirmwareVer) Then
 
                     Interface_RemoveRecord(DeviceID, 1, True)
+                    Interface_RemoveRecord(DeviceID, 1, False)
 
                     gHTMLSetupPage = PAGE_REPORT_INFO  'Show the info message special page
                     gHTMLInfoContinue = 1 'One-time error message option
@@ -493,6 +494,9 @@ Partial Public Class HSPI
                 ' number.
                 SaveIntSetting("Config", "NumDevices", DeviceIndex)
                 gNumDevices -= 1
+                Interface_RemoveRecord(DeviceID, 1, True)
+                Interface_RemoveRecord(DeviceID, 1, False)
+                gPollingEnabled = True 'Enable background polling
                 Result = "The device properties could not be read.  Communication failure.  The device was not added."
                 GoTo ExitFunction
 
