@@ -635,8 +635,8 @@ Partial Public Class HSPI
     Public Function GetInsteonDeviceInfoGroupName(ByVal TypeNum As String, ByVal FPTypeValue As String, ByVal Idx As Integer) As String
         Dim R As InsteonDeviceClass
 
-        ' "0000" has bit &H2 clear, so keypad types always resolve to the 6-button names here.
-        R = GetMasterDeviceInformation(TypeNum, "0000")
+        ' The caller's layout value selects the 6- or 8-button names for keypad types here.
+        R = GetMasterDeviceInformation(TypeNum, FPTypeValue)
 
         Return R.GroupName(Idx)
 
