@@ -243,6 +243,7 @@ Imports util
 
         Catch ex As Exception
             gLogManager.OutputHSLog("Error in ExtDev_RegisterExternalDeviceSupport: " & ex.ToString, LogErrorType.Error)
+            Return False
         End Try
 
         Return True
