@@ -609,6 +609,8 @@ Partial Public Class HSPI
             ' Interface_Shutdown, so the thread is not sending while the interface closes.
             ' DoEvents keeps the UI message loop running during the wait.
             gShutdown = True
+            ScheduledPollTimer.Enabled = False
+            RemoveHandler ScheduledPollTimer.Tick, AddressOf OnScheduledScheduledPollDevices
             Do While gTransmitMsgThread.IsAlive
                 Application.DoEvents()
             Loop
