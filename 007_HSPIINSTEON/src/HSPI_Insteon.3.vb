@@ -521,12 +521,12 @@ Partial Public Class HSPI
                     'so that the link can be updated when the checkbox changed
                     If (gDevice(DeviceIndex).Links(LinkIndex).Flags & &H40) = 0 Then
                         'Responder Device
-                        If gDevice(DeviceIndex).Links(LinkIndex).Data3 = GrpByte Then
+                        If gDevice(DeviceIndex).Links(LinkIndex).Data3 = RECORD(7) Then
                             ExactLinkExists = True
                         End If
                     Else
                         'Controller device
-                        If gDevice(DeviceIndex).Links(LinkIndex).Data3 = GrpByte Then
+                        If gDevice(DeviceIndex).Links(LinkIndex).Data3 = RECORD(7) Then
                             ExactLinkExists = True
                             If gDevice(DeviceIndex).Links(LinkIndex).Data1 <> Level Or gDevice(DeviceIndex).Links(LinkIndex).Data2 <> Rate Then
                                 IsDuplicateLink = True
@@ -676,6 +676,10 @@ Partial Public Class HSPI
         Dim CurDeviceIndex As Integer
         Dim idx As Integer
         CurDeviceIndex = FindDeviceIndexFromInsteonID(DeviceID)
+        If CurDeviceIndex = -1 Then
+            Return False
+        End If
+        DeleteLinkByGroup = True
 
         ' Walks downward because DeleteLink shifts later entries down one; going from the top
         ' keeps the indexes still to visit pointing at the same links.
@@ -684,7 +688,9 @@ Partial Public Class HSPI
             'Needs to check that link Data3 = on/off button for compatibility with older version
             If gDevice(CurDeviceIndex).Links(idx).GroupNum = Grp And gDevice(CurDeviceIndex).Links(idx).DeviceID = gInterfaceInsteonID And gDevice(CurDeviceIndex).Links(idx).Data3 = Channel _
                 AndAlso ((gDevice(CurDeviceIndex).Links(idx).Flags And &H40) = 0) Then
-                DeleteLink(DeviceID, idx)
+                If DeleteLink(DeviceID, idx) = False Then
+                    DeleteLinkByGroup = False
+                End If
             End If
         Next
     End Function
