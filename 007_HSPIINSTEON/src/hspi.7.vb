@@ -260,6 +260,8 @@ Partial Public Class HSPI
                     iPersist = 1
                     Response = False 'StopTransmit
 
+                    Try
+
                     ' Runs at most gLLRetries + 1 sends; with gLLRetries = 2 that is three. Only
                     ' an unanswered direct message advances iPersist.
                     Do While iPersist <= (gLLRetries + 1) And Response = False
@@ -320,6 +322,11 @@ Partial Public Class HSPI
                         End If
 
                     Loop
+
+                    Catch
+                        gResourceMgr.ReleaseExclusive(1)
+                        Throw
+                    End Try
 
                     gResourceMgr.ReleaseExclusive(1)
 
@@ -552,6 +559,7 @@ Partial Public Class HSPI
                         For iHops As Integer = 0 To 2
 
                             If gShutdown Then
+                                gResourceMgr.ReleaseExclusive(1)
                                 Exit Sub
                             End If
 
@@ -859,6 +867,7 @@ Partial Public Class HSPI
 
         Catch ex As Exception
             gLogManager.ReportError("X10CmdToCode", ex)
+            Return -1
         End Try
 
     End Function
