@@ -348,7 +348,7 @@ Partial Public Class HSPI
         Next Cnt
         ' After the loop, Cnt is the number of entries in Vals including "All Locations". For
         ' example, 3 locations give Cnt = 4.
-        If LocationFilterIndex > Cnt Then LocationFilterIndex = 0
+        If LocationFilterIndex >= Cnt Then LocationFilterIndex = 0
 
         HTMLStr = HTMLStr & HTMLPublic.FormDropDown("Location Filter:", "locationfilter", Vals, Cnt, LocationFilterIndex, False)
         HTMLStr = HTMLStr & HTMLPublic.FormButton("button", "Set Filter", "", "", "formbutton", True)
@@ -549,7 +549,7 @@ Partial Public Class HSPI
                     ' abort fires on the fourth failure. The end-of-table branch also lands here
                     ' with linkdatabaseok False; it adds to retrycount, but the loop already stops
                     ' through GetNextLink.
-                    If retrycount > 3 Then
+                    If retrycount > 3 And GetNextLink = True Then
                         util.gLogManager.OutputHSLog("The database record for Insteon device " & InsteonID & " record #" & Str(CurRecordNum) & " could not be read after several tries, aborting.", util.LogManager.HSLogType.E_LOG_INFO)
                         GetNextLink = False
                         ErrorOccured = True
