@@ -466,7 +466,7 @@ Module util
             System.Windows.Forms.Application.DoEvents()
             System.Threading.Thread.Sleep(100)
             elapsed_time = Now.Subtract(start_time)
-            elapsed_millisec = elapsed_time.Seconds * 1000 + elapsed_time.Milliseconds
+            elapsed_millisec = CInt(elapsed_time.TotalMilliseconds)
 
         Loop While elapsed_millisec < until
 
@@ -918,6 +918,7 @@ Module util
         ''' </summary>
         Private ResourceLock(MAX_RESOURCES) As Integer
         Private LockExclusive(MAX_RESOURCES) As Boolean
+        Private ReadOnly LockSync As New Object()
 
         Public Sub New()
             Dim i As Integer
@@ -964,15 +965,17 @@ Module util
                 Loop While (elapsed_millisec < until And ResourceLock(ResourceNum) <> 0)
             End If
 
-            If ResourceLock(ResourceNum) > 0 Then
-                gLogManager.OutputHSLog("ResourceMananger::RequestExclusive exception: Could not get exclusive lock.  Resource " & ResourceNum.ToString & " has " _
-                                     & ResourceLock(ResourceNum).ToString & " locks .", DEBUG_DETAILED_LOGGING)
-                Return False
-            End If
+            SyncLock LockSync
+                If ResourceLock(ResourceNum) > 0 Then
+                    gLogManager.OutputHSLog("ResourceMananger::RequestExclusive exception: Could not get exclusive lock.  Resource " & ResourceNum.ToString & " has " _
+                                         & ResourceLock(ResourceNum).ToString & " locks .", DEBUG_DETAILED_LOGGING)
+                    Return False
+                End If
 
-            ResourceLock(ResourceNum) = 1
-            LockExclusive(ResourceNum) = True
-            Return True
+                ResourceLock(ResourceNum) = 1
+                LockExclusive(ResourceNum) = True
+                Return True
+            End SyncLock
         End Function
 
         Sub ReleaseExclusive(ByVal ResourceNum As Integer)
@@ -1477,6 +1480,7 @@ Module util
                 End If
 
                 For hccntr = 1 To NumHouseCodesAllocated
+                    If hccntr > NumHouseCodesAllocated Then Exit For
                     ' Each slot costs one full walk of the device list.
                     base_found = False 'forces the recursive code to find and set highest free house code first
                     'Goes through all devices with HouseCode to check if that HouseCode is really used.
@@ -1511,6 +1515,7 @@ Module util
                         End If
                         'removes last house code since it was shifted.
                         NumHouseCodesAllocated -= 1
+                        hccntr -= 1
                         bChangeWasApplied = True
                     End If
 
