@@ -1763,6 +1763,7 @@ Imports System.Net.Sockets
 
             ' Play URL takes precedence here, as it does in TriggerAction.
             If arr(part.play_url) <> "" Then 'First case: Play URL
+                If ActionUIFormat <> "" Then ActionUIFormat = ActionUIFormat & "<br>"
                 ActionUIFormat = ActionUIFormat + "Play URL: " + arr(part.play_url)
             ElseIf util.Valid(arr(part.track)) Or util.Valid(arr(part.trackmatch)) Then
                 If ActionUIFormat <> "" Then ActionUIFormat = ActionUIFormat & "<br>"
@@ -1843,9 +1844,7 @@ Imports System.Net.Sockets
                 If Len(arr(part.volume_set).Trim) > 0 Then
                     lVolume = Val(arr(part.volume_set).Trim)
                     ' Volume must be 0 to 100, the same range ActionUIFormat treats as valid.
-                    If lVolume >= 0 And lVolume <= 100 Then
-                        Return ""
-                    Else
+                    If lVolume < 0 Or lVolume > 100 Then
                         Return "Invalid Volume Setting: " + arr(part.volume_set)
                     End If
                 End If
