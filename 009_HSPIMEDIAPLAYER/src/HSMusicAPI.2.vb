@@ -241,6 +241,7 @@ Partial Public Class HSMusicAPI
             UpdateEvents()
             util.hs.WriteLog("Media Player", "Library loading completed.")
         Catch ex As Exception
+            util.hs.WriteLog("Media Player", "Error loading library: " & ex.Message)
         End Try
         gLoading = False
     End Sub
