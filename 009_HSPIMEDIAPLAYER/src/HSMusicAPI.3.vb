@@ -178,15 +178,9 @@ Partial Public Class HSMusicAPI
                 End If
             End If
         Catch ex As Exception
-            If Err.Number < 0 Then
-                Try
-                    Err.Clear()
-                Catch ex2 As Exception
-                    hs.WriteLog("Media Player", "APIPlayTrack Unable to play selection (" & Err.Number.ToString & "): " & ex2.Message)
-                    CurrentAlbumArtPath = hs.GetAppPath & "\html\MediaPlayer\images\noart.jpeg"
-                    Return False
-                End Try
-            End If
+            hs.WriteLog("Media Player", "APIPlayTrack Unable to play selection (" & Err.Number.ToString & "): " & ex.Message)
+            CurrentAlbumArtPath = hs.GetAppPath & "\html\MediaPlayer\images\noart.jpeg"
+            Return False
         End Try
         Return True
     End Function
