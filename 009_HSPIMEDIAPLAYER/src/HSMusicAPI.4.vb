@@ -297,7 +297,7 @@ Partial Public Class HSMusicAPI
                     ' There is no early exit, so when several tracks share the name, the last one
                     ' is played.
                     For i = 0 To mpapp.currentPlaylist.count - 1
-                        If (mpapp.currentPlaylist.item(i).name = track_name) Then
+                        If (mpapp.currentPlaylist.item(i).name = track_name) OrElse (TrackContains AndAlso mpapp.currentPlaylist.item(i).name.Contains(track_name)) Then
                             m = mpapp.currentPlaylist.item(i)
                         End If
                     Next
