@@ -240,7 +240,7 @@ Partial Public Class HSMusicAPI
             ' was always left locked.
             Me.PlayChangeNotifyCallback(player_status_change.PlayList)
         Catch ex As Exception
-
+            hs.writelog("Media Player", "Error in ClearCurrentPlaylist: " & ex.Message)
         End Try
 
     End Sub
