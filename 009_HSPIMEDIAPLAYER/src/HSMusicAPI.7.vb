@@ -389,10 +389,10 @@ Partial Public Class HSMusicAPI
         ' failure is logged and the single-element array holding "" is returned.
         Try
             i = 0
-            ' ReDim takes an upper bound, so the array gets Count + 1 elements and the last one
-            ' stays Nothing; three playlists give four entries. Entries follow the SortedList's
+            ' ReDim takes an upper bound, so Count - 1 gives exactly Count elements; three
+            ' playlists give three entries. Entries follow the SortedList's
             ' key order but hold its values.
-            ReDim pl(AllPlaylists.Count)
+            ReDim pl(AllPlaylists.Count - 1)
             For Each k In AllPlaylists
                 pl(i) = CStr(k.Value)
                 i = i + 1
@@ -406,9 +406,9 @@ Partial Public Class HSMusicAPI
         Dim k As DictionaryEntry
         Dim i As Integer
         Dim pl(0) As String
-        ' Uses the same Count + 1 sizing as LibGetPlaylists, with the last element left Nothing.
+        ' Uses the same Count - 1 upper bound as LibGetPlaylists, giving one element per genre.
         ' There is no Try here, so a Nothing AllGenres throws to the caller.
-        ReDim pl(AllGenres.Count)
+        ReDim pl(AllGenres.Count - 1)
         For Each k In AllGenres
             pl(i) = CStr(k.Value)
             i = i + 1
