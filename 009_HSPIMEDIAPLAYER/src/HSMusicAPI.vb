@@ -115,9 +115,10 @@ Partial Public Class HSMusicAPI
     ' check to see if the environment is coherent
 
     If Me.MPAPPQ Is Nothing Then
-      ' Before the player thread creates the queue, the item is dropped but True is still
-      ' returned, so a waiting caller runs until its timeout.
-      Return True
+      ' Before the player thread creates the queue, the item is dropped and False is returned,
+      ' so a waiting caller does not wait for it.
+      hs.WriteLog("Media Player", "Warning, command not queued because the player is not ready: " & mp_item.command.ToString)
+      Return False
     End If
 
     Me.MPAPPQ.Enqueue(mp_item)
