@@ -1578,6 +1578,7 @@ Imports System.Text
 			End If
 
 			If (deviceData(6) = "") = False Then
+				If s <> "" Then s &= "<br>"
 				s = s & "Play URL: " & deviceData(6)
 			Else
 				If util.Valid(deviceData(CInt(part.track))) Or util.Valid(deviceData(CInt(part.trackmatch))) Then
@@ -1646,8 +1647,6 @@ Imports System.Text
 				If (vol >= 0 And vol <= 100) = False Then
 					Return "Invalid Volume Setting: " & values(3)
 				End If
-
-				Return ""
 			End If
 
 			If util.Valid(values(CInt(part.track))) = True And util.Valid(values(CInt(part.trackmatch))) = True Then
