@@ -2666,9 +2666,9 @@ Public Class HSMusicAPI
                 findTrack = Nothing
                 If track_name <> "" Then
                     ' The loop has no early exit, so when several tracks share the name the last
-                    ' one is played. The match is exact.
+                    ' one is played. The match is exact unless TrackContains is set.
                     For Each it As iTunesLib.IITTrack In ITPL.Tracks
-                        If it.Name = track_name Then
+                        If it.Name = track_name OrElse (TrackContains AndAlso it.Name.Contains(track_name)) Then
                             findTrack = it
                         End If
                     Next
