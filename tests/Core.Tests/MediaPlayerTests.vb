@@ -134,6 +134,10 @@ Public Class MediaPlayerTests
             h.Call(Plugin, "TriggerAction", action)
             CoreHost.WaitFor(Function() music.Volume = 30 AndAlso music.Shuffle = 1 AndAlso CInt(music.Repeat) = 2)
             CoreHost.WaitFor(Function() music.CurrentArtist = "Anna Berg")
+            Dim contains As String = String.Join(Chr(2), {"Media Player", "Media Player Action", "No Action", "30", "", "", "", "No Action", "No Action", "No Action", "Road Trip", "No Action", "River"})
+            Assert.Equal("You cannot specify a track and a track contains value.  Please choose only one.", h.Call(Plugin, "ValidateActionUI", contains.Replace(Chr(2) & "No Action" & Chr(2) & "River", Chr(2) & "Slow River" & Chr(2) & "River")))
+            h.Call(Plugin, "TriggerAction", contains)
+            CoreHost.WaitFor(Function() music.CurrentTrack = "Slow River")
         End Using
     End Sub
 

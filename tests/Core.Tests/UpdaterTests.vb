@@ -123,7 +123,7 @@ Public Class UpdaterTests
             Assert.Contains("No updates were selected", page)
             Assert.False(Enabled(page, "ButNext"))
 
-            Click(c, "ButPrev")
+            Assert.DoesNotContain("page=download_status", Click(c, "ButPrev"))
             page = Click(c, "ButNext", "4%7CLamp+Control=on")
             Assert.Contains("The following updates will be installed:", page)
             Assert.True(Enabled(page, "ButNext"))
