@@ -114,7 +114,7 @@ Partial Public Class HSPI
             'Insure that we did not miss anything when we update the database
             'Get the device status
             'Try to talk to the device
-            If Not gResourceMgr.RequestExclusive(1, 5) Then
+            If Not gResourceMgr.RequestExclusive(RESOURCE_INTERFACE, 5) Then
                 Return False
             End If
             ' InsteonID and gInterfaceInsteonID need at least eight characters, with the address
@@ -129,7 +129,7 @@ Partial Public Class HSPI
             devindex = FindDeviceIndexFromInsteonID(InsteonID)
             If devindex = -1 Then
                 gLogManager.OutputHSLog("A bad Insteon device ID of " & InsteonID & " was passed to GetDatabaseDeltaValue", LogType.LOG_TYPE_INFO)
-                Call gResourceMgr.ReleaseExclusive(1)
+                Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                 Return (False)
             End If
             sDev = "Device " & Trim(Str(devindex))
@@ -138,7 +138,7 @@ Partial Public Class HSPI
             Do
                 gDevice(devindex).TotalInteractions += 1
                 If (Not Transmit_Insteon_RAW("00 00 00" & " " & Insteonaddy1 & " " & Insteonaddy2 & " " & Insteonaddy3 & " " & "0" & HOPSNIBBLE(gHops) & " 19" & " 00")) Then
-                    Call gResourceMgr.ReleaseExclusive(1)
+                    Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return False
                 End If
                 'now append the commands
@@ -167,12 +167,12 @@ Partial Public Class HSPI
                             SaveIntSetting(sDev, "RecentDatabaseDelta", CurrentDeltaValue)
                             gLogManager.OutputHSLog("[UpdateDelta] Database delta value for device was NOT current, " & InsteonID & " updated from " & gDevice(devindex).DatabaseDelta.ToString & " to " & CurrentDeltaValue.ToString, LogType.LOG_TYPE_INFO)
                             gDevice(devindex).DatabaseDelta = CurrentDeltaValue
-                            Call gResourceMgr.ReleaseExclusive(1)
+                            Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                             Return True
                         Else
                             'We successfully updated the DatabaseDelta but it was current
                             gLogManager.OutputHSLog("[UpdateDeltas] Database delta value for device " & InsteonID & "of " & CurrentDeltaValue.ToString + " is current.", LogType.LOG_TYPE_INFO)
-                            Call gResourceMgr.ReleaseExclusive(1)
+                            Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                             Return False
                         End If
                     Else
@@ -191,11 +191,11 @@ Partial Public Class HSPI
                             ' The check-only path reports a mismatch but leaves DatabaseDelta
                             ' alone. Only the update path changes it.
                             gLogManager.OutputHSLog(" Database delta value of " & CurrentDeltaValue.ToString & " for device " & InsteonID & " is NOT current, database changed since last DatabaseDelta update value of " & gDevice(devindex).DatabaseDelta.ToString + ".", LogType.LOG_TYPE_INFO)
-                            Call gResourceMgr.ReleaseExclusive(1)
+                            Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                             Return False
                         Else
                             gLogManager.OutputHSLog(" Database delta value of " & CurrentDeltaValue.ToString & " for device " & InsteonID & " is current.  No changes since last database update.", LogType.LOG_TYPE_INFO)
-                            Call gResourceMgr.ReleaseExclusive(1)
+                            Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                             Return True
                         End If
                     End If
@@ -211,7 +211,7 @@ Partial Public Class HSPI
             gLogManager.ReportError("GetDatabaseDeltaValue", ex)
         End Try
         gLogManager.OutputHSLog("Did not get any status response from " & InsteonID & " after " & (k - 1).ToString + " tries, can't update database delta value.", LogType.LOG_TYPE_INFO)
-        Call gResourceMgr.ReleaseExclusive(1)
+        Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
         Return True 'not sure if there is any point in sending this "true"
     End Function
 
@@ -248,13 +248,13 @@ Partial Public Class HSPI
             k = 1
             ' The lock is taken after the ID lookup, so the unknown-ID return above has nothing to
             ' release.
-            If Not gResourceMgr.RequestExclusive(1, 5) Then
+            If Not gResourceMgr.RequestExclusive(RESOURCE_INTERFACE, 5) Then
                 Return -1
             End If
             Do
                 gDevice(devindex).TotalInteractions += 1
                 If (Not Transmit_Insteon_RAW("00 00 00" & " " & Insteonaddy1 & " " & Insteonaddy2 & " " & Insteonaddy3 & " " & "0" & HOPSNIBBLE(gHops) & " 19" & " 00")) Then
-                    Call gResourceMgr.ReleaseExclusive(1)
+                    Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return -1
                 End If
                 'now append the commands
@@ -283,7 +283,7 @@ Partial Public Class HSPI
                         SaveIntSetting(sDev, "RecentDatabaseDelta", CurrentDeltaValue)
                         gLogManager.OutputHSLog("Database recently heard delta value for device " & InsteonID & " updated to" & Str(CurrentDeltaValue) & " from" & Str(del), LogType.LOG_TYPE_INFO)
                     End If
-                    Call gResourceMgr.ReleaseExclusive(1)
+                    Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return (ValueNow)
                 Else 'no reply
                     gDevice(devindex).FailedInteractions += 1
@@ -293,11 +293,11 @@ Partial Public Class HSPI
         Catch ex As Exception
             ' The Catch returns, so an exception skips the no-reply log line below.
             gLogManager.ReportError("GetDeviceStatus", ex)
-            Call gResourceMgr.ReleaseExclusive(1)
+            Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
             Return -1
         End Try
         gLogManager.OutputHSLog("Did not get any status response from " & InsteonID & " after " & (k - 1).ToString + " tries, can't update the device status.", LogType.LOG_TYPE_INFO)
-        Call gResourceMgr.ReleaseExclusive(1)
+        Call gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
         Return -1
     End Function
 

@@ -405,13 +405,13 @@ Partial Public Class HSPI
             DevNum = FindDeviceIndexFromInsteonID(ID)
 
             'make sure we ask for exclusive use of the resource in a serialized fashion
-            If gResourceMgr.RequestExclusive(1, 5) = False Then Return (False)
+            If gResourceMgr.RequestExclusive(RESOURCE_INTERFACE, 5) = False Then Return (False)
 
             ' With gLLRetries below 1 no ping is sent and the result is False.
             For i = 1 To gLLRetries 'try a few times
 
                 If gShutdown = True Then
-                    gResourceMgr.ReleaseExclusive(1)
+                    gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return (False)
                 End If
                 ' DevNum of -1 means the ID is not in the device table, so no statistics are kept.
@@ -420,7 +420,7 @@ Partial Public Class HSPI
                 ' HOPSNIBBLE is indexed by gHops, which must stay within its bounds. A send
                 ' failure returns at once without using the remaining retries.
                 If Not Transmit_Insteon_RAW("00 00 00 " & tgtid1 & " " & tgtid2 & " " & tgtid3 & " 0" & HOPSNIBBLE(gHops) & " 10 00") Then
-                    gResourceMgr.ReleaseExclusive(1)
+                    gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return (False)
                 End If
 
@@ -473,7 +473,7 @@ Partial Public Class HSPI
                         FirmwareVer = answerTokens(6)
                         Util.gLogManager.OutputHSLog("Got controller only type broadcast for Insteon ID " & ID & " of type " & DeviceType & ", Firmware version " & FirmwareVer, 3)
                     End If
-                    gResourceMgr.ReleaseExclusive(1)
+                    gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return (True)
                 Else
                     ' Counted once per attempt without a reply.
@@ -488,7 +488,7 @@ Partial Public Class HSPI
         End Try
 
         Util.gLogManager.OutputHSLog("Did not get any device type broadcast for Insteon device " & ID, 3)
-        gResourceMgr.ReleaseExclusive(1)
+        gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
 
         Return (False)
 

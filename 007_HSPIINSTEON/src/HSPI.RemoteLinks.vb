@@ -53,7 +53,7 @@ Partial Public Class HSPI
             End If
 
             'Get exclusive access to the insteon interface
-            If gResourceMgr.RequestExclusive(1, 5) = False Then
+            If gResourceMgr.RequestExclusive(RESOURCE_INTERFACE, 5) = False Then
                 Return False
             End If
 
@@ -138,7 +138,7 @@ Partial Public Class HSPI
                     If DeviceIndex > -1 Then gDevice(DeviceIndex).TotalInteractions += 1
 
                     If Transmit_Insteon_RAW(Cmd) = False Then
-                        gResourceMgr.ReleaseExclusive(1)
+                        gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                         Return False
                     End If
 
@@ -169,7 +169,7 @@ Partial Public Class HSPI
                 ' This means we failed on all retries
                 If IsExtended = False Then
                     util.gLogManager.OutputHSLog("Could not get data from remote device, no ACK for set MSB on remote peek to " & InsteonID, util.LogType.DIAGNOSTIC)
-                    gResourceMgr.ReleaseExclusive(1)
+                    gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return False
                 End If
                 ' ================================================================================
@@ -191,7 +191,7 @@ Partial Public Class HSPI
                 ' Log the transmit event
                 If DeviceIndex > -1 Then gDevice(DeviceIndex).TotalInteractions += 1
                 If Transmit_Insteon_RAW(Cmd) = False Then
-                    gResourceMgr.ReleaseExclusive(1)
+                    gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return False
                 End If
 
@@ -229,7 +229,7 @@ Partial Public Class HSPI
             'This means we failed on all retries
             If IsExtended = False Then
                 util.gLogManager.OutputHSLog("Could not get data from remote device, no ACK for peek to " & InsteonID, util.LogType.DIAGNOSTIC)
-                gResourceMgr.ReleaseExclusive(1)
+                gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                 Return False
             End If
 
@@ -243,12 +243,12 @@ Partial Public Class HSPI
             LastMemAddress = MemAddress
             ' ================================================================================
 
-            gResourceMgr.ReleaseExclusive(1)
+            gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
             Return True
 
         Catch ex As Exception
             util.gLogManager.ReportError("Error In OptimizedPeekRemoteMemory: " & ex.ToString)
-            gResourceMgr.ReleaseExclusive(1)
+            gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
             Return False
         End Try
     End Function
@@ -316,7 +316,7 @@ Partial Public Class HSPI
             End If
 
             ' Get exclusive access to the insteon interface
-            If gResourceMgr.RequestExclusive(1, 5) = False Then
+            If gResourceMgr.RequestExclusive(RESOURCE_INTERFACE, 5) = False Then
                 Return False
             End If
 
@@ -345,7 +345,7 @@ Partial Public Class HSPI
                 If DeviceIndex > -1 Then gDevice(DeviceIndex).TotalInteractions += 1
                 'Send poke value command
                 If Transmit_Insteon_RAW(Cmd) = False Then
-                    gResourceMgr.ReleaseExclusive(1)
+                    gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                     Return False
                 End If
 
@@ -371,15 +371,15 @@ Partial Public Class HSPI
 
             If IsExtended = False Then
                 util.gLogManager.OutputHSLog("Could not set data to remote device, no ACK for remote poke to " & InsteonID, util.LogType.DIAGNOSTIC)
-                gResourceMgr.ReleaseExclusive(1)
+                gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                 Return False
             End If
 
-            gResourceMgr.ReleaseExclusive(1)
+            gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
             Return True
         Catch ex As Exception
             util.gLogManager.ReportError("Error In PokeRemoteMemoryAfterPeek: " & ex.ToString)
-            gResourceMgr.ReleaseExclusive(1)
+            gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
             Return False
         End Try
     End Function

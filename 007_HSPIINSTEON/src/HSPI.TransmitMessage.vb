@@ -250,13 +250,13 @@ Partial Public Class HSPI
                 Case MessageType.ExtDeviceMessage
 
                     'want to make sure we have the exclusive right to transmit to the PLM
-                    If gResourceMgr.RequestExclusive(1, 30.0!) = False Then
+                    If gResourceMgr.RequestExclusive(RESOURCE_INTERFACE, 30.0!) = False Then
                         'wait a N secs for the PLM to become available
                         Exit Sub
                     End If
 
-                    ' From here on every exit must call ReleaseExclusive(1), or the PLM stays
-                    ' locked for the next sender.
+                    ' From here on every exit must call ReleaseExclusive(RESOURCE_INTERFACE), or the
+                    ' PLM stays locked for the next sender.
                     iPersist = 1
                     Response = False 'StopTransmit
 
@@ -274,7 +274,7 @@ Partial Public Class HSPI
                         gLogManager.OutputHSLog("Transmitting message on behalf of external device support script...", 3)
 
                         If Transmit_Insteon_RAW("00 00 00 " & D1 & " " & D2 & " " & D3 & " " & HexDigits2(CByte(Msg.InstMsg.FlagByte)) & " " & HexDigits2(CByte(Msg.InstMsg.Cmd)) & " " & HexDigits2(CByte(Msg.InstMsg.Command2))) = False Then
-                            gResourceMgr.ReleaseExclusive(1)
+                            gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                             Exit Sub
                         End If
 
@@ -324,18 +324,18 @@ Partial Public Class HSPI
                     Loop
 
                     Catch
-                        gResourceMgr.ReleaseExclusive(1)
+                        gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                         Throw
                     End Try
 
-                    gResourceMgr.ReleaseExclusive(1)
+                    gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
 
                     Exit Sub
 
                 Case MessageType.InsteonMsg
 
                     'want to make sure we have the exclusive right to transmit to the PLM
-                    If gResourceMgr.RequestExclusive(1, 30.0!) = False Then
+                    If gResourceMgr.RequestExclusive(RESOURCE_INTERFACE, 30.0!) = False Then
                         'wait a N secs for the PLM to become available
                         Exit Sub
                     End If
@@ -348,7 +348,7 @@ Partial Public Class HSPI
                         '10/05/2008 moved this up before computing the index to elements. The code was
                         'failing here because the address was 00 00 00 and it threw an exception
                         gLogManager.OutputHSLog("Invalid Insteon address specified in TransmitMessage (" & Msg.InstMsg.Address & ")", 2)
-                        gResourceMgr.ReleaseExclusive(1)
+                        gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                         Exit Sub
                     End If
 
@@ -380,7 +380,7 @@ Partial Public Class HSPI
 
                         'FYI: Cmd = 11 for ON/OFF commands. 15 for status request
                         If Transmit_Insteon_RAW("00 00 00 " & D1 & " " & D2 & " " & D3 & " 0" & HOPSNIBBLE(gHops) & " 11 " & HexDigits2(CByte(dim_level * 254 / 100))) = False Then
-                            gResourceMgr.ReleaseExclusive(1)
+                            gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                             Exit Sub
                         End If
 
@@ -423,7 +423,7 @@ Partial Public Class HSPI
                         SetHSDeviceStatusAndValue(HouseCode, UnitCode, -1, False)
                     End If
 
-                    gResourceMgr.ReleaseExclusive(1)
+                    gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
 
                     Exit Sub
 
@@ -467,7 +467,7 @@ Partial Public Class HSPI
         CmdCode = Convert.ToByte(Msg.InstMsg.Address, 16)
 
         'want to make sure we have the exclusive right to transmit to the PLM
-        If gResourceMgr.RequestExclusive(1, 30.0!) = False Then
+        If gResourceMgr.RequestExclusive(RESOURCE_INTERFACE, 30.0!) = False Then
             'wait a N secs for the PLM to become available
             Exit Sub
         End If
@@ -475,7 +475,7 @@ Partial Public Class HSPI
         ' The group broadcast goes to 00 00 <group> with flag CF. Msg.InstMsg.Address holds the
         ' group as hex here, not a device ID.
         If Transmit_Insteon_RAW("00 00 00 00 00 " & Msg.InstMsg.Address & " CF " & HexDigits2(CType(Msg.InstMsg.Cmd, Byte)) & " " & HexDigits2(CType(Msg.InstMsg.Command2, Byte))) = False Then
-            gResourceMgr.ReleaseExclusive(1)
+            gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
             Exit Sub
         End If
 
@@ -559,7 +559,7 @@ Partial Public Class HSPI
                         For iHops As Integer = 0 To 2
 
                             If gShutdown Then
-                                gResourceMgr.ReleaseExclusive(1)
+                                gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                                 Exit Sub
                             End If
 
@@ -568,7 +568,7 @@ Partial Public Class HSPI
                             If gTransmitMsgQueue.Count > 0 Then
                                 'we are about to send the next message so abort this one
                                 gLogManager.OutputHSLog("* Group clean-up is being aborted because there is a request in-queue to transmit another command.", 3)
-                                gResourceMgr.ReleaseExclusive(1)  ' done
+                                gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)  ' done
                                 Exit Sub
                             End If
 
@@ -577,7 +577,7 @@ Partial Public Class HSPI
                             ' and puts the group number in the second command byte so the device
                             ' knows which group to act on.
                             If Transmit_Insteon_RAW("00 00 00 " & I1d & " " & I2d & " " & I3d & " 4F " & HexDigits2(CType(Msg.InstMsg.Cmd, Byte)) & " " & Msg.InstMsg.Address) = False Then
-                                gResourceMgr.ReleaseExclusive(1)
+                                gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
                                 Exit Sub
                             End If
 
@@ -654,7 +654,7 @@ Partial Public Class HSPI
             End If
         End If
 
-        gResourceMgr.ReleaseExclusive(1)
+        gResourceMgr.ReleaseExclusive(RESOURCE_INTERFACE)
 
     End Sub
 
