@@ -119,7 +119,7 @@ Partial Public Class HSPI
         Dim j As Integer
         Dim SpecificChannelName As String
         Dim FullDeviceName As String
-        Dim DeviceExistedFlag As Boolean
+        Dim DeviceCreatedFlag As Boolean
 
 
         gLogManager.OutputHSLog("In CreateDevices", 3)
@@ -165,9 +165,9 @@ Partial Public Class HSPI
                         FullDeviceName = tmpName
                     End If
 
-                    DeviceExistedFlag = gDeviceHouseCode.LocateOrCreateHSDeviceByID(rootName, FullDeviceName, DevPointer)
+                    DeviceCreatedFlag = gDeviceHouseCode.LocateOrCreateHSDeviceByID(rootName, FullDeviceName, DevPointer)
                     ' j counts the calls that return False.
-                    If (Not DeviceExistedFlag) Then j = j + 1
+                    If (Not DeviceCreatedFlag) Then j = j + 1
                     gDevice(DeviceNum).UnitCode(x) = DevPointer.dc
                     gDevice(DeviceNum).HouseCode(x) = DevPointer.hc
 
@@ -231,8 +231,8 @@ Partial Public Class HSPI
 
                 'Create HomeSeer Device
                 rootName = "Insteon PLC Group ID:" & gGroup(DeviceNum).GroupNum
-                DeviceExistedFlag = gGroupHouseCode.LocateOrCreateHSDeviceByID(rootName, tmpName, DevPointer)
-                If (Not DeviceExistedFlag) Then j = j + 1
+                DeviceCreatedFlag = gGroupHouseCode.LocateOrCreateHSDeviceByID(rootName, tmpName, DevPointer)
+                If (Not DeviceCreatedFlag) Then j = j + 1
                 gGroup(DeviceNum).UnitCode = DevPointer.dc
                 gGroup(DeviceNum).HouseCode = DevPointer.hc
 
