@@ -10,7 +10,8 @@ Public Class MediaPlayerTests
     Private Shared ReadOnly Trigger As String = "Media Player" & Chr(2) & "Media Player Trigger" & Chr(2)
 
     ''' <summary>
-    ''' A core with the plug-in, after its library has loaded; library is the library file.
+    ''' A core with the plug-in, after its library has loaded and its player answers (commands sent
+    ''' before the player's queue exists are dropped); library is the library file.
     ''' </summary>
     Private Shared Function Start(Optional ByVal library As String = Nothing) As CoreHost
         IO.Directory.CreateDirectory(IO.Path.Combine(CoreHost.Dir, "config"))
@@ -18,6 +19,7 @@ Public Class MediaPlayerTests
         If library Is Nothing Then library = IO.Path.GetFullPath(IO.Path.Combine(CoreHost.Dir, "../../../data/mediaplayer/mediaplayer library.txt"))
         Dim h As New CoreHost(New String() {Plugin & ".dll=IO,0"}, New String() {"gWebUserRights=2", "MediaPlayerLibrary=" & library}, New String() {})
         CoreHost.WaitFor(Function() h.Logged("Media Player~!~Library loading completed."))
+        CoreHost.WaitFor(Function() CInt(Api(h).PlayerState) <> 0)
         Return h
     End Function
 
