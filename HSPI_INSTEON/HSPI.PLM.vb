@@ -262,6 +262,9 @@ Partial Public Class HSPI
         sCmdSent = ""
         LenBytesToGo = 0
         CmdSent = ""
+        ' A send holds PLM_InBuffer to its end; the DataReceived handler gives way meanwhile, so it
+        ' takes no byte of the exchange and does not fill the buffer alongside this thread.
+        Monitor.Enter(PLM_InBuffer)
         Try
 
             ' if iForcedSettleTime is > 0, we want to overload the expected silence time on the wire required
@@ -521,6 +524,7 @@ Partial Public Class HSPI
 
                                 Else
                                     gLogManager.OutputHSLog("..Got junk instead of ACK/NAK for command", 2)
+                                    FailCode = 1
                                 End If
                             Else
                                 ' we expected the ACK/NAK but it wasn't there..
@@ -610,8 +614,11 @@ Partial Public Class HSPI
             End While
         Catch ex As Exception
 
+            FailCode = 1
             gLogManager.ReportError("PLM_SendHex", ex)
 
+        Finally
+            Monitor.Exit(PLM_InBuffer)
         End Try
 
 
@@ -679,7 +686,8 @@ Partial Public Class HSPI
 
     ''' <summary>
     ''' Runs both on the port's DataReceived event and directly from PLM_SendHex with Nothing
-    ''' arguments; exceptions are swallowed.
+    ''' arguments; exceptions are swallowed. While a send on another thread holds PLM_InBuffer it
+    ''' returns at once, as the sender reads what arrives.
     ''' </summary>
     Private Sub PLM_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles serialPort.DataReceived
 
@@ -693,6 +701,7 @@ Partial Public Class HSPI
 
         End If
 
+        If Not Monitor.TryEnter(PLM_InBuffer) Then Exit Sub
         Try
 
             Do While (True)
@@ -720,6 +729,8 @@ Partial Public Class HSPI
                 If Not (serialPort.BytesToRead > 0) Then Exit Do
             Loop
         Catch ex As Exception
+        Finally
+            Monitor.Exit(PLM_InBuffer)
         End Try
 
     End Sub
